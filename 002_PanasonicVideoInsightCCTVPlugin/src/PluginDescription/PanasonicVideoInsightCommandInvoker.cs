@@ -1,0 +1,67 @@
+using System;
+using IXLAVO.Integration.BuiltAdaptor;
+using IXLAVO.Integration.Util;
+using IXLAVO.Integriti.Integration.PluginDescriptionBase;
+using IXLAVO.Integriti.Integration.Interface;
+using IntegrationTokenAuth;
+
+namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
+{
+	public static class PanasonicVideoInsightCommandInvoker
+	{
+		public static bool InvokeCommand(InterfaceTypes.DeviceInfo deviceInfo, PanasonicVideoInsightCommandType commandType, BaseCommand commandData)
+		{
+			var AppConfig = new ApplicationConfigTool();
+			AppConfig.EnsureIntegrationCodeAreIntegritiClientCode(22, false);
+
+			// A sensor carries the recorder settings itself; any other device type is assumed to
+			// be a child of the recorder, so its parent supplies them.
+			var ProviderDeviceInfo = deviceInfo.InterfaceType == InterfaceTypes.DeviceType.Sensor
+				? deviceInfo
+				: deviceInfo.ParentDevice;
+
+			var recData = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(ProviderDeviceInfo.Data);
+			var log = Global.Proc.CreateLoggingOracle(Adapters.EmbeddedStringTable.ReadInternedString(2912), new ApplicationConfigTool(), logUserCode: recData.Credentials.Username);
+
+			switch (commandType)
+			{
+				case PanasonicVideoInsightCommandType.PtzPreset:
+					var cd = commandData as PanasonicVideoInsightPtzCommandData;
+					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), $"Triggering PTZ preset for {cd.Uri}");
+					// The PTZ move is sent through the logging object, while the session is only
+					// opened and closed around it.
+					SendPtzCommand(log, ProviderDeviceInfo, recData, p =>
+					{
+						log.SendPtzToCamera(deviceInfo.CreatePtzPresetUri(cd.Uri.ToString()), p);
+					});
+					return true;
+				case PanasonicVideoInsightCommandType.TriggerRule:
+					var tc = commandData as PanasonicVITriggerRuleCommandData;
+					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), "Triggering rule through portal, ruleName '" + tc.Rule.PanasonicVIRuleName + "', ruleid '" + ProviderDeviceInfo.GetName() + "'");
+					SendPtzCommand(log, ProviderDeviceInfo, recData, p =>
+					{
+						p.TriggerRuleInPortal(tc.Rule.PanasonicVIRuleId);
+					});
+					return true;
+			}
+
+			// Only reached for command types without a case above.
+			throw new Exception("Unknown command " + commandType.GetNameAndDescription());
+		}
+
+		/// <summary>
+		/// Opens one session per command and disposes it afterwards, even when the action throws.
+		/// </summary>
+		private static void SendPtzCommand(LoggingOracle log, InterfaceTypes.DeviceInfo providerDeviceInfo, PanasonicVideoInsightRecorderData recData, Action<PanasonicVideoInsightRequestManager> act)
+		{
+			using (var provider = PanasonicVideoInsightRequestManager.CreateFromJsonString(log, recData))
+			{
+				// The transmit and receive entries bracket the action, so a missing receive entry
+				// marks a command that failed.
+				log.RecordProviderTxrCommand(providerDeviceInfo);
+				act(provider);
+				log.RecordProviderRxrCommand(providerDeviceInfo);
+			}
+		}
+	}
+}

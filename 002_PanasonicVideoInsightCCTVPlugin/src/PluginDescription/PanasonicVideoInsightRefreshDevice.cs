@@ -1,0 +1,60 @@
+using IXLAVO.Integration.Util;
+using IXLAVO.Integriti.Integration.Interface;
+using IXLAVO.Integriti.Integration.Interface.InterfaceTypes;
+using System.Collections.Generic;
+
+namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
+{
+    public static class PanasonicVideoInsightRefreshDevice
+    {
+        /// <summary>
+        /// Rebuilds the recorder's trigger rule commands from its tasks and reloads its trigger
+        /// rules, then writes the result back into deviceInfo.Attributes.
+        /// </summary>
+        public static void RefreshDevice(DeviceInfo deviceInfo)
+        {
+            LicenseHelper.ValidateLicense(PanasonicVideoInsightPluginDescription.HostInterface,
+                PanasonicVideoInsightPluginDescription.REQUIRED_VERSION_NUMBER, false);
+
+            var attributes = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo.Attributes);
+            var logger = Logger.GetLogger("PanasonicVideoInsightCCTVPlugin", PanasonicVideoInsightPluginDescription.HostInterface,
+                attributes.ToConnectDetailsObject().Address);
+
+
+            logger.LogIntegrationDevice(deviceInfo);
+
+            using (var requestManager = new PanasonicVideoInsightRequestManager(logger, attributes))
+            {
+                logger.LogDeviceRefresh(deviceInfo);
+
+                // Both lists are cleared first so items removed on the recorder do not linger; if
+                // GetTasks throws, nothing is written back.
+                attributes.TriggerRuleCommands.Clear();
+                attributes.TriggerRules.Clear();
+
+                var tasks = requestManager.GetTasks();
+                foreach (var task in tasks)
+                {
+                    var newRuleCommand = new PanasonicVITriggerRuleCommandData();
+                    // Id is set from the task before FromTask, so each command keeps the
+                    // recorder's task id.
+                    newRuleCommand.Id = task.Id;
+                    newRuleCommand.FromTask(task);
+                    attributes.TriggerRuleCommands.Add(newRuleCommand);
+                }
+
+                attributes.TriggerRules = requestManager.GetTriggerRules();
+                // Only the in-memory DeviceInfo is updated; the caller decides whether it is
+                // saved.
+                deviceInfo.Attributes = IntegrationSerializeHelper.SerializeItem(attributes);
+
+                // The "cameras" count is the number of tasks, not cameras.
+                logger.LogDeviceRefreshCompleted(deviceInfo, new Dictionary<string, int>
+                {
+                    ["Number of refreshed cameras"] = tasks.Count,
+                    ["Number of refreshed trigger rules"] = attributes.TriggerRules.Count
+                });
+            }
+        }
+    }
+}
