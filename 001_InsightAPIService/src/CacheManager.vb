@@ -4,8 +4,8 @@ Imports System.Data.SqlClient
 Imports System.Threading
 Imports System.Timers
 Imports InsightAPIService.InsightAPIServiceServiceReference
-Imports Videoinsight.LIB
-Imports Videoinsight.LIB.SQLDB
+Imports Elvivex.LIB
+Imports Elvivex.LIB.SQLDB
 
 Class CacheManager
 
@@ -38,9 +38,9 @@ Class CacheManager
     ''' handed out earlier see the new contents, including an empty dictionary while a reload is
     ''' in progress.
     ''' </summary>
-    Private Shared _CameraGroups As ConcurrentDictionary(Of Integer, Videoinsight.LIB.CameraGroup) = New ConcurrentDictionary(Of Integer, Videoinsight.LIB.CameraGroup)
-    Private Shared _MapGroups As ConcurrentDictionary(Of Integer, Videoinsight.LIB.FacilityMapGroup) = New ConcurrentDictionary(Of Integer, Videoinsight.LIB.FacilityMapGroup)
-    Private Shared _ServerGroups As ConcurrentDictionary(Of Integer, Videoinsight.LIB.ServerGroup) = New ConcurrentDictionary(Of Integer, Videoinsight.LIB.ServerGroup)
+    Private Shared _CameraGroups As ConcurrentDictionary(Of Integer, Elvivex.LIB.CameraGroup) = New ConcurrentDictionary(Of Integer, Elvivex.LIB.CameraGroup)
+    Private Shared _MapGroups As ConcurrentDictionary(Of Integer, Elvivex.LIB.FacilityMapGroup) = New ConcurrentDictionary(Of Integer, Elvivex.LIB.FacilityMapGroup)
+    Private Shared _ServerGroups As ConcurrentDictionary(Of Integer, Elvivex.LIB.ServerGroup) = New ConcurrentDictionary(Of Integer, Elvivex.LIB.ServerGroup)
 
     'This is only used for permissions caching. re-factoring needed. cannot change database one at a time right now.
     Private Shared _DataSet As DataSet
@@ -115,19 +115,19 @@ Class CacheManager
         End Get
     End Property
     'Permissions Cache starts here
-    Public Shared ReadOnly Property CameraGroups As ConcurrentDictionary(Of Integer, Videoinsight.LIB.CameraGroup)
+    Public Shared ReadOnly Property CameraGroups As ConcurrentDictionary(Of Integer, Elvivex.LIB.CameraGroup)
         Get
             Return _CameraGroups
         End Get
     End Property
 
-    Public Shared ReadOnly Property MapGroups As ConcurrentDictionary(Of Integer, Videoinsight.LIB.FacilityMapGroup)
+    Public Shared ReadOnly Property MapGroups As ConcurrentDictionary(Of Integer, Elvivex.LIB.FacilityMapGroup)
         Get
             Return _MapGroups
         End Get
     End Property
 
-    Public Shared ReadOnly Property ServerGroups As ConcurrentDictionary(Of Integer, Videoinsight.LIB.ServerGroup)
+    Public Shared ReadOnly Property ServerGroups As ConcurrentDictionary(Of Integer, Elvivex.LIB.ServerGroup)
         Get
             Return _ServerGroups
         End Get
@@ -873,7 +873,7 @@ Class CacheManager
 
         If _ResoureGroupLock.TryEnterWriteLock(_LockTimeout) Then
             Try
-                _ResourceGroups = Videoinsight.LIB.CameraGroup.LoadAllResourceGroups()
+                _ResourceGroups = Elvivex.LIB.CameraGroup.LoadAllResourceGroups()
 
             Finally
 
@@ -894,7 +894,7 @@ Class CacheManager
                 ' Cleared before reloading; if LoadAllCameraGroups throws, the dictionary
                 ' stays empty or partly filled until the next refresh that gets this lock.
                 _CameraGroups.Clear()
-                For Each _item In Videoinsight.LIB.CameraGroup.LoadAllCameraGroups()
+                For Each _item In Elvivex.LIB.CameraGroup.LoadAllCameraGroups()
                     _CameraGroups.TryAdd(_item.CameraGroupID, _item)
                 Next
             Finally
@@ -910,7 +910,7 @@ Class CacheManager
         If _ResoureGroupLock.TryEnterWriteLock(_LockTimeout) Then
             Try
                 _MapGroups.Clear()
-                For Each _item In Videoinsight.LIB.FacilityMapGroup.LoadAllFacilityMapGroups()
+                For Each _item In Elvivex.LIB.FacilityMapGroup.LoadAllFacilityMapGroups()
                     _MapGroups.TryAdd(_item.FacilityMapGroupID, _item)
                 Next
             Finally
@@ -926,7 +926,7 @@ Class CacheManager
         If _ResoureGroupLock.TryEnterWriteLock(_LockTimeout) Then
             Try
                 _ServerGroups.Clear()
-                For Each _item In Videoinsight.LIB.ServerGroup.LoadAllServerGroups()
+                For Each _item In Elvivex.LIB.ServerGroup.LoadAllServerGroups()
                     _ServerGroups.TryAdd(_item.ServerGroupID, _item)
                 Next
             Finally
@@ -946,7 +946,7 @@ Class CacheManager
                 ' named by position below, and every permission lookup finds them only by
                 ' those names.
                 Dim sqlCmd As String = String.Format("usp_Server_Get_User_Setup 0, 410")
-                _DataSet = Videoinsight.LIB.SQLDB.VIExecuteDateset(sqlCmd, "", 0)
+                _DataSet = Elvivex.LIB.SQLDB.VIExecuteDateset(sqlCmd, "", 0)
                 ' _DataSet is replaced before this check. With any other table count the
                 ' tables keep their default names, Tables("Users") and the rest return
                 ' Nothing, and every lookup in this class returns an empty list or Nothing

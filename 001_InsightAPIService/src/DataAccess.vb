@@ -1,8 +1,8 @@
 Imports System.Net
-Imports Videoinsight.LIB
+Imports Elvivex.LIB
 Imports System.Runtime.Caching
 Imports System.Text
-Imports Videoinsight.LIB.MediaShare
+Imports Elvivex.LIB.MediaShare
 Imports System.Collections.Concurrent
 
 ''' <summary>

@@ -1,5 +1,5 @@
 Imports System.Runtime.Serialization
-Imports Videoinsight.LIB
+Imports Elvivex.LIB
 
 ''' <summary>
 ''' A user group. The string setters turn Nothing into an empty string, but ActiveDirectoryDomain,

@@ -1,11 +1,11 @@
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Threading
-Imports Videoinsight.LIB
-Imports Videoinsight.LIB.VI
-Imports Videoinsight.LIB.MediaShare
-Imports Videoinsight.LIB.IPCType
-Imports Videoinsight.LIB.VITypes
+Imports Elvivex.LIB
+Imports Elvivex.LIB.VI
+Imports Elvivex.LIB.MediaShare
+Imports Elvivex.LIB.IPCType
+Imports Elvivex.LIB.VITypes
 Imports System.IO
 Public Class MP4ClipCreator
     Implements IClipCreator
@@ -1666,7 +1666,7 @@ normal_exit:
         If m_bDebug = False Then Return
 
         Dim logStr As String = Now.ToLongTimeString & " - " & strMessage
-        Videoinsight.LIB.VI.SaveToLog(logStr, MP4ClipCreator.m_strDebugFile)
+        Elvivex.LIB.VI.SaveToLog(logStr, MP4ClipCreator.m_strDebugFile)
     End Sub
     Public ReadOnly Property IsProcessing() As Boolean Implements IClipCreator.IsProcessing
         Get

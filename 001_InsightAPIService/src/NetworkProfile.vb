@@ -1,5 +1,5 @@
 Imports System.Runtime.Serialization
-Imports Videoinsight.LIB
+Imports Elvivex.LIB
 
 ''' <summary>
 ''' Connection details for one location's server. Every setter is empty, so values come only from

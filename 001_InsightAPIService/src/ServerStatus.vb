@@ -1,5 +1,5 @@
 Imports System.Runtime.Serialization
-Imports Videoinsight.LIB
+Imports Elvivex.LIB
 
 ''' <summary>
 ''' Read-only view over a HealthMonitorStatus. Every member except NetworkStatus reads through to

@@ -1,5 +1,5 @@
 Imports System.Runtime.Serialization
-Imports Videoinsight.LIB.VI
+Imports Elvivex.LIB.VI
 
 ''' <summary>
 ''' Account record. String setters turn Nothing into an empty string, but the backing fields start

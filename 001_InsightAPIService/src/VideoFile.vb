@@ -1,5 +1,5 @@
 Imports System.Runtime.Serialization
-Imports Videoinsight.LIB
+Imports Elvivex.LIB
 
 <DataContract()> _
 Public Class VideoFile
@@ -140,7 +140,7 @@ Public Property ServerID() As Integer
         End Set
     End Property
 
-    Friend LIBUser As Videoinsight.LIB.User
+    Friend LIBUser As Elvivex.LIB.User
     Friend SessionID As Long
     Public FrameWidth As Integer
     Public FrameHeight As Integer

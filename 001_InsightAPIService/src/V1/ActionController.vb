@@ -69,12 +69,12 @@ Public Class ActionController
         Dim response As New HttpResponseMessage()
         Dim u As TokenAuth.UserToken = TokenAuth.UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(u)
-        Dim user As Videoinsight.LIB.User = SecurityHandler.FastAuthenticate(token)
+        Dim user As Elvivex.LIB.User = SecurityHandler.FastAuthenticate(token)
         ExceptionHandler.ThrowExceptionOnInvalidCredentials(user)
         Try
-            Dim e As New Videoinsight.LIB.ServerEventItem() With {.ServerUniqueID = serverID, .GetEvent = CType(type, Videoinsight.LIB.ServerEventItem.EventType), .iData1 = int1, .iData2 = int2, .iData3 = int3, .strData1 = str1, .strData2 = str2, .strData3 = str3}
-            Dim data As Byte() = Videoinsight.LIB.VI.SetRequestHeaderObj(CType(0, Videoinsight.LIB.VITypes.ClientType), Videoinsight.LIB.VITypes.CommandCodes.CMD_SERVER_EVENT_MESSAGE, u.UserName, u.Password, u.SessionID, e)
-            Videoinsight.LIB.VI.SendRemoteRequest(ip, data, CInt(port))
+            Dim e As New Elvivex.LIB.ServerEventItem() With {.ServerUniqueID = serverID, .GetEvent = CType(type, Elvivex.LIB.ServerEventItem.EventType), .iData1 = int1, .iData2 = int2, .iData3 = int3, .strData1 = str1, .strData2 = str2, .strData3 = str3}
+            Dim data As Byte() = Elvivex.LIB.VI.SetRequestHeaderObj(CType(0, Elvivex.LIB.VITypes.ClientType), Elvivex.LIB.VITypes.CommandCodes.CMD_SERVER_EVENT_MESSAGE, u.UserName, u.Password, u.SessionID, e)
+            Elvivex.LIB.VI.SendRemoteRequest(ip, data, CInt(port))
             response.StatusCode = Net.HttpStatusCode.OK
         Catch ex As Exception
             response.StatusCode = Net.HttpStatusCode.InternalServerError
@@ -94,22 +94,22 @@ Public Class ActionController
     <HttpPost>
     Public Function TriggerEvent(<FromUri> ByVal ip As String, <FromUri> ByVal port As Integer, <FromUri> ByVal channel As Integer, <FromUri> ByVal token As String) As HttpResponseMessage
         Dim response As New HttpResponseMessage()
-        Dim user As Videoinsight.LIB.User = SecurityHandler.FastAuthenticate(token)
+        Dim user As Elvivex.LIB.User = SecurityHandler.FastAuthenticate(token)
         Dim t As TokenAuth.UserToken = TokenAuth.UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(t)
 
         Try
-            Dim arq As New Videoinsight.LIB.CommonCMDHeader()
+            Dim arq As New Elvivex.LIB.CommonCMDHeader()
             arq.IntParameter1 = channel
             arq.IntParameter2 = 1
-            Dim hd As Byte() = Videoinsight.LIB.VI.SetRequestHeaderObj(Videoinsight.LIB.VITypes.ClientType.NodeClient, Videoinsight.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, arq)
-            Videoinsight.LIB.VI.SendRemoteRequest(ip, hd, port)
+            Dim hd As Byte() = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, arq)
+            Elvivex.LIB.VI.SendRemoteRequest(ip, hd, port)
 
             System.Threading.Thread.Sleep(200)
 
             arq.IntParameter2 = 0
-            hd = Videoinsight.LIB.VI.SetRequestHeaderObj(Videoinsight.LIB.VITypes.ClientType.NodeClient, Videoinsight.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, arq)
-            Videoinsight.LIB.VI.SendRemoteRequest(ip, hd, port)
+            hd = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, arq)
+            Elvivex.LIB.VI.SendRemoteRequest(ip, hd, port)
             response.StatusCode = Net.HttpStatusCode.OK
         Catch ex As Exception
             response.StatusCode = Net.HttpStatusCode.InternalServerError
@@ -129,17 +129,17 @@ Public Class ActionController
     ''' <param name="token">The valid user token granting access to this method call.</param>
     <Route("record")>
     <HttpPost>
-    Public Function SetCameraRecordMode(<FromUri> ByVal ip As String, <FromUri> ByVal port As String, <FromUri> ByVal id As Integer, <FromUri> ByVal mode As Videoinsight.LIB.VITypes.ForcedRecordMode, <FromUri> ByVal token As String) As HttpResponseMessage
+    Public Function SetCameraRecordMode(<FromUri> ByVal ip As String, <FromUri> ByVal port As String, <FromUri> ByVal id As Integer, <FromUri> ByVal mode As Elvivex.LIB.VITypes.ForcedRecordMode, <FromUri> ByVal token As String) As HttpResponseMessage
         Dim response As New HttpResponseMessage()
-        Dim user As Videoinsight.LIB.User = SecurityHandler.FastAuthenticate(token)
+        Dim user As Elvivex.LIB.User = SecurityHandler.FastAuthenticate(token)
         Dim t As TokenAuth.UserToken = TokenAuth.UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(t)
         Try
-            Dim arq As New Videoinsight.LIB.CommonCMDHeader()
+            Dim arq As New Elvivex.LIB.CommonCMDHeader()
             arq.IntParameter1 = id
             arq.IntParameter2 = CInt(mode)
-            Dim hd As Byte() = Videoinsight.LIB.VI.SetRequestHeaderObj(Videoinsight.LIB.VITypes.ClientType.NodeClient, Videoinsight.LIB.VITypes.CommandCodes.CMD_SET_CAMERA_RECORDING_MODE, t.UserName, t.Password, t.SessionID, arq)
-            Videoinsight.LIB.VI.SendRemoteRequest(ip, hd, CInt(port))
+            Dim hd As Byte() = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_SET_CAMERA_RECORDING_MODE, t.UserName, t.Password, t.SessionID, arq)
+            Elvivex.LIB.VI.SendRemoteRequest(ip, hd, CInt(port))
             response.StatusCode = Net.HttpStatusCode.OK
         Catch ex As Exception
             response.StatusCode = Net.HttpStatusCode.InternalServerError
