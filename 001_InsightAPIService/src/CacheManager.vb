@@ -403,6 +403,17 @@ Class CacheManager
         Return result
     End Function
 
+    ''' <summary>The ids of the groups the user is assigned to (UserAssignment).</summary>
+    Public Shared Function GetGroupIDsOfUser(userID As Long) As List(Of Long)
+        Dim result As New List(Of Long)
+        If _DataSet IsNot Nothing AndAlso _DataSet.Tables("UserAssignment") IsNot Nothing Then
+            For Each row As System.Data.DataRow In _DataSet.Tables("UserAssignment").Select("UserID=" & userID.ToString)
+                result.Add(Convert.ToInt64(row("GroupID")))
+            Next
+        End If
+        Return result
+    End Function
+
     Public Shared ReadOnly Property CameraPermissions As List(Of CameraPermission)
         Get
             Dim permissions As New List(Of CameraPermission)

@@ -683,7 +683,7 @@ Friend Class DataAccess
             ' numRows.
             sqlStr = String.Format("SELECT TOP {0} * FROM VideoFilesLog ORDER BY StartTime DESC", numRows.ToString)
         Else
-            sqlStr = String.Format("SELECT TOP {0} * FROM VideoFilesLog WHERE CameraID = {1} ORDER BY StartTime DESC", numRows.ToString, cameraID.ToString)
+            sqlStr = String.Format("SELECT TOP {0} * FROM VideoFilesLog WHERE oCameraID = {1} ORDER BY StartTime DESC", numRows.ToString, cameraID.ToString)
         End If
 
         'Get the dataset and convert the rows to Alarm objects.

@@ -43,7 +43,7 @@ Public Class HealthServerManager
         Return Nothing
     End Function
 
-    Public Function GetHealthServer(serverID As Int32, Optional refresh As Boolean = False, Optional oUser As Elvivex.LIB.User = Nothing) As Elvivex.LIB.HealthMonitorStatus
+    Public Function GetHealthServer(serverID As Int32, Optional refresh As Boolean = False, Optional oUser As User = Nothing) As Elvivex.LIB.HealthMonitorStatus
 
         If refresh AndAlso _ServerConnections.ContainsKey(serverID) Then
             UpdateServerStatus(_ServerConnections(serverID), oUser)
@@ -67,7 +67,7 @@ Public Class HealthServerManager
             _ServerConnections.Add(connection.ServerID, connection)
             ' The first registration polls at once on its own task instead of waiting for the next
             ' pass. Later calls with the same server ID are ignored.
-            Task.Factory.StartNew(Sub() Me.UpdateServerStatus(connection), TaskCreationOptions.LongRunning)
+            Threading.Tasks.Task.Factory.StartNew(Sub() Me.UpdateServerStatus(connection), TaskCreationOptions.LongRunning)
         End If
     End Sub
 
@@ -97,7 +97,7 @@ Public Class HealthServerManager
         Loop
     End Sub
 
-    Public Sub UpdateServerStatus(serverConn As ServerConnection, Optional oUser As Elvivex.LIB.User = Nothing)
+    Public Sub UpdateServerStatus(serverConn As ServerConnection, Optional oUser As User = Nothing)
         If Not _ServerConnections.ContainsKey(serverConn.ServerID) Then
             _ServerConnections.Add(serverConn.ServerID, serverConn)
         End If

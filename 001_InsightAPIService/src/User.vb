@@ -211,6 +211,35 @@ Public Class User
     End Property
 
 
+    ''' <summary>True for an admin, or a member of a group that is an admin group.</summary>
+    Public Function IsAdminOrAdminGroup() As Boolean
+        Return IsAdmin OrElse CacheManager.GetGroupIDsOfUser(UserID).Any(Function(g) CacheManager.GetGroupByID(g).Any(Function(x) x.IsAdmin))
+    End Function
+
+    Public Function HasLivePermission(cameraID As Integer) As Boolean
+        Return HasCameraPermission(cameraID, Function(p) p.AllowViewing)
+    End Function
+
+    Public Function HasClipPermission(cameraID As Integer) As Boolean
+        Return HasCameraPermission(cameraID, Function(p) p.AllowClip)
+    End Function
+
+    Public Function HasPlaybackPermission(cameraID As Integer) As Boolean
+        Return HasCameraPermission(cameraID, Function(p) p.AllowPlayback)
+    End Function
+
+    Public Function HasPTZPermission(cameraID As Integer) As Boolean
+        Return HasCameraPermission(cameraID, Function(p) p.AllowPTZ)
+    End Function
+
+    ''' <summary>Admins pass; others need a grant on the camera, their own or one of their groups'.</summary>
+    Private Function HasCameraPermission(cameraID As Integer, allowed As Func(Of CameraPermission, Boolean)) As Boolean
+        If IsAdminOrAdminGroup() Then Return True
+        Dim groupIDs As List(Of Long) = CacheManager.GetGroupIDsOfUser(UserID)
+        Return CacheManager.CameraPermissions.Any(Function(p) p.CameraID = cameraID AndAlso allowed(p) AndAlso
+                                                      If(p.IsGroup, groupIDs.Contains(p.UserOrGroupID), p.UserOrGroupID = UserID))
+    End Function
+
     Private _UserID As Long
     Private _CustomerID As Long
     Private _UserName As String

@@ -140,7 +140,7 @@ Public Property ServerID() As Integer
         End Set
     End Property
 
-    Friend LIBUser As Elvivex.LIB.User
+    Friend LIBUser As User
     Friend SessionID As Long
     Public FrameWidth As Integer
     Public FrameHeight As Integer

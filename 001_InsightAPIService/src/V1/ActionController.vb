@@ -69,7 +69,7 @@ Public Class ActionController
         Dim response As New HttpResponseMessage()
         Dim u As TokenAuth.UserToken = TokenAuth.UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(u)
-        Dim user As Elvivex.LIB.User = SecurityHandler.FastAuthenticate(token)
+        Dim user As User = SecurityHandler.FastAuthenticate(token)
         ExceptionHandler.ThrowExceptionOnInvalidCredentials(user)
         Try
             Dim e As New Elvivex.LIB.ServerEventItem() With {.ServerUniqueID = serverID, .GetEvent = CType(type, Elvivex.LIB.ServerEventItem.EventType), .iData1 = int1, .iData2 = int2, .iData3 = int3, .strData1 = str1, .strData2 = str2, .strData3 = str3}
@@ -94,7 +94,7 @@ Public Class ActionController
     <HttpPost>
     Public Function TriggerEvent(<FromUri> ByVal ip As String, <FromUri> ByVal port As Integer, <FromUri> ByVal channel As Integer, <FromUri> ByVal token As String) As HttpResponseMessage
         Dim response As New HttpResponseMessage()
-        Dim user As Elvivex.LIB.User = SecurityHandler.FastAuthenticate(token)
+        Dim user As User = SecurityHandler.FastAuthenticate(token)
         Dim t As TokenAuth.UserToken = TokenAuth.UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(t)
 
@@ -131,7 +131,7 @@ Public Class ActionController
     <HttpPost>
     Public Function SetCameraRecordMode(<FromUri> ByVal ip As String, <FromUri> ByVal port As String, <FromUri> ByVal id As Integer, <FromUri> ByVal mode As Elvivex.LIB.VITypes.ForcedRecordMode, <FromUri> ByVal token As String) As HttpResponseMessage
         Dim response As New HttpResponseMessage()
-        Dim user As Elvivex.LIB.User = SecurityHandler.FastAuthenticate(token)
+        Dim user As User = SecurityHandler.FastAuthenticate(token)
         Dim t As TokenAuth.UserToken = TokenAuth.UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(t)
         Try

@@ -156,7 +156,7 @@ Namespace V1
             Return Success
         End Function
 
-        Private Function CreateClip(clipID As Long, cameraID As Integer, unixStartTime As Long, unixEndTime As Long, includeWatermark As Boolean, oUserToken As UserToken, oUser As Elvivex.LIB.User)
+        Private Function CreateClip(clipID As Long, cameraID As Integer, unixStartTime As Long, unixEndTime As Long, includeWatermark As Boolean, oUserToken As UserToken, oUser As User)
             Dim strServerIP As String = String.Empty
             Dim nPort As Integer = 0
             Dim dateStart As New DateTime(1970, 1, 1, 0, 0, 0, 0)
@@ -217,7 +217,7 @@ Namespace V1
 
         End Function
 
-        Private Function CreateMP4Clip(clipID As Long, cameraID As Integer, unixStartTime As Long, unixEndTime As Long, oUserToken As UserToken, oUser As Elvivex.LIB.User)
+        Private Function CreateMP4Clip(clipID As Long, cameraID As Integer, unixStartTime As Long, unixEndTime As Long, oUserToken As UserToken, oUser As User)
 
             Dim strServerIP As String = String.Empty
             Dim nPort As Integer = 0

@@ -27,12 +27,12 @@ Namespace V1
         End Function
 
         <Route("{id:int}/status"), HttpGet()>
-        Public Async Function GetServerStatusAsync(id As Integer, <FromUri()> token As String) As Task(Of ServerStatus)
+        Public Async Function GetServerStatusAsync(id As Integer, <FromUri()> token As String) As Threading.Tasks.Task(Of ServerStatus)
 
             ExceptionHandler.ThrowExceptionOnInvalidServerID(id)
             Dim u As User = SecurityHandler.FastAuthenticate(token)
             ExceptionHandler.ThrowExceptionOnInvalidCredentials(u)
-            Return Await Task.Run(Function()
+            Return Await Threading.Tasks.Task.Run(Function()
                                       Dim hms As HealthMonitorStatus = CacheManager.ServerHealth.GetHealthServer(id, True, u)
                                       If hms Is Nothing Then
                                           Return Nothing
