@@ -5,6 +5,10 @@
 '   Listens on 127.0.0.1:PORT, speaks the command-channel framing of the library stand-in
 '   (stubs/Elvivex.LIB/CommandChannel.vb) and logs every command it receives, with its parameters,
 '   to stdout. The camera ids are the cameras its health status lists.
+'   Answers: CMD_GET_HEALTH_MONITOR_STATUS, CMD_TYPE_PTZ_COMMAND "GetPresets", CMD_GET_DAILY_RECORDED_FLAGS,
+'   CMD_VIDEOFILEREQUEST_302SERVER, VS_GET_ALLCAMERA_SEARCHRESULT_FW, VS_GET_FILESTATS_RANGE1_FW,
+'   VS_GET_FILESTATS_FW, VS_GET_FILESTREAMINGEX_FW; every other command (PTZ moves and presets,
+'   trigger event, record mode, server event, plug-in alarm...) is logged and answered with no reply.
 '
 ' What it pretends to have recorded: every camera has recorded continuously up to now, at 5 frames a
 ' second, 320x240 MJPG, in one file per clock hour (the current hour's file ends now). A file's name
@@ -24,6 +28,9 @@ Module Program
     Const FrameHeight As Integer = 240
     Const SegmentSeconds As Integer = 3600
     Const MaxCameras As Integer = 64
+    Const StreamBatchFrames As Integer = 25
+    ''' <summary>Added to a streamed frame's index to flag it as a key frame.</summary>
+    Const KeyFrameMark As Integer = &H1000000
 
     Private _Port As Integer
     Private _CameraIDs As New List(Of Integer)
@@ -88,6 +95,14 @@ Module Program
                 Return GetDailyRecordedFlags(DateTime.Parse(h.StrParameter1))
             Case VITypes.CommandCodes.CMD_VIDEOFILEREQUEST_302SERVER
                 Return GetVideoFileInfo(RecordedFile.Parse(h.StrParameter1))
+            Case VITypes.CommandCodes.VS_GET_ALLCAMERA_SEARCHRESULT_FW
+                Return VISerialization.SerializeObject(GetFileList(h.IntParameter1, New DateTime(CLng(h.StrParameter1)), New DateTime(CLng(h.StrParameter2))))
+            Case VITypes.CommandCodes.VS_GET_FILESTATS_RANGE1_FW
+                Return GetFileStatsRange(h.StrParameter1.Split(";"c))
+            Case VITypes.CommandCodes.VS_GET_FILESTATS_FW
+                Return GetFileStats(RecordedFile.Parse(h.StrParameter1))
+            Case VITypes.CommandCodes.VS_GET_FILESTREAMINGEX_FW
+                Return GetFrames(RecordedFile.Parse(h.StrParameter1), h.IntParameter1, h.IntParameter2)
         End Select
         Return Nothing
     End Function
@@ -141,6 +156,80 @@ Module Program
             w.Write(file.TotalFrames)
             w.Write(0L)
             w.Write(file.IndexTable())
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>The camera's files (one per clock hour, up to now) that overlap fromTime..toTime.</summary>
+    Private Function GetFileList(cameraID As Integer, fromTime As DateTime, toTime As DateTime) As List(Of SP_VideoFile)
+        Dim list As New List(Of SP_VideoFile)
+        Dim now As DateTime = DateTime.Now
+        Dim t As New DateTime(fromTime.Year, fromTime.Month, fromTime.Day, fromTime.Hour, 0, 0)
+        While t <= toTime AndAlso t < now
+            Dim file As New RecordedFile(cameraID, t, CInt(Math.Min(SegmentSeconds, Math.Floor((now - t).TotalSeconds))))
+            If file.Seconds > 0 Then list.Add(New SP_VideoFile() With {.FileName = file.Name, .StartTime = t, .EndTime = file.FrameTime(file.TotalFrames - 1)})
+            t = t.AddSeconds(SegmentSeconds)
+        End While
+        Return list
+    End Function
+
+    ''' <summary>
+    ''' Per named file (by its position in the list): Int16 position, Int32 fps x 1000, width, height,
+    ''' FourCC, a 0 byte (no audio). Names not of this server's form are left out.
+    ''' </summary>
+    Private Function GetFileStatsRange(names As String()) As Byte()
+        Using ms As New MemoryStream(), w As New BinaryWriter(ms)
+            For i As Integer = 0 To names.Length - 1
+                If RecordedFile.Parse(names(i)) Is Nothing Then Continue For
+                w.Write(CShort(i))
+                w.Write(Fps * 1000)
+                w.Write(FrameWidth)
+                w.Write(FrameHeight)
+                w.Write(MediaShare.FourCC_MJPG)
+                w.Write(CByte(0))
+            Next
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Width, height, fps x 1000, total frames, file format, GOP size (Int32 each), Int16 0 (no audio),
+    ''' then the frame timestamp table.
+    ''' </summary>
+    Private Function GetFileStats(file As RecordedFile) As Byte()
+        If file Is Nothing Then Return Nothing
+        Using ms As New MemoryStream(), w As New BinaryWriter(ms)
+            w.Write(FrameWidth)
+            w.Write(FrameHeight)
+            w.Write(Fps * 1000)
+            w.Write(file.TotalFrames)
+            w.Write(CInt(MediaShare.FileFormat.MJPG))
+            w.Write(1)
+            w.Write(CShort(0))
+            w.Write(file.IndexTable())
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A batch of up to StreamBatchFrames frames from firstFrame on (not past lastFrame): Int32 reply
+    ''' length, Int16 frame count, then per frame Int32 record length (8 + JPEG length), Int32 frame
+    ''' index + KeyFrameMark (every MJPG frame is a key frame), the JPEG.
+    ''' </summary>
+    Private Function GetFrames(file As RecordedFile, firstFrame As Integer, lastFrame As Integer) As Byte()
+        If file Is Nothing Then Return Nothing
+        lastFrame = Math.Min(Math.Min(lastFrame, file.TotalFrames - 1), firstFrame + StreamBatchFrames - 1)
+        Using ms As New MemoryStream(), w As New BinaryWriter(ms)
+            w.Write(0)
+            w.Write(CShort(Math.Max(0, lastFrame - firstFrame + 1)))
+            For i As Integer = firstFrame To lastFrame
+                Dim jpeg As Byte() = MakeFrame(file.CameraID, file.FrameTime(i))
+                w.Write(8 + jpeg.Length)
+                w.Write(i + KeyFrameMark)
+                w.Write(jpeg)
+            Next
+            w.Seek(0, SeekOrigin.Begin)
+            w.Write(CInt(ms.Length))
             Return ms.ToArray()
         End Using
     End Function
