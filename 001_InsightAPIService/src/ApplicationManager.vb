@@ -19,6 +19,7 @@ Public Class ApplicationManager
     End Property
 
     Public Shared Sub StartService()
+        CacheManager.InitApplicationCache()
         _WebApp = WebApp.Start(ListenAddress, AddressOf ConfigureWebApi)
     End Sub
 
