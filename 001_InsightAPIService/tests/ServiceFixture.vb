@@ -7,6 +7,7 @@ Public Class ServiceFixture
     Public ReadOnly Client As HttpClient
 
     Public Sub New()
+        SampleDatabase.Create()
         ApplicationManager.StartService()
         Client = New HttpClient() With {.BaseAddress = New Uri(ApplicationManager.ListenAddress & "api/v1/")}
     End Sub
