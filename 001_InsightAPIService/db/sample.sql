@@ -20,14 +20,15 @@ INSERT INTO WA_Location_Server (LocationID, ServerID, WA_IP, DefaultPort, Comman
 (1, 3, '127.0.0.1', 42003, 41003),
 (2, 2, '127.0.0.1', 42002, 41002);
 
--- Cameras: 1-2 on server 1, 3-5 on server 2; 2 is the PTZ type; 5 is inactive. 5 fps.
+-- Cameras: 1-2 on server 1, 3-5 on server 2; 5 is inactive; 5 fps. IPTypeKey is the camera type id:
+-- 2 is the generic PTZ type (camera 2), 1 a fixed camera.
 INSERT INTO Cameras (CameraID, CameraName, CameraNumber, ServerID, Active, Priority, IPTypeKey, IPAddress, IPHttpPort, IPUserName, IPPassword,
                      IPCaptureFrameRate, VSPtzPort, MultiBroadCastIP, IPUrlPattern, RTPPort, IPUseCameraMD, ImageTransform, RecordingLocalDataPath, IPCameraVideoStreamingMode) VALUES
-(1, 'Lobby', 1, 1, 1, 1, 'GENERIC_MJPEG', '127.0.0.1', 80, 'v30TNq1lylQhFZmmIRuW7RPuahC09EZDmKHza8EkeeQ=', '6aXPOoAIHFyRGLnOBXG2aSzL2b1gtdPK03Ex2B8hHXk=', 5000000, 0, '', '/video.mjpg', 0, 1, 0, '/var/lib/recorder/a/cam1', 0),
-(2, 'Parking PTZ', 2, 1, 1, 2, 'GENERIC_PTZ', '127.0.0.1', 80, 'v30TNq1lylQhFZmmIRuW7RPuahC09EZDmKHza8EkeeQ=', '6aXPOoAIHFyRGLnOBXG2aSzL2b1gtdPK03Ex2B8hHXk=', 5000000, 0, '', '/video.mjpg', 0, 0, 0, '/var/lib/recorder/a/cam2', 0),
-(3, 'Loading Dock', 1, 2, 1, 1, 'GENERIC_MJPEG', '127.0.0.1', 80, '', '', 5000000, 0, '', '/video.mjpg', 0, 1, 0, '/var/lib/recorder/b/cam3', 0),
-(4, 'Warehouse', 2, 2, 1, 2, 'GENERIC_MJPEG', '127.0.0.1', 80, '', '', 5000000, 0, '', '/video.mjpg', 0, 0, 0, '/var/lib/recorder/b/cam4', 0),
-(5, 'Old Entrance', 3, 2, 0, 3, 'GENERIC_MJPEG', '127.0.0.1', 80, '', '', 5000000, 0, '', '/video.mjpg', 0, 0, 0, '/var/lib/recorder/b/cam5', 0);
+(1, 'Lobby', 1, 1, 1, 1, '1', '127.0.0.1', 80, 'v30TNq1lylQhFZmmIRuW7RPuahC09EZDmKHza8EkeeQ=', '6aXPOoAIHFyRGLnOBXG2aSzL2b1gtdPK03Ex2B8hHXk=', 5000000, 0, '', '/video.mjpg', 0, 1, 0, '/var/lib/recorder/a/cam1', 0),
+(2, 'Parking PTZ', 2, 1, 1, 2, '2', '127.0.0.1', 80, 'v30TNq1lylQhFZmmIRuW7RPuahC09EZDmKHza8EkeeQ=', '6aXPOoAIHFyRGLnOBXG2aSzL2b1gtdPK03Ex2B8hHXk=', 5000000, 0, '', '/video.mjpg', 0, 0, 0, '/var/lib/recorder/a/cam2', 0),
+(3, 'Loading Dock', 1, 2, 1, 1, '1', '127.0.0.1', 80, '', '', 5000000, 0, '', '/video.mjpg', 0, 1, 0, '/var/lib/recorder/b/cam3', 0),
+(4, 'Warehouse', 2, 2, 1, 2, '1', '127.0.0.1', 80, '', '', 5000000, 0, '', '/video.mjpg', 0, 0, 0, '/var/lib/recorder/b/cam4', 0),
+(5, 'Old Entrance', 3, 2, 0, 3, '1', '127.0.0.1', 80, '', '', 5000000, 0, '', '/video.mjpg', 0, 0, 0, '/var/lib/recorder/b/cam5', 0);
 
 -- Recorded files: camera 1 has the whole of 2026-12-01 in 24 one-hour files (FileID 2..25,
 -- hour h = FileID h+2) and one file the evening before; camera 3 has two hours.
@@ -128,6 +129,12 @@ INSERT INTO ClientTask (ClientTaskID, ServerID, Name, TaskType, StartTime, EndTi
 (2, 1, 'Lobby snapshot', 2, NULL, NULL, 1, '1', 0);
 
 -- Users (admin/admin123 admin, operator/operator123, retired/retired123 inactive) and groups.
+-- Camera, resource, facility map and server groups.
+INSERT INTO CameraGroups (ID, Name) VALUES (1, 'Indoor'), (2, 'Outdoor');
+INSERT INTO ResourceGroups (ID, Name) VALUES (1, 'Main building');
+INSERT INTO FacilityMapGroups (ID, Name) VALUES (1, 'All floors');
+INSERT INTO ServerGroups (ID, Name) VALUES (1, 'All recorders');
+
 INSERT INTO Customers (CustomerID, CustomerName) VALUES (1, 'Sample site');
 
 INSERT INTO Users (UserID, CustomerID, UserName, Password, FullName, Email, IsActive, IsAdmin, FromActiveDirectory, AD_Domain, TaskEnabled,

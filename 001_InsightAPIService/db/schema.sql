@@ -207,6 +207,12 @@ CREATE TABLE ClientTask (
     intParameter3 INT NOT NULL DEFAULT 0
 );
 
+-- Groups the library loads (CameraGroup, FacilityMapGroup, ServerGroup).
+CREATE TABLE CameraGroups (ID INT NOT NULL PRIMARY KEY, Name NVARCHAR(100) NOT NULL);
+CREATE TABLE ResourceGroups (ID INT NOT NULL PRIMARY KEY, Name NVARCHAR(100) NOT NULL);
+CREATE TABLE FacilityMapGroups (ID INT NOT NULL PRIMARY KEY, Name NVARCHAR(100) NOT NULL);
+CREATE TABLE ServerGroups (ID INT NOT NULL PRIMARY KEY, Name NVARCHAR(100) NOT NULL);
+
 -- Users, groups and permissions (read through usp_Server_Get_User_Setup).
 CREATE TABLE Customers (
     CustomerID INT NOT NULL PRIMARY KEY,
