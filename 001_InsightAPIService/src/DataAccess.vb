@@ -563,7 +563,7 @@ Friend Class DataAccess
                 Dim fileName As String = oRow("FileName").ToString
                 Dim serverID As Integer = Convert.ToInt32(oRow("ServerID"))
                 Dim totalFrames As Integer = Convert.ToInt32(oRow("TotalFrames"))
-                Dim oFile As VideoFile = New VideoFile(fileID, fileName, serverID, cameraID, totalFrames, Convert.ToDateTime(oRow("StartTime")), Convert.ToDateTime(oRow("EndTime")))
+                Dim oFile As VideoFile = New VideoFile(fileID, fileName, serverID, Convert.ToInt32(oRow("CameraID")), totalFrames, Convert.ToDateTime(oRow("StartTime")), Convert.ToDateTime(oRow("EndTime")))
                 files.Add(oFile)
                 ' Every returned file is cached, so later GetVideoFile calls for these IDs skip
                 ' the database.
