@@ -149,10 +149,12 @@ INSERT INTO UserGroups (GroupID, CustomerID, GroupName, IsAdmin, FromActiveDirec
 
 INSERT INTO UserAssignment (UserAssignmentID, UserID, GroupID) VALUES (1, 1, 10), (2, 2, 11), (3, 3, 11);
 
--- Operators may view, play back and clip camera 1 only (no PTZ); admin's own grant on camera 2.
+-- Operators may view, play back and clip camera 1 only (no PTZ); admin's own grant on camera 2;
+-- retired's own grant on camera 4.
 INSERT INTO CameraPermissions (PermissionID, UserOrGroup_ID, IsGroup, ServerID, CameraID, AllowViewing, AllowPlayback, AllowClip, AllowPTZ, AllowAudio, CreatedDate, CreatedBy) VALUES
 (1, 11, 1, 1, 1, 1, 1, 1, 0, 0, '2026-02-01 09:00:00', 'admin'),
-(2, 1, 0, 1, 2, 1, 1, 1, 1, 1, '2026-01-01 09:00:00', 'setup');
+(2, 1, 0, 1, 2, 1, 1, 1, 1, 1, '2026-01-01 09:00:00', 'setup'),
+(3, 3, 0, 2, 4, 1, 1, 0, 1, 0, '2026-03-01 09:00:00', 'admin');
 
 -- ResourceType 1 layout, 2 facility map.
 INSERT INTO UserResourcePermissions (UDR_PermissionID, UserOrGroup_ID, IsGroup, ResourceID, ResourceType, CreatedDate, CreatedBy) VALUES
