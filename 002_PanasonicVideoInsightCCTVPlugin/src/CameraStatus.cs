@@ -123,5 +123,13 @@ namespace PanasonicVideoInsightCCTVPlugin {
             get;
             set;
         }
+        
+        /// <summary>
+        /// The camera's ID (Camera.ID), which joins a status to its camera.
+        /// </summary>
+        public long CameraId {
+            get;
+            set;
+        }
     }
 }

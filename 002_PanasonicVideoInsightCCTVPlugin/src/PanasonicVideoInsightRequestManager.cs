@@ -38,7 +38,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             // A null response is replaced with an empty Camera so callers never receive null from
             // a successful request.
             RunOnWorker(() =>
-                camera = httpRequestManager.SendHttpGetRequest<Camera>($"Camera/Get?id={cameraInfo.Custom1}", new NameValueCollection()) ?? new Camera());
+                camera = httpRequestManager.SendHttpGetRequest<Camera>($"Camera/Get?id={cameraInfo.ExternalId}", new NameValueCollection()) ?? new Camera());
 
             return camera;
         }
@@ -48,14 +48,14 @@ namespace PanasonicVideoInsightCCTVPlugin
             ArrayOfCamera arrayOfCamera = new ArrayOfCamera();
             RunOnWorker(() => arrayOfCamera = httpRequestManager.SendHttpGetRequest<ArrayOfCamera>("Camera/List", new NameValueCollection()) ?? new ArrayOfCamera());
 
-            return arrayOfCamera.Camera;
+            return arrayOfCamera.Cameras;
         }
 
         public CameraStatus GetStatusForCamera(Camera camera)
         {
-            // Status is looked up per server, and the camera is matched by FullCameraId. If
+            // Status is looked up per server, and the camera is matched by its id. If
             // nothing matches, an empty CameraStatus is returned instead of null.
-            return GetStatusForServer(camera.Server)?.ToList()?.FirstOrDefault(q => q.FullCameraId.Equals(camera.FullCameraId)) ?? new CameraStatus();
+            return GetStatusForServer(camera.ServerID)?.CameraStatus?.FirstOrDefault(q => q.CameraId == camera.ID) ?? new CameraStatus();
         }
 
         public List<CameraStatus> GetStatusForCameras()
@@ -68,7 +68,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             {
                 // This assumes each server's Status is non-null. AddRange throws on a null
                 // argument.
-                statuses.AddRange(server.Status?.ToList());
+                statuses.AddRange(server.ServerStatus?.CameraStatus);
             }
 
             return statuses;
@@ -76,7 +76,7 @@ namespace PanasonicVideoInsightCCTVPlugin
 
         public void SetPlaybackTime(DateTimeOffset goToTime, DeviceInfo camera)
         {
-            // The device is stored because GetNextVideoImage later reads device.Custom1 to address
+            // The device is stored because GetNextVideoImage later reads device.ExternalId to address
             // the same playback session. Frames cannot be stepped through until this method has
             // run at least once.
             this.device = camera;
@@ -99,7 +99,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                             { "token", token }
                         };
 
-                        string serviceLocation = string.Format("PlaybackSession/{0}/GoToPlaybackTime", device.Custom1);
+                        string serviceLocation = string.Format("PlaybackSession/{0}/GoToPlaybackTime", device.ExternalId);
 
                         httpRequestManager
                             .SendHttpPostRequest(httpRequestManager.GetUri(serviceLocation, queryParams), null)
@@ -163,7 +163,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                 { "token", token }
             };
 
-            var url = string.Format("PlaybackSession/{0}/GetNextImage?direction={1}", device.Custom1, direction);
+            var url = string.Format("PlaybackSession/{0}/GetNextImage?direction={1}", device.ExternalId, direction);
             var response = httpRequestManager.SendHttpGetRequest(url, queryParams);
 
             try
@@ -190,7 +190,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     // The trailer value is read with the machine's byte order and treated as Unix
                     // milliseconds. A 32-bit unsigned value reaches at most about 4.29 billion ms,
                     // roughly 49.7 days past the epoch.
-                    image.Time = DateTimeOffset.FromUnixTimeMilliseconds(BitConverter.ToUInt32(timeBytes, 0));
+                    image.TimeStamp = DateTimeOffset.FromUnixTimeMilliseconds(BitConverter.ToUInt32(timeBytes, 0));
                 }
 
                 return image;
@@ -211,7 +211,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     { "token", token }
                 };
 
-                var url = string.Format("PlaybackSession/{0}/PtzAction", device.Custom1);
+                var url = string.Format("PlaybackSession/{0}/PtzAction", device.ExternalId);
                 var response = httpRequestManager.SendHttpGetRequest<string>(url, queryParams);
             });
         }
@@ -226,13 +226,13 @@ namespace PanasonicVideoInsightCCTVPlugin
                     { "token", token }
                 };
 
-                var url = string.Format("PlaybackSession/{0}/GetPresets", device.Custom1);
+                var url = string.Format("PlaybackSession/{0}/GetPresets", device.ExternalId);
                 ptzPresets = httpRequestManager.SendHttpGetRequest<ArrayOfPtzPreset>(url, queryParams);
             });
 
             // If the request yields null, ptzPresets is null at this point, since there is no
             // fallback object here, unlike the list methods above.
-            return ptzPresets.PtzPreset;
+            return ptzPresets.PtzPresets;
         }
 
         public void SendCameraToPtzPreset(DeviceInfo device, int preset)
@@ -244,7 +244,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     { "token", token }
                 };
 
-                var url = string.Format("PlaybackSession/{0}/CameraToPreset?presetId={1}", device.Custom1, preset);
+                var url = string.Format("PlaybackSession/{0}/CameraToPreset?presetId={1}", device.ExternalId, preset);
                 httpRequestManager.SendHttpGetRequest<string>(url, queryParams);
             });
         }
@@ -300,7 +300,7 @@ namespace PanasonicVideoInsightCCTVPlugin
         {
             ArrayOfServer servers = null;
             RunOnWorker(() => servers = httpRequestManager.SendHttpGetRequest<ArrayOfServer>("Server/list", new NameValueCollection()) ?? new ArrayOfServer());
-            return servers.Server;
+            return servers.Servers;
         }
 
         public List<SystemLog> GetSystemLogs(DateTimeOffset startTime)
@@ -316,7 +316,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             // recorder.
             foreach (var server in recorderData.Servers)
             {
-                systemLogs.AddRange(GetSystemLogs(server.ServerId, start, end));
+                systemLogs.AddRange(GetSystemLogs(server.ID, start, end));
             }
 
             return systemLogs;
@@ -337,7 +337,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                 logs = httpRequestManager.SendHttpGetRequest<ArrayOfSystemLog>($"server/{serverId}/zipLogs", queryParams) ?? new ArrayOfSystemLog();
             });
 
-            return logs.SystemLog;
+            return logs.SystemLogs;
         }
 
         public List<Task> GetConfiguredTasks()
@@ -347,7 +347,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             RunOnWorker(() =>
                 tasks = httpRequestManager.SendHttpGetRequest<ArrayOfTask>("Task/List", new NameValueCollection()) ?? new ArrayOfTask());
 
-            return tasks.Task;
+            return tasks.Tasks;
         }
 
         public void TriggerRule(long ruleID)

@@ -56,10 +56,10 @@ namespace PanasonicVideoInsightCCTVPlugin
         public PanasonicVideoInsightVideoViewer(DeviceInfo deviceInfo)
         {
             _info = deviceInfo;
-            _recorderData = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo.ParentRecorderInfo.ExtraInformation);
+            _recorderData = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo.ParentDevice.Attributes);
 
-            _loggingOracle = new LoggingOracle("PanasonicVideoInsightIntegration", IntegrationContext.Current,
-                _recorderData.Connection.Address);
+            _loggingOracle = LoggingOracle.GetLoggingOracle("PanasonicVideoInsightIntegration", PluginDescription.PanasonicVideoInsightPluginDescription.HostInterface,
+                _recorderData.HttpConnectionOptions.Address);
             _currentControl = new VideoErrorControl();
             _api = new PanasonicVideoInsightRequestManager(_loggingOracle, _recorderData);
         }
@@ -67,7 +67,7 @@ namespace PanasonicVideoInsightCCTVPlugin
         public bool InitialiseUI(Control parentPanel, IViewerNotification notifier)
         {
             _loggingOracle.Log(LogLevel.Debug, "Panasonic Video Insight InitialiseUI");
-            ApplicationHideHelper.SetAppHiddenState(IntegrationContext.Current, 22, false);
+            ApplicationHideHelper.SetAppHiddenState(PluginDescription.PanasonicVideoInsightPluginDescription.HostInterface, 22, false);
             _viewerNotifier = notifier;
 
             // Create picture box
@@ -118,19 +118,19 @@ namespace PanasonicVideoInsightCCTVPlugin
         {
             _loggingOracle.Log(LogLevel.Debug, "Panasonic Video Insight connect");
 
-            _currentCamera = _api.GetVideoURL(_info);
+            _currentCamera = _api.GetCamera(_info);
             // InstanceError(string) throws, so Connect never continues with a null camera.
             if (_currentCamera==null)
             {
-                InstanceError(TranslationHelper.TranslateFormat($"No camera information found in recorder for device: {_info.Name} (recorder: {_info.ParentRecorderInfo.Name})"));
+                InstanceError(TranslationHelper.TranslateFormat($"No camera information found in recorder for device: {_info.Name} (recorder: {_info.ParentDevice.Name})"));
             }
 
             //Send a notification that we are attempting to load the device.
-            this._currentControl.SetErrorMessage(string.Format(TranslationHelper.Translate("Opening connection to device. {0}"), _currentCamera?.VJC_Camera_PlaybackURI));
+            this._currentControl.SetErrorMessage(string.Format(TranslationHelper.Translate("Opening connection to device. {0}"), _currentCamera?.IPAddress));
 
-            // The camera's stream method id is looked up once per connection and handed to the
+            // The camera's frame rate is looked up once per connection and handed to the
             // streamer.
-            uint methodInUse = _api.GetMethodInUseOnCamera(_currentCamera).Id;
+            uint methodInUse = _api.GetStatusForCamera(_currentCamera).FrameRate;
 
             _streamManager = new CameraStreamer(_videoWindow, _info, _recorderData,
                 methodInUse, _loggingOracle);
@@ -153,7 +153,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             // through the picture box. The null check covers a viewer with no window.
             this._videoWindow?.Invoke((MethodInvoker)delegate
             {
-                InstanceError(string.Format("Authentication failed for device {0}", e.Device.Name), e.Exception);
+                InstanceError(string.Format("Authentication failed for device {0}", e.CameraInfo.Name), e.Exception);
             });
         }
 
@@ -162,7 +162,7 @@ namespace PanasonicVideoInsightCCTVPlugin
         /// </summary>
         private void _streamManager_CameraStarted(CameraStreamer.CameraStartedEventArgs e)
         {
-            _loggingOracle.Log(LogLevel.Info, $"Stream has started successfully {e.Device.Name}");
+            _loggingOracle.Log(LogLevel.Info, $"Stream has started successfully {e.CameraInfo.Name}");
             this._currentControl.HideAll();
         }
 
@@ -172,7 +172,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             {
                 // A stream error shows the same "Opening connection" text as the initial connect,
                 // rather than an error message.
-                this._currentControl.SetErrorMessage(string.Format(TranslationHelper.Translate("Opening connection to device. {0}"), _currentCamera.VJC_Camera_PlaybackURI));
+                this._currentControl.SetErrorMessage(string.Format(TranslationHelper.Translate("Opening connection to device. {0}"), _currentCamera.IPAddress));
             });
         }
 
@@ -198,13 +198,13 @@ namespace PanasonicVideoInsightCCTVPlugin
             _streamManager.AuthenticationFailed -= _streamManager_AuthenticationFailed;
 
             // clean it up and remove it.
-            _streamManager.CleanupAndClose();
+            _streamManager.Dispose();
             // The picture box is disposed here, and the PTZ controller that was built on it is
             // closed right after.
             _videoWindow.Dispose();
             _ptzController.CloseController();
 
-            _api.CleanupRecorder();
+            _api.Dispose();
 
             _loggingOracle.LogDestroyConnection(_info);
         }
@@ -255,7 +255,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     this._streamManager.ResetFrameSignal();
                     this._streamManager.RequestFrame(request.Time);
 
-                    _loggingOracle.Log(LogLevel.Debug, $"Panasonic Video Insight continue to playback url {_currentCamera.VJC_Camera_PlaybackURI}");
+                    _loggingOracle.Log(LogLevel.Debug, $"Panasonic Video Insight continue to playback url {_currentCamera.IPAddress}");
                     // The mode is set only after RequestFrame returns, so a failed request leaves
                     // the viewer in its previous mode.
                     _currentMode = StreamMode.Playback;
@@ -379,14 +379,14 @@ namespace PanasonicVideoInsightCCTVPlugin
             // it doesnt make sense to send anything other than the 'live' request.
             if (_currentMode == StreamMode.Playback || !_capabilities.PtzSupported)
             {
-                if (_ptzController.IsDigitalPtzCommand(request.Command))
+                if (_ptzController.IsDigitalPtzCommand(request.GetPtzCommand()))
                 {
-                    _ptzController.DigitalPtzCommand(request.Command, request.StopPtzOnRelease);
+                    _ptzController.DigitalPtzCommand(request.GetPtzCommand(), request.GetStopFlag());
                     return;
                 }
             }
 
-            RequestHelper.SendRequest(_loggingOracle, request, _api);
+            PluginDescription.PanasonicVideoInsightPTZController.SendPTZCommand(_loggingOracle, request, _api);
         }
 
         public void SendPtzCommand(PtzCommand command, int argument)
@@ -412,7 +412,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             {
                 try
                 {
-                    _presets = _api.GetCameraPresets(_info);
+                    _presets = _api.GetCameraPtzPresets(_info);
                 }
                 catch (HttpException exc)
                 {
@@ -420,7 +420,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     {
                         caps.PtzSupported = false;
                         _loggingOracle.LogError(
-                            $"User `{_recorderData.Connection.Username}` does not have PTZ permissions for device {_info.Name}", exc);
+                            $"User `{_recorderData.HttpConnectionOptions.Username}` does not have PTZ permissions for device {_info.Name}", exc);
                     }
                     else
                     {
@@ -441,8 +441,8 @@ namespace PanasonicVideoInsightCCTVPlugin
                 {
                     var det = new PtzPresetDetails()
                     {
-                        Preset = preset.Id.ToString(),
-                        PresetName = preset.Name
+                        Preset = preset.PresetID.ToString(),
+                        PresetName = preset.PresetName
                     };
 
                     caps.PtzPresets.Add(det);

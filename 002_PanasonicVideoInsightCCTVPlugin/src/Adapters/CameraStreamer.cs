@@ -8,8 +8,6 @@ using System.Web;
 using System.Windows.Forms;
 using IXLAVO.Integration.Util;
 using IXLAVO.Integriti.Integration.Interface.InterfaceTypes;
-using Tools = IXLAVO.Integration.Util.Tools;
-using IXLAVO.Integriti.Integration.Interface.InterfaceTypes.MediaMessages;
 using PanasonicVideoInsightCCTVPlugin;
 
 namespace Adapters
@@ -175,7 +173,7 @@ namespace Adapters
             // This lock keeps a playback request from overlapping a snapshot fetch on the
             // streaming thread.
             lock (m_streamingLock)
-                requestManager.RequestAndParseVideoInsightPlaybackRequest(date, m_CameraInfo);
+                requestManager.SetPlaybackTime(date, m_CameraInfo);
 
             // m_Abort is set only by the timer in ThreadAbort, so this branch blocks for another 5
             // seconds once a prior wait has expired.
@@ -217,7 +215,7 @@ namespace Adapters
                 lock (m_bitmapLock)
                     IsStreaming = true;
 
-                m_Logging.Log(LogLevel.Debug, "Lumexis Playback - StartStreaming for camera :" + m_CameraInfo.ID + ".");
+                m_Logging.Log(LogLevel.Debug, "Lumexis Playback - StartStreaming for camera :" + m_CameraInfo.Id + ".");
                 m_Thread.Start();
                 // Because of ThreadAbort, starting a thread blocks the caller for about 5 seconds
                 // while m_Abort is raised.
@@ -245,7 +243,7 @@ namespace Adapters
             {
                 autoEvent.WaitOne();
 
-                m_Logging.Log(LogLevel.Debug, "Panasonic VideoInsight Streaming - HTTP Get timed out now for '" + m_CameraInfo.ID + "', aborting the thread forcefully");
+                m_Logging.Log(LogLevel.Debug, "Panasonic VideoInsight Streaming - HTTP Get timed out now for '" + m_CameraInfo.Id + "', aborting the thread forcefully");
                 autoEvent.Dispose();
             }
         }
@@ -296,7 +294,7 @@ namespace Adapters
                     // This lock makes the fetch wait for a playback request from RequestFrame, and
                     // for Seek, while they hold the lock.
                     lock (m_streamingLock)
-                        result = requestManager.FetchMediaSnapshot(m_Time);
+                        result = requestManager.GetNextVideoImage(m_Time);
 
                     if (!showingGreenLight)
                     {
@@ -305,7 +303,7 @@ namespace Adapters
                     }
 
                     // The picture box image is replaced from the streaming thread on every frame.
-                    m_Picture.Image = Tools.ByteArrayToImage(result);
+                    m_Picture.Image = result.Image;
                     // When a seek asked for a restart, one frame is shown at the new time and then
                     // the signal is cleared. The loop then waits for the next Seek or Restart.
                     if (m_ResetTime)
@@ -314,7 +312,7 @@ namespace Adapters
                         ResetFrameSignal();
                     }
 
-                    RaiseFrameReceived(new FrameReceivedEventArgs(m_CameraInfo, result.timestamp));
+                    RaiseFrameReceived(new FrameReceivedEventArgs(m_CameraInfo, result.TimeStamp));
                     Thread.Sleep(iIterationAsMs);
                 }
                 catch (HttpException hex)
@@ -357,7 +355,7 @@ namespace Adapters
                 }
             }
 
-            m_Logging.Log(LogLevel.DetailedInfo, "Panasonic VideoInsight Playback - MainLoop thread exited for camera " + m_CameraInfo.ID + ".");
+            m_Logging.Log(LogLevel.DetailedInfo, "Panasonic VideoInsight Playback - MainLoop thread exited for camera " + m_CameraInfo.Id + ".");
         }
 
         /// <summary>
@@ -370,7 +368,7 @@ namespace Adapters
             {
                 showingGreenLight = false;
                 RaiseCameraError(new CameraErrorEventArgs(m_CameraInfo, ex));
-                m_Logging.LogDebug(string.Format("Panasonic VideoInsight Playback - Connection issue to camera {0}, will attempt to reconnect", m_CameraInfo.ID), ex);
+                m_Logging.LogDebug(string.Format("Panasonic VideoInsight Playback - Connection issue to camera {0}, will attempt to reconnect", m_CameraInfo.Id), ex);
             }
 
             Thread.Sleep(TimeSpan.FromSeconds(5));

@@ -3,7 +3,8 @@ using IXLAVO.Integration.BuiltAdaptor;
 using IXLAVO.Integration.Util;
 using IXLAVO.Integriti.Integration.PluginDescriptionBase;
 using IXLAVO.Integriti.Integration.Interface;
-using IntegrationTokenAuth;
+using TokenAuth;
+using InterfaceTypes = IXLAVO.Integriti.Integration.Interface.InterfaceTypes;
 
 namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 {
@@ -16,12 +17,12 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
 			// A sensor carries the recorder settings itself; any other device type is assumed to
 			// be a child of the recorder, so its parent supplies them.
-			var ProviderDeviceInfo = deviceInfo.InterfaceType == InterfaceTypes.DeviceType.Sensor
+			var ProviderDeviceInfo = deviceInfo.DeviceType == InterfaceTypes.DeviceType.Sensor
 				? deviceInfo
 				: deviceInfo.ParentDevice;
 
-			var recData = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(ProviderDeviceInfo.Data);
-			var log = Global.Proc.CreateLoggingOracle(Adapters.EmbeddedStringTable.ReadInternedString(2912), new ApplicationConfigTool(), logUserCode: recData.Credentials.Username);
+			var recData = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(ProviderDeviceInfo.Attributes);
+			var log = LoggingOracle.GetLoggingOracle(Adapters.EmbeddedStringTable.ReadInternedString(2912), PanasonicVideoInsightPluginDescription.HostInterface, recData.HttpConnectionOptions.Username);
 
 			switch (commandType)
 			{
@@ -32,15 +33,15 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 					// opened and closed around it.
 					SendPtzCommand(log, ProviderDeviceInfo, recData, p =>
 					{
-						log.SendPtzToCamera(deviceInfo.CreatePtzPresetUri(cd.Uri.ToString()), p);
+						p.SendCameraToPtzPreset(deviceInfo, cd.Uri);
 					});
 					return true;
 				case PanasonicVideoInsightCommandType.TriggerRule:
 					var tc = commandData as PanasonicVITriggerRuleCommandData;
-					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), "Triggering rule through portal, ruleName '" + tc.Rule.PanasonicVIRuleName + "', ruleid '" + ProviderDeviceInfo.GetName() + "'");
+					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), "Triggering rule through portal, ruleName '" + tc.Rule.PanasonicVIRuleName + "', ruleid '" + ProviderDeviceInfo.Name + "'");
 					SendPtzCommand(log, ProviderDeviceInfo, recData, p =>
 					{
-						p.TriggerRuleInPortal(tc.Rule.PanasonicVIRuleId);
+						p.TriggerRule(tc.Rule.PanasonicVIRuleId);
 					});
 					return true;
 			}
@@ -54,7 +55,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 		/// </summary>
 		private static void SendPtzCommand(LoggingOracle log, InterfaceTypes.DeviceInfo providerDeviceInfo, PanasonicVideoInsightRecorderData recData, Action<PanasonicVideoInsightRequestManager> act)
 		{
-			using (var provider = PanasonicVideoInsightRequestManager.CreateFromJsonString(log, recData))
+			using (var provider = new PanasonicVideoInsightRequestManager(log, recData))
 			{
 				// The transmit and receive entries bracket the action, so a missing receive entry
 				// marks a command that failed.

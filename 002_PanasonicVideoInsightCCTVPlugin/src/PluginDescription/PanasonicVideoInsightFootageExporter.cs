@@ -13,11 +13,11 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
         {
             // Null request or camera also lands here, since the null-conditional chain yields
             // null, not CCTV.
-            if (request?.GetCamera()?.GetDeviceType() != DeviceType.CCTV)
+            if (request?.GetCamera()?.DeviceType != DeviceType.CCTV)
             {
                 throw new Exception(string.Format(RecorderConstants.RecordingCommandNotSupportedCameraType,
                                                   request?.GetExportCommand(),
-                                                  request?.GetCamera()?.GetObjectName()));
+                                                  request?.GetCamera()?.Name));
             }
 
             // The cancellation attachment is disposed on leaving the block, including when an

@@ -49,7 +49,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                 // with the stop flag never gets here either.
                 default:
                     throw new Exception(string.Format(Constants.UnsupportedPtzInstruction,
-                        request.GetPtzCommand(), request.GetCamera().GetObjectName()));
+                        request.GetPtzCommand(), request.GetCamera().Name));
                 case PtzCommand.UpLeft:
                     action = PtzActionType.UpLeft;
                     break;
@@ -95,7 +95,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
             }
 
             // Send the request as per normal as it is a regular PTZ action
-            requestManager.PtzActionRequest(request.GetCamera(), action);
+            requestManager.PerformPtzAction(request.GetCamera(), action);
         }
 
         /// <summary>
@@ -115,46 +115,46 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                 // Each direction has its own stop action on the recorder; focus and iris have
                 // none, so they use the generic Stop.
                 case PtzCommand.UpLeft:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.LeftUpStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.LeftUpStop);
                     return true;
                 case PtzCommand.Up:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.TiltUpStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.TiltUpStop);
                     return true;
                 case PtzCommand.UpRight:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.RightUpStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.RightUpStop);
                     return true;
                 case PtzCommand.Left:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.PanLeftStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.PanLeftStop);
                     return true;
                 case PtzCommand.Right:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.PanRightStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.PanRightStop);
                     return true;
                 case PtzCommand.DownLeft:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.DownLeftStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.DownLeftStop);
                     return true;
                 case PtzCommand.Down:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.TiltDownStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.TiltDownStop);
                     return true;
                 case PtzCommand.DownRight:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.DownRightStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.DownRightStop);
                     return true;
                 case PtzCommand.Focus_Near:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.Stop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.Stop);
                     return true;
                 case PtzCommand.Focus_Far:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.Stop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.Stop);
                     return true;
                 case PtzCommand.Iris_Open:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.Stop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.Stop);
                     return true;
                 case PtzCommand.Iris_Close:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.Stop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.Stop);
                     return true;
                 case PtzCommand.ZoomIn:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.ZoomInStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.ZoomInStop);
                     return true;
                 case PtzCommand.ZoomOut:
-                    requestManager.PtzActionRequest(request.GetCamera(), PtzActionType.ZoomOutStop);
+                    requestManager.PerformPtzAction(request.GetCamera(), PtzActionType.ZoomOutStop);
                     return true;
                 // Returning false lets a None request fall through to the action handler, which
                 // ignores it.
@@ -185,12 +185,12 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                         return true;
                     }
 
-                    requestManager.GoToPreset(request.GetCamera(), preset.GetIdentifier());
+                    requestManager.SendCameraToPtzPreset(request.GetCamera(), preset.PresetID);
                     return true;
                 // Home always means the first preset slot, whatever identifier that preset has.
                 case PtzCommand.Home:
                     // Calls the Goto Preset by index. Panasonic starts from 1
-                    requestManager.GoToPreset(request.GetCamera(), 1);
+                    requestManager.SendCameraToPtzPreset(request.GetCamera(), 1);
                     return true;
             }
 
@@ -205,9 +205,8 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                                                PanasonicVideoInsightRequestManager requestManager,
                                                string presetIdentifier)
         {
-            var presetList = requestManager.GetPtzPresets(device);
-            // Equals is case-sensitive and throws if a preset identifier is null.
-            var preset = presetList.FirstOrDefault(p => p.GetIdentifier().Equals(presetIdentifier));
+            var presetList = requestManager.GetCameraPtzPresets(device);
+            var preset = presetList.FirstOrDefault(p => p.PresetID.ToString().Equals(presetIdentifier));
 
             if (preset == null)
             {

@@ -78,7 +78,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 		/// </summary>
 		private static readonly Timer s_idleClearTimer = new Timer(IdleClearTimerTick, null, 60000, Timeout.Infinite);
 
-		private static IXLAVO.Integriti.Integration.Interface.IHostInterface Host => IntegrationHost.Interface;
+		private static IXLAVO.Integriti.Integration.Interface.IHostInterface Host => PanasonicVideoInsightPluginDescription.HostInterface;
 
 		public static bool PersistedConnectionEnabled(Guid deviceId)
 		{
@@ -114,8 +114,8 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
 		private static PanasonicVideoInsightConnectionDetails ToIdleConnectionDetails(IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo deviceInfo)
 		{
-			PanasonicVideoInsightRecorderData panasonicVideoInsightRecorderData = IXLAVO.Integriti.Integration.Interface.IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo);
-			LoggingOracle loggingOracle = LoggingOracle.GetLoggingOracle("PANASONIC_VIDEO_INSIGHT_CCTV_PLUGIN", IntegrationHost.Interface, $"ConnectionDetails for device {deviceInfo.Id}");
+			PanasonicVideoInsightRecorderData panasonicVideoInsightRecorderData = IXLAVO.Integriti.Integration.Interface.IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo.Attributes);
+			LoggingOracle loggingOracle = LoggingOracle.GetLoggingOracle("PANASONIC_VIDEO_INSIGHT_CCTV_PLUGIN", Host, $"ConnectionDetails for device {deviceInfo.Id}");
 			PanasonicVideoInsightConnectionDetails panasonicVideoInsightConnectionDetails = new PanasonicVideoInsightConnectionDetails();
 			panasonicVideoInsightConnectionDetails.RecorderData = panasonicVideoInsightRecorderData;
 			panasonicVideoInsightConnectionDetails.Id = deviceInfo.Id;
@@ -220,7 +220,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 			PanasonicVideoInsightRequestManager requestManager = persistedConnectionDetails.RequestManager;
 			if (requestManager != null)
 			{
-				requestManager.Reset();
+				requestManager.Dispose();
 			}
 		}
 
@@ -309,7 +309,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
 		private static void UpdateCameraStatuses(PanasonicVideoInsightConnectionDetails persistedConnectionDetails)
 		{
-			List<CameraStatus> list = persistedConnectionDetails?.RequestManager?.GetCameraStatuses();
+			List<CameraStatus> list = persistedConnectionDetails?.RequestManager?.GetStatusForCameras();
 			// An empty or missing status list leaves every camera's state as it was.
 			if (list == null || !list.Any())
 			{
@@ -318,14 +318,14 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
 			foreach (IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo item in persistedConnectionDetails.DeviceInfo.GetAdvancedCameraListForMonitoring())
 			{
-				CameraStatus cameraStatus = list.FirstOrDefault((CameraStatus status) => status.CameraId.Equals(item.ExternalId));
+				CameraStatus cameraStatus = list.FirstOrDefault((CameraStatus status) => status.CameraId.ToString().Equals(item.ExternalId));
 				if (cameraStatus == null)
 				{
 					continue;
 				}
 				// A camera counts as Standby when it is recording or not connected at all. Only a
 				// camera that is connected but not recording is reported as Error.
-				IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceState deviceState = ((cameraStatus.IsRecording || !cameraStatus.Connected) ? IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceState.Standby : IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceState.Error);
+				IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceState deviceState = ((cameraStatus.IsWritingVideo || !cameraStatus.IsReceivingVideo) ? IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceState.Standby : IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceState.Error);
 				// This read happens outside the lock and throws KeyNotFoundException for a camera
 				// that was not seeded at start. The monitor loop catches that exception and then
 				// waits 60 seconds.
@@ -335,7 +335,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 					{
 						persistedConnectionDetails.DeviceStateMap[item.Index] = deviceState;
 					}
-					persistedConnectionDetails.Logger.UpdateDeviceState(item, persistedConnectionDetails.DeviceInfo, deviceState, cameraStatus.IsRecording ? "Camera is recording" : ("Camera is " + (cameraStatus.Connected ? "connected but not recording" : "not connected")));
+					persistedConnectionDetails.Logger.UpdateDeviceState(item, persistedConnectionDetails.DeviceInfo, deviceState, cameraStatus.IsWritingVideo ? "Camera is recording" : ("Camera is " + (cameraStatus.IsReceivingVideo ? "connected but not recording" : "not connected")));
 				}
 			}
 		}
@@ -368,7 +368,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
 		private static void FetchSystemLogs(PanasonicVideoInsightConnectionDetails persistedConnectionDetails)
 		{
-			List<SystemLog> list = persistedConnectionDetails?.RequestManager?.GetLogsSince(persistedConnectionDetails.LastLogTime);
+			List<SystemLog> list = persistedConnectionDetails?.RequestManager?.GetSystemLogs(persistedConnectionDetails.LastLogTime);
 			if (list == null || !list.Any())
 			{
 				return;
@@ -381,7 +381,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				// The loop stops at the first log already reported at the previous latest
 				// timestamp, or at the first unparseable time. Everything after that entry in the
 				// batch is dropped for this round.
-				if (persistedConnectionDetails.LogsAtLatestTime.Contains(item.SystemLogId) || !DateTimeOffset.TryParse(item.TimeRecorded, out logTime))
+				if (persistedConnectionDetails.LogsAtLatestTime.Contains(item.LogID) || !DateTimeOffset.TryParse(item.LogTime, out logTime))
 				{
 					break;
 				}
@@ -398,12 +398,12 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				}
 				// An event code that is not defined in EventType is mapped to -1 for the
 				// transition lookup. The event name passed to QueueEvent still uses the raw code.
-				EventType eventType = (EventType)(Enum.IsDefined(typeof(EventType), item.EventType) ? item.EventType : -1);
+				EventType eventType = (EventType)(Enum.IsDefined(typeof(EventType), item.LogType) ? item.LogType : -1);
 				IXLAVO.Integriti.Integration.Interface.Transitions transition = IXLAVO.Integriti.Integration.Interface.InterfaceFactory.GetEventType((Enum)eventType, IXLAVO.Integriti.Integration.Interface.Transitions.Unknown, null);
 				// A camera id with no match leaves camera null. The event is still queued against
 				// the recorder.
 				persistedConnectionDetails.RecorderData.AllAdvancedCamerasByIdMap.TryGetValue(item.CameraID, out var camera);
-				persistedConnectionDetails.Logger.QueueEvent(camera, persistedConnectionDetails.DeviceInfo, item.Description, ((EventType)item.EventType).ToString(), transition, logTime);
+				persistedConnectionDetails.Logger.QueueEvent(camera, persistedConnectionDetails.DeviceInfo, item.Message, ((EventType)item.LogType).ToString(), transition, logTime);
 			}
 			persistedConnectionDetails.LastLogTime = lastLogTime;
 			if (systemLog != null)
@@ -412,7 +412,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				// called with that same time next round, and these ids let the loop stop before
 				// reporting them again. The query is lazy, so it runs against this batch each time
 				// it is enumerated.
-				persistedConnectionDetails.LogsAtLatestTime = list.Where((SystemLog log) => log.TimeRecorded == systemLog.TimeRecorded).Select((SystemLog log) => log.SystemLogId);
+				persistedConnectionDetails.LogsAtLatestTime = list.Where((SystemLog log) => log.LogTime == systemLog.LogTime).Select((SystemLog log) => log.LogID);
 			}
 		}
 	}

@@ -266,7 +266,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
         public bool InvokeCommand(DeviceInfo deviceInfo, long commandId, string serializedCommandData)
         {
-            return CommandManager.InvokeCommand(deviceInfo, (PanasonicVideoInsightCommandType)commandId,
+            return PanasonicVideoInsightCommandInvoker.InvokeCommand(deviceInfo, (PanasonicVideoInsightCommandType)commandId,
                 IntegrationSerializeHelper.DeserializeItem<BaseCommand>(serializedCommandData));
         }
 

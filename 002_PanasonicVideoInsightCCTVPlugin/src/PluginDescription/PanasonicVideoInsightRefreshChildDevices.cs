@@ -21,7 +21,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
             // Attributes must deserialize to recorder data, since its address is read at once for
             // the logger.
             var recorderData = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(parentInfo.Attributes);
-            var logger = Logger.GetLogger("PanasonicVideoInsightCCTVPlugin", PanasonicVideoInsightPluginDescription.HostInterface,
+            var logger = LoggingOracle.GetLoggingOracle("PanasonicVideoInsightCCTVPlugin", PanasonicVideoInsightPluginDescription.HostInterface,
                 recorderData.ToConnectDetailsObject().Address);
 
 
@@ -32,7 +32,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
             try
             {
                 logger.LogChildDeviceRefresh(parentInfo);
-                var cameraObjects = requestManager.GetCameras();
+                var cameraObjects = requestManager.GetCameraList();
 
                 logger.LogChildDevicesObtained(parentInfo, cameraObjects.Count);
 
@@ -40,7 +40,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                 {
                     // Children are keyed by the camera's id under the parent's short name, so a
                     // repeated camera id gives repeated children.
-                    childDevices.Add(UtilHelpers.CreateChildDevice(parentInfo.ShortName, camera.CameraID, camera.Name,
+                    childDevices.Add(UtilHelpers.CreateChildDevice(parentInfo.ShortName, camera.ID, camera.Name,
                         DeviceType.Camera));
                 }
 

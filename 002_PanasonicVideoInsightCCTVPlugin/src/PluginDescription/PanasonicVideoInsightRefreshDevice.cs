@@ -17,7 +17,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                 PanasonicVideoInsightPluginDescription.REQUIRED_VERSION_NUMBER, false);
 
             var attributes = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo.Attributes);
-            var logger = Logger.GetLogger("PanasonicVideoInsightCCTVPlugin", PanasonicVideoInsightPluginDescription.HostInterface,
+            var logger = LoggingOracle.GetLoggingOracle("PanasonicVideoInsightCCTVPlugin", PanasonicVideoInsightPluginDescription.HostInterface,
                 attributes.ToConnectDetailsObject().Address);
 
 
@@ -32,13 +32,13 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                 attributes.TriggerRuleCommands.Clear();
                 attributes.TriggerRules.Clear();
 
-                var tasks = requestManager.GetTasks();
+                var tasks = requestManager.GetConfiguredTasks();
                 foreach (var task in tasks)
                 {
                     var newRuleCommand = new PanasonicVITriggerRuleCommandData();
                     // Id is set from the task before FromTask, so each command keeps the
                     // recorder's task id.
-                    newRuleCommand.Id = task.Id;
+                    newRuleCommand.Id = task.TaskID;
                     newRuleCommand.FromTask(task);
                     attributes.TriggerRuleCommands.Add(newRuleCommand);
                 }
