@@ -157,7 +157,7 @@ namespace PanasonicVideoInsightCCTVPlugin {
         /// <remarks/>
         [System.Runtime.Serialization.DataMemberAttribute(Order=3)]
         public string DiskSpace {
-            // DiskSpace, TotalMemory and Version are strings, while MemoryUsage is a long. Any
+            // DiskSpace, TotalMemory and Version are strings, while MemoryUsage is a double. Any
             // sizes in the strings are passed through as text and need parsing before comparison.
             get;
             set;
@@ -172,7 +172,7 @@ namespace PanasonicVideoInsightCCTVPlugin {
         
         /// <remarks/>
         [System.Runtime.Serialization.DataMemberAttribute(Order=5)]
-        public long MemoryUsage {
+        public double MemoryUsage {
             get;
             set;
         }

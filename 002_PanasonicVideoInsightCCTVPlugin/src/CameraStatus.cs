@@ -19,7 +19,7 @@ namespace PanasonicVideoInsightCCTVPlugin {
         /// <remarks/>
         [System.Runtime.Serialization.DataMemberAttribute(Order=1)]
         public uint FrameHeight {
-            // The frame dimensions and rate are unsigned. A negative value in the XML fails
+            // The frame dimensions are unsigned. A negative value in the XML fails
             // deserialization instead of being stored.
             get;
             set;
@@ -27,7 +27,7 @@ namespace PanasonicVideoInsightCCTVPlugin {
         
         /// <remarks/>
         [System.Runtime.Serialization.DataMemberAttribute(Order=2)]
-        public uint FrameRate {
+        public double FrameRate {
             get;
             set;
         }
@@ -79,16 +79,15 @@ namespace PanasonicVideoInsightCCTVPlugin {
         
         /// <remarks/>
         [System.Runtime.Serialization.DataMemberAttribute(Order=9)]
-        public long NetworkBandwidth {
-            // The bandwidth values are signed longs, unlike the unsigned frame fields, so the
-            // service may send values that the uint fields would reject.
+        public double NetworkBandwidth {
+            // The bandwidth values and frame rates are doubles, as the service sends them.
             get;
             set;
         }
         
         /// <remarks/>
         [System.Runtime.Serialization.DataMemberAttribute(Order=10)]
-        public long SecondStreamBandwidth {
+        public double SecondStreamBandwidth {
             get;
             set;
         }
@@ -105,7 +104,7 @@ namespace PanasonicVideoInsightCCTVPlugin {
         
         /// <remarks/>
         [System.Runtime.Serialization.DataMemberAttribute(Order=12)]
-        public uint SecondStreamFrameRate {
+        public double SecondStreamFrameRate {
             get;
             set;
         }
@@ -119,7 +118,7 @@ namespace PanasonicVideoInsightCCTVPlugin {
         
         /// <remarks/>
         [System.Runtime.Serialization.DataMemberAttribute(Order=14)]
-        public long VideoFormat {
+        public string VideoFormat {
             get;
             set;
         }

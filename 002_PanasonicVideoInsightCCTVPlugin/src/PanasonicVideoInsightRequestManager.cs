@@ -38,7 +38,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             // A null response is replaced with an empty Camera so callers never receive null from
             // a successful request.
             RunOnWorker(() =>
-                camera = httpRequestManager.SendHttpGetRequest<Camera>($"Camera/Get?id={cameraInfo.ExternalId}", new NameValueCollection()) ?? new Camera());
+                camera = httpRequestManager.SendHttpGetRequest<Camera>($"cameras/{cameraInfo.ExternalId}", new NameValueCollection()) ?? new Camera());
 
             return camera;
         }
@@ -46,7 +46,7 @@ namespace PanasonicVideoInsightCCTVPlugin
         public List<Camera> GetCameraList()
         {
             ArrayOfCamera arrayOfCamera = new ArrayOfCamera();
-            RunOnWorker(() => arrayOfCamera = httpRequestManager.SendHttpGetRequest<ArrayOfCamera>("Camera/List", new NameValueCollection()) ?? new ArrayOfCamera());
+            RunOnWorker(() => arrayOfCamera = httpRequestManager.SendHttpGetRequest<ArrayOfCamera>("cameras", new NameValueCollection { { "token", token } }) ?? new ArrayOfCamera());
 
             return arrayOfCamera.Cameras;
         }
@@ -62,13 +62,11 @@ namespace PanasonicVideoInsightCCTVPlugin
         {
             List<CameraStatus> statuses = new List<CameraStatus>();
 
-            // GetAvailableServers makes one request, and each server's status then comes from its
-            // Status property, so no extra request is made per server.
+            // The server list carries no status, so each server's status is requested from its
+            // status route; a server that reports none adds nothing.
             foreach (Server server in GetAvailableServers())
             {
-                // This assumes each server's Status is non-null. AddRange throws on a null
-                // argument.
-                statuses.AddRange(server.ServerStatus?.CameraStatus);
+                statuses.AddRange(GetStatusForServer(server.ID)?.CameraStatus ?? new List<CameraStatus>());
             }
 
             return statuses;
@@ -211,7 +209,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     { "token", token }
                 };
 
-                var url = string.Format("PlaybackSession/{0}/PtzAction", device.ExternalId);
+                var url = string.Format("cameras/{0}/ptz", device.ExternalId);
                 var response = httpRequestManager.SendHttpGetRequest<string>(url, queryParams);
             });
         }
@@ -226,7 +224,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     { "token", token }
                 };
 
-                var url = string.Format("PlaybackSession/{0}/GetPresets", device.ExternalId);
+                var url = string.Format("cameras/{0}/ptz/presets", device.ExternalId);
                 ptzPresets = httpRequestManager.SendHttpGetRequest<ArrayOfPtzPreset>(url, queryParams);
             });
 
@@ -244,7 +242,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     { "token", token }
                 };
 
-                var url = string.Format("PlaybackSession/{0}/CameraToPreset?presetId={1}", device.ExternalId, preset);
+                var url = string.Format("cameras/{0}/ptz/{1}", device.ExternalId, preset);
                 httpRequestManager.SendHttpGetRequest<string>(url, queryParams);
             });
         }
@@ -262,7 +260,7 @@ namespace PanasonicVideoInsightCCTVPlugin
 
                 // This request only checks that the server accepts the new token; its body is not
                 // used.
-                var response = httpRequestManager.SendHttpGetRequest("EncryptedLicense", new NameValueCollection { { "token", token } });
+                var response = httpRequestManager.SendHttpGetRequest("authenticate", new NameValueCollection { { "token", token } });
                 if (response.StatusCode != System.Net.HttpStatusCode.OK)
                 {
                     throw new HttpException((int)response.StatusCode,
@@ -286,7 +284,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             ServerStatus serverStatus = new ServerStatus();
 
             RunOnWorker(() =>
-                serverStatus = httpRequestManager.SendHttpGetRequest<ServerStatus>($"Server/{serverId}/Status", new NameValueCollection
+                serverStatus = httpRequestManager.SendHttpGetRequest<ServerStatus>($"servers/{serverId}/status", new NameValueCollection
                 {
                     { "token", token }
                 }));
@@ -299,7 +297,7 @@ namespace PanasonicVideoInsightCCTVPlugin
         public List<Server> GetAvailableServers()
         {
             ArrayOfServer servers = null;
-            RunOnWorker(() => servers = httpRequestManager.SendHttpGetRequest<ArrayOfServer>("Server/list", new NameValueCollection()) ?? new ArrayOfServer());
+            RunOnWorker(() => servers = httpRequestManager.SendHttpGetRequest<ArrayOfServer>("servers", new NameValueCollection()) ?? new ArrayOfServer());
             return servers.Servers;
         }
 
@@ -319,7 +317,8 @@ namespace PanasonicVideoInsightCCTVPlugin
                 systemLogs.AddRange(GetSystemLogs(server.ID, start, end));
             }
 
-            return systemLogs;
+            // Newest first across all servers, as the caller reads them.
+            return systemLogs.OrderByDescending(l => DateTimeOffset.TryParse(l.LogTime, out var t) ? t : DateTimeOffset.MinValue).ToList();
         }
 
         private List<SystemLog> GetSystemLogs(long serverId, long beginTime, long endTime)
@@ -330,11 +329,11 @@ namespace PanasonicVideoInsightCCTVPlugin
             {
                 NameValueCollection queryParams = new NameValueCollection()
                 {
-                    { "beginTime", beginTime.ToString() },
-                    { "endTime", endTime.ToString() }
+                    { "unixStartTime", beginTime.ToString() },
+                    { "unixEndTime", endTime.ToString() }
                 };
 
-                logs = httpRequestManager.SendHttpGetRequest<ArrayOfSystemLog>($"server/{serverId}/zipLogs", queryParams) ?? new ArrayOfSystemLog();
+                logs = httpRequestManager.SendHttpGetRequest<ArrayOfSystemLog>($"servers/{serverId}/log", queryParams) ?? new ArrayOfSystemLog();
             });
 
             return logs.SystemLogs;
@@ -345,7 +344,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             ArrayOfTask tasks = null;
 
             RunOnWorker(() =>
-                tasks = httpRequestManager.SendHttpGetRequest<ArrayOfTask>("Task/List", new NameValueCollection()) ?? new ArrayOfTask());
+                tasks = httpRequestManager.SendHttpGetRequest<ArrayOfTask>("actions", new NameValueCollection()) ?? new ArrayOfTask());
 
             return tasks.Tasks;
         }
@@ -360,7 +359,7 @@ namespace PanasonicVideoInsightCCTVPlugin
 
             RunOnWorker(() =>
             {
-                var serviceLocation = string.Format("Rule/{0}/Fire", ruleID);
+                var serviceLocation = string.Format("actions/{0}", ruleID);
                 httpRequestManager
                     .SendHttpPostRequest(httpRequestManager.GetUri(serviceLocation, queryParams), null)
                     .EnsureSuccessStatusCode();

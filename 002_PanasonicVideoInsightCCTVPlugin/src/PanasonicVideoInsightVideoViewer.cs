@@ -130,7 +130,7 @@ namespace PanasonicVideoInsightCCTVPlugin
 
             // The camera's frame rate is looked up once per connection and handed to the
             // streamer.
-            uint methodInUse = _api.GetStatusForCamera(_currentCamera).FrameRate;
+            uint methodInUse = (uint)_api.GetStatusForCamera(_currentCamera).FrameRate;
 
             _streamManager = new CameraStreamer(_videoWindow, _info, _recorderData,
                 methodInUse, _loggingOracle);
@@ -214,8 +214,9 @@ namespace PanasonicVideoInsightCCTVPlugin
             this._ptzController.ResetToDefaultZoomLevel();
 
             // The zoom reset happens before this check, so it runs even when already live or
-            // disconnected. Restart is skipped in both of those cases.
-            if (_currentMode == StreamMode.Live || !this.IsConnected())
+            // disconnected. Restart is skipped in both of those cases (the mode starts as Live
+            // before anything streams, so live counts only while the stream runs).
+            if (!this.IsConnected() || _currentMode == StreamMode.Live && _streamManager.IsStreaming)
                 return;
 
             _loggingOracle.LogSendLiveCommand(_info);

@@ -9,9 +9,8 @@ namespace PanasonicVideoInsightCCTVPlugin {
         
         /// <remarks/>
         [System.Runtime.Serialization.DataMemberAttribute(Order=0)]
-        public long AppliationID {
-            // The element name comes from the property name, so the misspelling AppliationID must
-            // stay as it is or the value will no longer bind.
+        public long ApplicationID {
+            // The element name comes from the property name, so it must match the service's.
             get;
             set;
         }

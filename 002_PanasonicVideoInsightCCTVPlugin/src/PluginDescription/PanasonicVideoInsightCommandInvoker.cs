@@ -29,8 +29,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				case PanasonicVideoInsightCommandType.PtzPreset:
 					var cd = commandData as PanasonicVideoInsightPtzCommandData;
 					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), $"Triggering PTZ preset for {cd.Uri}");
-					// The PTZ move is sent through the logging object, while the session is only
-					// opened and closed around it.
+					// The PTZ move is sent through the session opened and closed around it.
 					SendPtzCommand(log, ProviderDeviceInfo, recData, p =>
 					{
 						p.SendCameraToPtzPreset(deviceInfo, cd.Uri);

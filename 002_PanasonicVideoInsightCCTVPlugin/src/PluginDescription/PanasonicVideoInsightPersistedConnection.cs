@@ -115,6 +115,8 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 		private static PanasonicVideoInsightConnectionDetails ToIdleConnectionDetails(IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo deviceInfo)
 		{
 			PanasonicVideoInsightRecorderData panasonicVideoInsightRecorderData = IXLAVO.Integriti.Integration.Interface.IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo.Attributes);
+			foreach (IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo camera in deviceInfo.GetAdvancedCameraListForMonitoring())
+				panasonicVideoInsightRecorderData.AllAdvancedCamerasByIdMap[long.Parse(camera.ExternalId)] = camera;
 			LoggingOracle loggingOracle = LoggingOracle.GetLoggingOracle("PANASONIC_VIDEO_INSIGHT_CCTV_PLUGIN", Host, $"ConnectionDetails for device {deviceInfo.Id}");
 			PanasonicVideoInsightConnectionDetails panasonicVideoInsightConnectionDetails = new PanasonicVideoInsightConnectionDetails();
 			panasonicVideoInsightConnectionDetails.RecorderData = panasonicVideoInsightRecorderData;

@@ -44,6 +44,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                 }
 
                 attributes.TriggerRules = requestManager.GetTriggerRules();
+                attributes.Servers = requestManager.GetAvailableServers();
                 // Only the in-memory DeviceInfo is updated; the caller decides whether it is
                 // saved.
                 deviceInfo.Attributes = IntegrationSerializeHelper.SerializeItem(attributes);
