@@ -186,9 +186,8 @@ namespace PanasonicVideoInsightCCTVPlugin
                 {
                     image.Image = Image.FromStream(str);
                     // The trailer value is read with the machine's byte order and treated as Unix
-                    // milliseconds. A 32-bit unsigned value reaches at most about 4.29 billion ms,
-                    // roughly 49.7 days past the epoch.
-                    image.TimeStamp = DateTimeOffset.FromUnixTimeMilliseconds(BitConverter.ToUInt32(timeBytes, 0));
+                    // seconds (a 32-bit unsigned value reaches the year 2106).
+                    image.TimeStamp = DateTimeOffset.FromUnixTimeSeconds(BitConverter.ToUInt32(timeBytes, 0));
                 }
 
                 return image;

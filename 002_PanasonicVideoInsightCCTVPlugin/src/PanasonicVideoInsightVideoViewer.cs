@@ -118,7 +118,8 @@ namespace PanasonicVideoInsightCCTVPlugin
         {
             _loggingOracle.Log(LogLevel.Debug, "Panasonic Video Insight connect");
 
-            _currentCamera = _api.GetCamera(_info);
+            // An unknown camera is answered 404 by the service and leaves no camera.
+            try { _currentCamera = _api.GetCamera(_info); } catch (HttpException e) when (e.GetHttpCode() == 404) { _currentCamera = null; }
             // InstanceError(string) throws, so Connect never continues with a null camera.
             if (_currentCamera==null)
             {
@@ -434,8 +435,8 @@ namespace PanasonicVideoInsightCCTVPlugin
             caps.SetMinLiveResolution(PtzCommand.Move | PtzCommand.ZoomIn | PtzCommand.ZoomOut | PtzCommand.AF_AI);
             caps.SetPtzPresets(new List<PtzPresetDetails>());
 
-            // With no presets from the recorder, presets 1 to 16 with generic names are offered
-            // instead.
+            // For a PTZ camera with no presets from the recorder, presets 1 to 16 with generic
+            // names are offered instead.
             if (_presets != null && _presets.Any())
             {
                 foreach (var preset in _presets)
@@ -449,7 +450,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     caps.PtzPresets.Add(det);
                 }
             }
-            else
+            else if (caps.PtzSupported)
             {
                 for (var i = 1; i <= 16; i++)
                 {

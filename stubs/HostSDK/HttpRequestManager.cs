@@ -17,13 +17,12 @@ namespace IXLAVO.Integration.Util
     {
         public string Address { get; set; }
         public int Port { get; set; }
-        public bool UseSsl { get; set; }
         /// <summary>Path under the host:port that every request is relative to, e.g. "api/v1/".</summary>
         public string BasePath { get; set; }
         public string Username { get; set; }
         public string Password { get; set; }
 
-        internal Uri BaseAddress => new Uri($"{(UseSsl ? "https" : "http")}://{Address}:{Port}/{BasePath}");
+        internal Uri BaseAddress => new Uri($"http://{Address}:{Port}/{BasePath}");
     }
 
     public class HttpRequestManager : IDisposable
