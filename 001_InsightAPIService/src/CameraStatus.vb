@@ -176,4 +176,15 @@ Public Class CameraStatus
         End Set
     End Property
 
+    ''' <summary>The camera's ID (Camera.ID), which joins a status to its camera.</summary>
+    <DataMember()>
+    Public Property CameraId() As Integer
+        Get
+            Return _Status.ID
+        End Get
+        Set(value As Integer)
+
+        End Set
+    End Property
+
 End Class
