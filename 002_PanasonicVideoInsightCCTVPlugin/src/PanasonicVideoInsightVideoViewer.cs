@@ -118,7 +118,8 @@ namespace PanasonicVideoInsightCCTVPlugin
         {
             _loggingOracle.Log(LogLevel.Debug, "Panasonic Video Insight connect");
 
-            _currentCamera = _api.GetCamera(_info);
+            // An unknown camera is answered 404 by the service and leaves no camera.
+            try { _currentCamera = _api.GetCamera(_info); } catch (HttpException e) when (e.GetHttpCode() == 404) { _currentCamera = null; }
             // InstanceError(string) throws, so Connect never continues with a null camera.
             if (_currentCamera==null)
             {
@@ -130,7 +131,7 @@ namespace PanasonicVideoInsightCCTVPlugin
 
             // The camera's frame rate is looked up once per connection and handed to the
             // streamer.
-            uint methodInUse = _api.GetStatusForCamera(_currentCamera).FrameRate;
+            uint methodInUse = (uint)_api.GetStatusForCamera(_currentCamera).FrameRate;
 
             _streamManager = new CameraStreamer(_videoWindow, _info, _recorderData,
                 methodInUse, _loggingOracle);
@@ -214,8 +215,9 @@ namespace PanasonicVideoInsightCCTVPlugin
             this._ptzController.ResetToDefaultZoomLevel();
 
             // The zoom reset happens before this check, so it runs even when already live or
-            // disconnected. Restart is skipped in both of those cases.
-            if (_currentMode == StreamMode.Live || !this.IsConnected())
+            // disconnected. Restart is skipped in both of those cases (the mode starts as Live
+            // before anything streams, so live counts only while the stream runs).
+            if (!this.IsConnected() || _currentMode == StreamMode.Live && _streamManager.IsStreaming)
                 return;
 
             _loggingOracle.LogSendLiveCommand(_info);
@@ -433,8 +435,8 @@ namespace PanasonicVideoInsightCCTVPlugin
             caps.SetMinLiveResolution(PtzCommand.Move | PtzCommand.ZoomIn | PtzCommand.ZoomOut | PtzCommand.AF_AI);
             caps.SetPtzPresets(new List<PtzPresetDetails>());
 
-            // With no presets from the recorder, presets 1 to 16 with generic names are offered
-            // instead.
+            // For a PTZ camera with no presets from the recorder, presets 1 to 16 with generic
+            // names are offered instead.
             if (_presets != null && _presets.Any())
             {
                 foreach (var preset in _presets)
@@ -448,7 +450,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                     caps.PtzPresets.Add(det);
                 }
             }
-            else
+            else if (caps.PtzSupported)
             {
                 for (var i = 1; i <= 16; i++)
                 {
