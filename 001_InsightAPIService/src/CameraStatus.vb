@@ -35,7 +35,7 @@ Public Class CameraStatus
     <DataMember()>
     Public Property IsDisabled() As Boolean
         Get
-            Return Not _Status.Disabled
+            Return _Status.Disabled
         End Get
         Set(value As Boolean)
 

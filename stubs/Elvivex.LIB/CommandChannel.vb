@@ -106,8 +106,8 @@ Partial Public Module VI
     ''' <summary>Sends a request frame and returns the reply bytes; Nothing for no reply or no answer.</summary>
     Public Function GetRemoteRequest(host As String, request As Byte(), port As Integer) As Byte()
         Try
-            Using client As New TcpClient()
-                If Not client.ConnectAsync(host, port).Wait(ConnectTimeoutMs) Then Return Nothing
+            Using client As TcpClient = Connect(host, port)
+                If client Is Nothing Then Return Nothing
                 Dim stream As NetworkStream = client.GetStream()
                 stream.ReadTimeout = ReplyTimeoutMs
                 stream.WriteTimeout = ReplyTimeoutMs
@@ -124,8 +124,8 @@ Partial Public Module VI
     ''' <summary>Sends a request frame, waits for the server to answer and drops the reply. True when answered.</summary>
     Public Function SendRemoteRequest(host As String, request As Byte(), port As Integer) As Boolean
         Try
-            Using client As New TcpClient()
-                If Not client.ConnectAsync(host, port).Wait(ConnectTimeoutMs) Then Return False
+            Using client As TcpClient = Connect(host, port)
+                If client Is Nothing Then Return False
                 Dim stream As NetworkStream = client.GetStream()
                 stream.ReadTimeout = ReplyTimeoutMs
                 stream.Write(request, 0, request.Length)
@@ -134,6 +134,26 @@ Partial Public Module VI
         Catch ex As Exception
             Return False
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Connects with the connect timeout, on the calling thread (no thread-pool work, so many requests
+    ''' sent in parallel do not wait on each other); Nothing when the server does not answer.
+    ''' </summary>
+    Private Function Connect(host As String, port As Integer) As TcpClient
+        Dim client As New TcpClient()
+        Dim socket As Socket = client.Client
+        socket.Blocking = False
+        Try
+            socket.Connect(New Net.IPEndPoint(Net.Dns.GetHostAddresses(host).First(Function(a) a.AddressFamily = AddressFamily.InterNetwork), port))
+        Catch ex As SocketException When ex.SocketErrorCode = SocketError.WouldBlock OrElse ex.SocketErrorCode = SocketError.InProgress
+        End Try
+        If Not socket.Poll(ConnectTimeoutMs * 1000, SelectMode.SelectWrite) OrElse CInt(socket.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Error)) <> 0 Then
+            client.Close()
+            Return Nothing
+        End If
+        socket.Blocking = True
+        Return client
     End Function
 
     ''' <summary>Reads one frame (Int32 length, then the bytes); Nothing when the stream ends early.</summary>
