@@ -1681,7 +1681,7 @@ normal_exit:
     End Property
 
     'often clip shows 100% yet clip is not ready
-    Public ReadOnly Property Progress() As Integer
+    Public ReadOnly Property Progress() As Integer Implements IClipCreator.Progress
         Get
             ' With an executable, writing the clip only fills 0 to 80 of the reported
             ' progress. A stored 50 reads as 40.
@@ -1692,7 +1692,7 @@ normal_exit:
             End If
         End Get
     End Property
-    Public ReadOnly Property UserName() As String
+    Public ReadOnly Property UserName() As String Implements IClipCreator.UserName
         Get
             Return _UserName
         End Get

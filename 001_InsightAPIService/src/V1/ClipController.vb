@@ -133,13 +133,13 @@ Namespace V1
             Return strFileName
         End Function
 
-        Private Function CancelClip(clipTask As AVIClipCreator, clipID As Long) As Boolean
+        Private Function CancelClip(clipTask As IClipCreator, clipID As Long) As Boolean
             Dim Success As Boolean = False
             If CacheManager.ClipTasks.TryGetValue(clipID, clipTask) Then
 
 
                 Try
-                    clipTask.TerminateClipping()
+                    clipTask.EndClipProcessing()
                     clipTask.Close()
                     System.Threading.Thread.Sleep(5000)
                     If IO.File.Exists(clipTask.FileName) Then
@@ -168,6 +168,7 @@ Namespace V1
             Dim aviClip As AVIClipCreator = Nothing
 
             Dim c As Camera = Nothing
+            Try
             If CacheManager.Cameras.TryGetValue(cameraID, c) = False Then
                 ExceptionHandler.ThrowExceptionOnInvalidResource(cameraID, "Camera", c)
             End If
@@ -175,7 +176,6 @@ Namespace V1
             ExceptionHandler.ThrowExceptionOnNoClipPermission(c.ID, oUser)
             'Here’s the important news: any camera could be moved to any server (move record files, database entries and update the permissions).
             'It means that we have to access the Camera in Server’s hash to retrieve  the server ID of the current Camera’s server. So,  clip generate works only if current Camera’s server ID and Camera’s server ID in permissions are the same.
-            Try
                 strServerIP = CacheManager.Servers(c.ServerID).NetworkProfiles(0).IPAddress
                 nPort = CacheManager.Servers(c.ServerID).NetworkProfiles(0).CommandPort
                 Dim strFileName As String = c.Name.Replace("/", " ") & " " & dateStart.Year.ToString & "-" & dateStart.Month.ToString & "-" & dateStart.Day.ToString & " " & dateStart.Hour.ToString & "h" & dateStart.Minute.ToString & "m" & dateStart.Second.ToString & "s" & " to " & dateEnd.Hour.ToString & "h" & dateEnd.Minute.ToString & "m" & dateEnd.Second.ToString & "s" & ".avi"
@@ -184,7 +184,7 @@ Namespace V1
 
 
                 CacheManager.ClipTasks.TryAdd(clipID, aviClip)
-                aviClip.StartClipping()
+                aviClip.StartClipProcessing()
 
                 Dim blnKeepGoing As Boolean = True
                 Dim dateTimeout As DateTime = DateTime.Now.Add(New TimeSpan(0, 30, 0))
@@ -202,7 +202,7 @@ Namespace V1
                         If aviClip.Progress = 100 Then
                             blnKeepGoing = False
                         Else
-                            blnKeepGoing = String.IsNullOrEmpty(aviClip.ErrMsg) ' Keep going until you encounter a message or get to 100% progress
+                            blnKeepGoing = String.IsNullOrEmpty(aviClip.StatusMessage) ' Keep going until you encounter a message or get to 100% progress
                             timeout = DateTime.Now.Ticks > dateTimeout.Ticks
                         End If
                     End If
@@ -230,6 +230,7 @@ Namespace V1
             If dateEnd.IsDaylightSavingTime Then dateEnd = dateEnd.AddHours(1)
 
             Dim cam As Camera = Nothing
+            Try
             If CacheManager.Cameras.TryGetValue(cameraID, cam) = False Then
                 ExceptionHandler.ThrowExceptionOnInvalidResource(cameraID, "Camera", cam)
             End If
@@ -237,7 +238,6 @@ Namespace V1
             ExceptionHandler.ThrowExceptionOnNoClipPermission(cam.ID, oUser)
             'Here’s the important news: any camera could be moved to any server (move record files, database entries and update the permissions).
             'It means that we have to access the Camera in Server’s hash to retrieve  the server ID of the current Camera’s server. So,  clip generate works only if current Camera’s server ID and Camera’s server ID in permissions are the same.
-            Try
 
                 strServerIP = CacheManager.Servers(cam.ServerID).NetworkProfiles(0).IPAddress
                 nPort = CacheManager.Servers(cam.ServerID).NetworkProfiles(0).CommandPort
