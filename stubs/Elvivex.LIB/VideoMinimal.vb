@@ -28,10 +28,6 @@ Partial Public Class IPCType
     End Enum
 End Class
 
-Public Enum eImageTransformMethod
-    eImageTransformNone = 0
-End Enum
-
 ''' <summary>A region of a frame in 0..1 coordinates.</summary>
 Public Class NormalizedRect
     Public s_x, s_y, width, height As Double
@@ -121,7 +117,7 @@ Public Class RotateImage
     End Sub
 
     Public Function RotateImage(ByRef image As Object, ByRef imageLen As Integer, ByRef w As Integer, ByRef h As Integer, ByVal bpp As Short, ByVal fcc As Integer,
-                                ByVal method As eImageTransformMethod) As Boolean
+                                ByVal method As Integer) As Boolean
         Return False
     End Function
 
