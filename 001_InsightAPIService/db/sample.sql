@@ -20,7 +20,8 @@ INSERT INTO WA_Location_Server (LocationID, ServerID, WA_IP, DefaultPort, Comman
 (1, 3, '127.0.0.1', 42003, 41003),
 (2, 2, '127.0.0.1', 42002, 41002);
 
--- Cameras: 1-2 on server 1, 3-5 on server 2; 2 is the PTZ type; 5 is inactive. 5 fps.
+-- Cameras: 1-2 on server 1, 3-5 on server 2; 5 is inactive; 5 fps. IPTypeKey is the camera type key:
+-- GENERIC_PTZ is the PTZ type (camera 2), GENERIC_MJPEG a fixed camera.
 INSERT INTO Cameras (CameraID, CameraName, CameraNumber, ServerID, Active, Priority, IPTypeKey, IPAddress, IPHttpPort, IPUserName, IPPassword,
                      IPCaptureFrameRate, VSPtzPort, MultiBroadCastIP, IPUrlPattern, RTPPort, IPUseCameraMD, ImageTransform, RecordingLocalDataPath, IPCameraVideoStreamingMode) VALUES
 (1, 'Lobby', 1, 1, 1, 1, 'GENERIC_MJPEG', '127.0.0.1', 80, 'v30TNq1lylQhFZmmIRuW7RPuahC09EZDmKHza8EkeeQ=', '6aXPOoAIHFyRGLnOBXG2aSzL2b1gtdPK03Ex2B8hHXk=', 5000000, 0, '', '/video.mjpg', 0, 1, 0, '/var/lib/recorder/a/cam1', 0),
@@ -32,33 +33,33 @@ INSERT INTO Cameras (CameraID, CameraName, CameraNumber, ServerID, Active, Prior
 -- Recorded files: camera 1 has the whole of 2026-12-01 in 24 one-hour files (FileID 2..25,
 -- hour h = FileID h+2) and one file the evening before; camera 3 has two hours.
 INSERT INTO VideoFiles (FileID, FileName, ServerID, CameraID, TotalFrames, StartTime, EndTime) VALUES
-(1, 'CAM0001_20261130_230000.vi', 1, 1, 18000, '2026-11-30 23:00:00', '2026-11-30 23:59:59'),
-(2, 'CAM0001_20261201_000000.vi', 1, 1, 18000, '2026-12-01 00:00:00', '2026-12-01 00:59:59'),
-(3, 'CAM0001_20261201_010000.vi', 1, 1, 18000, '2026-12-01 01:00:00', '2026-12-01 01:59:59'),
-(4, 'CAM0001_20261201_020000.vi', 1, 1, 18000, '2026-12-01 02:00:00', '2026-12-01 02:59:59'),
-(5, 'CAM0001_20261201_030000.vi', 1, 1, 18000, '2026-12-01 03:00:00', '2026-12-01 03:59:59'),
-(6, 'CAM0001_20261201_040000.vi', 1, 1, 18000, '2026-12-01 04:00:00', '2026-12-01 04:59:59'),
-(7, 'CAM0001_20261201_050000.vi', 1, 1, 18000, '2026-12-01 05:00:00', '2026-12-01 05:59:59'),
-(8, 'CAM0001_20261201_060000.vi', 1, 1, 18000, '2026-12-01 06:00:00', '2026-12-01 06:59:59'),
-(9, 'CAM0001_20261201_070000.vi', 1, 1, 18000, '2026-12-01 07:00:00', '2026-12-01 07:59:59'),
-(10, 'CAM0001_20261201_080000.vi', 1, 1, 18000, '2026-12-01 08:00:00', '2026-12-01 08:59:59'),
-(11, 'CAM0001_20261201_090000.vi', 1, 1, 18000, '2026-12-01 09:00:00', '2026-12-01 09:59:59'),
-(12, 'CAM0001_20261201_100000.vi', 1, 1, 18000, '2026-12-01 10:00:00', '2026-12-01 10:59:59'),
-(13, 'CAM0001_20261201_110000.vi', 1, 1, 18000, '2026-12-01 11:00:00', '2026-12-01 11:59:59'),
-(14, 'CAM0001_20261201_120000.vi', 1, 1, 18000, '2026-12-01 12:00:00', '2026-12-01 12:59:59'),
-(15, 'CAM0001_20261201_130000.vi', 1, 1, 18000, '2026-12-01 13:00:00', '2026-12-01 13:59:59'),
-(16, 'CAM0001_20261201_140000.vi', 1, 1, 18000, '2026-12-01 14:00:00', '2026-12-01 14:59:59'),
-(17, 'CAM0001_20261201_150000.vi', 1, 1, 18000, '2026-12-01 15:00:00', '2026-12-01 15:59:59'),
-(18, 'CAM0001_20261201_160000.vi', 1, 1, 18000, '2026-12-01 16:00:00', '2026-12-01 16:59:59'),
-(19, 'CAM0001_20261201_170000.vi', 1, 1, 18000, '2026-12-01 17:00:00', '2026-12-01 17:59:59'),
-(20, 'CAM0001_20261201_180000.vi', 1, 1, 18000, '2026-12-01 18:00:00', '2026-12-01 18:59:59'),
-(21, 'CAM0001_20261201_190000.vi', 1, 1, 18000, '2026-12-01 19:00:00', '2026-12-01 19:59:59'),
-(22, 'CAM0001_20261201_200000.vi', 1, 1, 18000, '2026-12-01 20:00:00', '2026-12-01 20:59:59'),
-(23, 'CAM0001_20261201_210000.vi', 1, 1, 18000, '2026-12-01 21:00:00', '2026-12-01 21:59:59'),
-(24, 'CAM0001_20261201_220000.vi', 1, 1, 18000, '2026-12-01 22:00:00', '2026-12-01 22:59:59'),
-(25, 'CAM0001_20261201_230000.vi', 1, 1, 18000, '2026-12-01 23:00:00', '2026-12-01 23:59:59'),
-(26, 'CAM0003_20261201_100000.vi', 2, 3, 18000, '2026-12-01 10:00:00', '2026-12-01 10:59:59'),
-(27, 'CAM0003_20261201_110000.vi', 2, 3, 18000, '2026-12-01 11:00:00', '2026-12-01 11:59:59');
+(1, '1_20261130_230000_3600.mjpg', 1, 1, 18000, '2026-11-30 23:00:00', '2026-11-30 23:59:59'),
+(2, '1_20261201_000000_3600.mjpg', 1, 1, 18000, '2026-12-01 00:00:00', '2026-12-01 00:59:59'),
+(3, '1_20261201_010000_3600.mjpg', 1, 1, 18000, '2026-12-01 01:00:00', '2026-12-01 01:59:59'),
+(4, '1_20261201_020000_3600.mjpg', 1, 1, 18000, '2026-12-01 02:00:00', '2026-12-01 02:59:59'),
+(5, '1_20261201_030000_3600.mjpg', 1, 1, 18000, '2026-12-01 03:00:00', '2026-12-01 03:59:59'),
+(6, '1_20261201_040000_3600.mjpg', 1, 1, 18000, '2026-12-01 04:00:00', '2026-12-01 04:59:59'),
+(7, '1_20261201_050000_3600.mjpg', 1, 1, 18000, '2026-12-01 05:00:00', '2026-12-01 05:59:59'),
+(8, '1_20261201_060000_3600.mjpg', 1, 1, 18000, '2026-12-01 06:00:00', '2026-12-01 06:59:59'),
+(9, '1_20261201_070000_3600.mjpg', 1, 1, 18000, '2026-12-01 07:00:00', '2026-12-01 07:59:59'),
+(10, '1_20261201_080000_3600.mjpg', 1, 1, 18000, '2026-12-01 08:00:00', '2026-12-01 08:59:59'),
+(11, '1_20261201_090000_3600.mjpg', 1, 1, 18000, '2026-12-01 09:00:00', '2026-12-01 09:59:59'),
+(12, '1_20261201_100000_3600.mjpg', 1, 1, 18000, '2026-12-01 10:00:00', '2026-12-01 10:59:59'),
+(13, '1_20261201_110000_3600.mjpg', 1, 1, 18000, '2026-12-01 11:00:00', '2026-12-01 11:59:59'),
+(14, '1_20261201_120000_3600.mjpg', 1, 1, 18000, '2026-12-01 12:00:00', '2026-12-01 12:59:59'),
+(15, '1_20261201_130000_3600.mjpg', 1, 1, 18000, '2026-12-01 13:00:00', '2026-12-01 13:59:59'),
+(16, '1_20261201_140000_3600.mjpg', 1, 1, 18000, '2026-12-01 14:00:00', '2026-12-01 14:59:59'),
+(17, '1_20261201_150000_3600.mjpg', 1, 1, 18000, '2026-12-01 15:00:00', '2026-12-01 15:59:59'),
+(18, '1_20261201_160000_3600.mjpg', 1, 1, 18000, '2026-12-01 16:00:00', '2026-12-01 16:59:59'),
+(19, '1_20261201_170000_3600.mjpg', 1, 1, 18000, '2026-12-01 17:00:00', '2026-12-01 17:59:59'),
+(20, '1_20261201_180000_3600.mjpg', 1, 1, 18000, '2026-12-01 18:00:00', '2026-12-01 18:59:59'),
+(21, '1_20261201_190000_3600.mjpg', 1, 1, 18000, '2026-12-01 19:00:00', '2026-12-01 19:59:59'),
+(22, '1_20261201_200000_3600.mjpg', 1, 1, 18000, '2026-12-01 20:00:00', '2026-12-01 20:59:59'),
+(23, '1_20261201_210000_3600.mjpg', 1, 1, 18000, '2026-12-01 21:00:00', '2026-12-01 21:59:59'),
+(24, '1_20261201_220000_3600.mjpg', 1, 1, 18000, '2026-12-01 22:00:00', '2026-12-01 22:59:59'),
+(25, '1_20261201_230000_3600.mjpg', 1, 1, 18000, '2026-12-01 23:00:00', '2026-12-01 23:59:59'),
+(26, '3_20261201_100000_3600.mjpg', 2, 3, 18000, '2026-12-01 10:00:00', '2026-12-01 10:59:59'),
+(27, '3_20261201_110000_3600.mjpg', 2, 3, 18000, '2026-12-01 11:00:00', '2026-12-01 11:59:59');
 
 -- Alarms (LogTypeID 1 motion) and a bookmark (LogTypeID 8); frames are 5 per second from the file's start.
 INSERT INTO VideoFilesLog (LogID, FileID, oCameraID, oServerID, LogTypeID, StartFrame, KeyFrame, EndFrame, StartTime, KeyTime, EndTime) VALUES
@@ -128,6 +129,12 @@ INSERT INTO ClientTask (ClientTaskID, ServerID, Name, TaskType, StartTime, EndTi
 (2, 1, 'Lobby snapshot', 2, NULL, NULL, 1, '1', 0);
 
 -- Users (admin/admin123 admin, operator/operator123, retired/retired123 inactive) and groups.
+-- Camera, resource, facility map and server groups.
+INSERT INTO CameraGroups (ID, Name) VALUES (1, 'Indoor'), (2, 'Outdoor');
+INSERT INTO ResourceGroups (ID, Name) VALUES (1, 'Main building');
+INSERT INTO FacilityMapGroups (ID, Name) VALUES (1, 'All floors');
+INSERT INTO ServerGroups (ID, Name) VALUES (1, 'All recorders');
+
 INSERT INTO Customers (CustomerID, CustomerName) VALUES (1, 'Sample site');
 
 INSERT INTO Users (UserID, CustomerID, UserName, Password, FullName, Email, IsActive, IsAdmin, FromActiveDirectory, AD_Domain, TaskEnabled,
@@ -142,10 +149,12 @@ INSERT INTO UserGroups (GroupID, CustomerID, GroupName, IsAdmin, FromActiveDirec
 
 INSERT INTO UserAssignment (UserAssignmentID, UserID, GroupID) VALUES (1, 1, 10), (2, 2, 11), (3, 3, 11);
 
--- Operators may view, play back and clip camera 1 only (no PTZ); admin's own grant on camera 2.
+-- Operators may view, play back and clip camera 1 only (no PTZ); admin's own grant on camera 2;
+-- retired's own grant on camera 4.
 INSERT INTO CameraPermissions (PermissionID, UserOrGroup_ID, IsGroup, ServerID, CameraID, AllowViewing, AllowPlayback, AllowClip, AllowPTZ, AllowAudio, CreatedDate, CreatedBy) VALUES
 (1, 11, 1, 1, 1, 1, 1, 1, 0, 0, '2026-02-01 09:00:00', 'admin'),
-(2, 1, 0, 1, 2, 1, 1, 1, 1, 1, '2026-01-01 09:00:00', 'setup');
+(2, 1, 0, 1, 2, 1, 1, 1, 1, 1, '2026-01-01 09:00:00', 'setup'),
+(3, 3, 0, 2, 4, 1, 1, 0, 1, 0, '2026-03-01 09:00:00', 'admin');
 
 -- ResourceType 1 layout, 2 facility map.
 INSERT INTO UserResourcePermissions (UDR_PermissionID, UserOrGroup_ID, IsGroup, ResourceID, ResourceType, CreatedDate, CreatedBy) VALUES
