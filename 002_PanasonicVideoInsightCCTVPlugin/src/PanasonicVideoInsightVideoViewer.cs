@@ -68,6 +68,12 @@ namespace PanasonicVideoInsightCCTVPlugin
         {
             _loggingOracle.Log(LogLevel.Debug, "Panasonic Video Insight InitialiseUI");
             ApplicationHideHelper.SetAppHiddenState(PluginDescription.PanasonicVideoInsightPluginDescription.HostInterface, 22, false);
+            return InitialiseUILicensed(parentPanel, notifier);
+        }
+
+        /// <summary>The UI set-up once the licence check has passed; the host reaches it only through that check.</summary>
+        internal bool InitialiseUILicensed(Control parentPanel, IViewerNotification notifier)
+        {
             _viewerNotifier = notifier;
 
             // Create picture box

@@ -14,6 +14,12 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 		{
 			var AppConfig = new ApplicationConfigTool();
 			AppConfig.EnsureIntegrationCodeAreIntegritiClientCode(22, false);
+			return InvokeCommandLicensed(deviceInfo, commandType, commandData);
+		}
+
+		/// <summary>The command once the licence check has passed; the host reaches it only through that check.</summary>
+		internal static bool InvokeCommandLicensed(InterfaceTypes.DeviceInfo deviceInfo, PanasonicVideoInsightCommandType commandType, BaseCommand commandData)
+		{
 
 			// A sensor carries the recorder settings itself; any other device type is assumed to
 			// be a child of the recorder, so its parent supplies them.

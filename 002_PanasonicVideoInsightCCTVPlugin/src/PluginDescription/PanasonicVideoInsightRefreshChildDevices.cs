@@ -16,7 +16,12 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
         {
             LicenseHelper.ValidateLicense(PanasonicVideoInsightPluginDescription.HostInterface,
                 PanasonicVideoInsightPluginDescription.REQUIRED_VERSION_NUMBER, false);
+            return RefreshChildDevicesLicensed(parentInfo);
+        }
 
+        /// <summary>The refresh once the licence check has passed; the host reaches it only through that check.</summary>
+        internal static List<DeviceInfo> RefreshChildDevicesLicensed(DeviceInfo parentInfo)
+        {
             var childDevices = new List<DeviceInfo>();
             // Attributes must deserialize to recorder data, since its address is read at once for
             // the logger.

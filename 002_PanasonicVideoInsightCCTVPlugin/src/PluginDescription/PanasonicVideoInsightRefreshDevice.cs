@@ -15,7 +15,12 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
         {
             LicenseHelper.ValidateLicense(PanasonicVideoInsightPluginDescription.HostInterface,
                 PanasonicVideoInsightPluginDescription.REQUIRED_VERSION_NUMBER, false);
+            RefreshDeviceLicensed(deviceInfo);
+        }
 
+        /// <summary>The refresh once the licence check has passed; the host reaches it only through that check.</summary>
+        internal static void RefreshDeviceLicensed(DeviceInfo deviceInfo)
+        {
             var attributes = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo.Attributes);
             var logger = LoggingOracle.GetLoggingOracle("PanasonicVideoInsightCCTVPlugin", PanasonicVideoInsightPluginDescription.HostInterface,
                 attributes.ToConnectDetailsObject().Address);
