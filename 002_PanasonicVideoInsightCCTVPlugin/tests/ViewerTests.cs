@@ -1,12 +1,16 @@
 using System;
+using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
+using System.Reflection;
+using System.Threading;
 using System.Web;
 using System.Windows.Forms;
 using IXLAVO.Integration.Util;
 using IXLAVO.Integriti.Integration.Interface;
 using IXLAVO.Integriti.Integration.Interface.InterfaceTypes;
+using Adapters;
 using PanasonicVideoInsightCCTVPlugin;
 using PanasonicVideoInsightCCTVPlugin.PluginDescription;
 using Xunit;
@@ -16,6 +20,8 @@ using Xunit;
 [Collection("Service")]
 public class ViewerTests
 {
+    // 2026-12-01 10:00:00, inside camera 1's sample recording.
+    static readonly DateTimeOffset TenOClock = DateTimeOffset.FromUnixTimeSeconds(1796119200);
     readonly ServiceFixture _service;
 
     public ViewerTests(ServiceFixture service) { _service = service; }
@@ -106,6 +112,75 @@ public class ViewerTests
             Assert.Equal("Camera 2 preset 3", PanasonicVideoInsightPTZController.FindPresetById(log, camera, requests, "3").PresetName);
             Assert.Null(PanasonicVideoInsightPTZController.FindPresetById(log, camera, requests, "4"));
             Assert.Contains(log.Entries, e => e.EndsWith("PTZ preset 4 does not exist"));
+        }
+    }
+
+    [Fact]
+    public void LiveAndPlaybackCommandsPutFramesOfTheRightTimeIntoThePicture()
+    {
+        var panel = new Panel { Size = new Size(320, 240) };
+        var viewer = Viewer("1");
+        viewer.InitialiseUILicensed(panel, null);
+        viewer.Connect(true);
+        var picture = (PictureBox)panel.Controls[0];
+        var frames = new List<DateTimeOffset>();
+        var streamer = (CameraStreamer)typeof(PanasonicVideoInsightVideoViewer).GetField("_streamManager", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(viewer);
+        streamer.FrameReceived += e => { lock (frames) frames.Add(e.TimeStamp); };
+        // The frames shown after the command, once n of them have come.
+        List<DateTimeOffset> After(Action command, int n)
+        {
+            int start;
+            lock (frames) start = frames.Count;
+            command();
+            Assert.True(SpinWait.SpinUntil(() => { lock (frames) return frames.Count >= start + n; }, 20000));
+            lock (frames) return frames.Skip(start).ToList();
+        }
+        try
+        {
+            var live = After(viewer.SendLiveCommand, 1);
+            Assert.InRange(live[0], DateTimeOffset.Now.AddSeconds(-10), DateTimeOffset.Now);
+            using (var shown = new Bitmap(picture.Image)) Assert.Equal(new Size(320, 240), shown.Size);
+
+            // A frame of the live stream may still come in before the first one at the new time.
+            var played = After(() => viewer.GotoPlaybackTime(TenOClock.UtcDateTime, true), 12).SkipWhile(t => t != TenOClock).ToList();
+            Assert.Equal(TenOClock, played[0]);
+            Assert.InRange(played.Last(), TenOClock.AddSeconds(1), TenOClock.AddSeconds(4));
+
+            viewer.SendPlaybackCommand(PlaybackCommand.Pause);
+            Thread.Sleep(1000);
+            int paused;
+            lock (frames) paused = frames.Count;
+            Thread.Sleep(1500);
+            lock (frames) Assert.Equal(paused, frames.Count);
+            var pausedAt = frames.Last();
+
+            var stepped = After(() => viewer.SendPlaybackCommand(PlaybackCommand.Step), 1);
+            Assert.InRange(stepped[0], pausedAt, pausedAt.AddSeconds(3));
+
+            var fast = After(() => viewer.SendPlaybackCommand(PlaybackCommand.FastForward), 8).Skip(2).ToList();
+            Assert.InRange(fast.Last() - fast.First(), TimeSpan.FromSeconds(3), TimeSpan.FromSeconds(8));
+
+            var rewound = After(() => viewer.SendPlaybackCommand(PlaybackCommand.Rewind), 12).Skip(2).ToList();
+            Assert.True(rewound.Last() < rewound.First());
+        }
+        finally { viewer.DestroyConnection(); }
+    }
+
+    [Fact]
+    public void PlaybackFramesCarryTheirTrailerTimeAndStepByTheScaleInItsDirection()
+    {
+        var camera = Camera("1");
+        using (var requests = new PanasonicVideoInsightRequestManager(LoggingOracle.GetLoggingOracle("test", null),
+            IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(camera.ParentDevice.Attributes)))
+        {
+            requests.SetPlaybackTime(TenOClock, camera);
+            var first = requests.GetNextVideoImage(-10);
+            // 5 frames a second: ten frames back are two seconds, five forward one.
+            var second = requests.GetNextVideoImage(5);
+            var third = requests.GetNextVideoImage(1);
+
+            Assert.Equal(new[] { TenOClock, TenOClock.AddSeconds(-2), TenOClock.AddSeconds(-1) }, new[] { first.TimeStamp, second.TimeStamp, third.TimeStamp });
+            Assert.Equal(new Size(320, 240), first.Image.Size);
         }
     }
 }
