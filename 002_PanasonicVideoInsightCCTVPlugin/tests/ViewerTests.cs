@@ -103,7 +103,7 @@ public class ViewerTests
     }
 
     [Fact]
-    public void APresetIsFoundByItsIdAndNothingIsSentForOnePastTheList()
+    public void APresetIsFoundByItsIdAndOnePastTheListIsLoggedAsMissing()
     {
         var camera = Camera("2");
         var log = LoggingOracle.GetLoggingOracle("test", null);
@@ -151,8 +151,8 @@ public class ViewerTests
             int paused;
             lock (frames) paused = frames.Count;
             Thread.Sleep(1500);
-            lock (frames) Assert.Equal(paused, frames.Count);
-            var pausedAt = frames.Last();
+            DateTimeOffset pausedAt;
+            lock (frames) { Assert.Equal(paused, frames.Count); pausedAt = frames.Last(); }
 
             var stepped = After(() => viewer.SendPlaybackCommand(PlaybackCommand.Step), 1);
             Assert.InRange(stepped[0], pausedAt, pausedAt.AddSeconds(3));
