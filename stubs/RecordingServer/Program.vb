@@ -234,8 +234,12 @@ Module Program
         End Using
     End Function
 
+    ''' <summary>GDI+ text drawing under Mono (libgdiplus) is not safe on two threads at once.</summary>
+    Private ReadOnly _DrawLock As New Object()
+
     ''' <summary>One generated frame: a JPEG showing the camera id and the time.</summary>
     Private Function MakeFrame(cameraID As Integer, time As DateTime) As Byte()
+        SyncLock _DrawLock
         Using bmp As New Bitmap(FrameWidth, FrameHeight), g As Graphics = Graphics.FromImage(bmp), ms As New MemoryStream(),
               font As New Font(FontFamily.GenericSansSerif, 16, FontStyle.Bold)
             g.Clear(Color.FromArgb(40 + (cameraID * 67) Mod 160, 40 + (cameraID * 131) Mod 160, 40 + (cameraID * 197) Mod 160))
@@ -246,6 +250,7 @@ Module Program
             bmp.Save(ms, ImageFormat.Jpeg)
             Return ms.ToArray()
         End Using
+        End SyncLock
     End Function
 
     ''' <summary>One recorded file: a camera's frames at Fps from StartTime for Seconds.</summary>
