@@ -54,7 +54,7 @@ Public Class ClipLoaderTests
                              Case VITypes.CommandCodes.VS_GET_ALLCAMERA_SEARCHRESULT_FW
                                  Return FileList(("f", 0, 1))
                              Case VITypes.CommandCodes.VS_GET_FILESTATS_RANGE1_FW
-                                 w.Write(0S) : w.Write(5000) : w.Write(320) : w.Write(240) : w.Write(MediaShare.FourCC_MJPG) : w.Write(CByte(0))
+                                 w.Write(0S) : w.Write(5000) : w.Write(320) : w.Write(240) : w.Write(CInt(MediaShare.FourCCValue.MJPG)) : w.Write(CByte(0))
                              Case VITypes.CommandCodes.VS_GET_FILESTATS_FW
                                  w.Write(320) : w.Write(240) : w.Write(5000) : w.Write(10) : w.Write(CInt(MediaShare.FileFormat.MJPG)) : w.Write(1) : w.Write(0S)
                                  w.Write(InxSequenceParser.Build(T0, Enumerable.Range(0, 10).Select(Function(n) n * 300).ToArray()))

@@ -23,14 +23,11 @@ Partial Public Class MediaShare
         eScalableQualityDefault = 0
     End Enum
 
-    Public Const FourCC_MJPG As Integer = &H47504A4D
-    Public Const FourCC_H264 As Integer = &H34363248
-
     ''' <summary>The FourCC of a recorded file's format (0 when it has none).</summary>
     Public Shared Function FileFormat2Fourcc(ByVal format As Integer) As Integer
         Select Case format
-            Case FileFormat.MJPG : Return FourCC_MJPG
-            Case FileFormat.H264 : Return FourCC_H264
+            Case FileFormat.MJPG : Return FourCCValue.MJPG
+            Case FileFormat.H264 : Return FourCCValue.H264
         End Select
         Return 0
     End Function
@@ -38,8 +35,8 @@ Partial Public Class MediaShare
     ''' <summary>The file format that carries video of the given FourCC.</summary>
     Public Shared Function GetVideoFormat(ByVal fcc As Integer, ByVal reserved As Integer) As FileFormat
         Select Case fcc
-            Case FourCC_MJPG : Return FileFormat.MJPG
-            Case FourCC_H264 : Return FileFormat.H264
+            Case FourCCValue.MJPG : Return FileFormat.MJPG
+            Case FourCCValue.H264 : Return FileFormat.H264
         End Select
         Return FileFormat.Unknown
     End Function

@@ -28,7 +28,7 @@ Public MustInherit Class FfmpegClipWriter
         If m_Raw Then
             input = String.Format("-f rawvideo -pix_fmt bgr24 -s {0}x{1} -framerate {2}/{3} -i pipe:0 -vf vflip {4}", width, height, rate, scale, encodeArgs)
         Else
-            input = String.Format("-f {0} -framerate {1}/{2} -i pipe:0 -c:v copy -r {1}/{2}", If(srcFcc = MediaShare.FourCC_H264, "h264", "mjpeg"), rate, scale)
+            input = String.Format("-f {0} -framerate {1}/{2} -i pipe:0 -c:v copy -r {1}/{2}", If(srcFcc = MediaShare.FourCCValue.H264, "h264", "mjpeg"), rate, scale)
         End If
         Dim psi As New ProcessStartInfo("ffmpeg", String.Format("-y -nostdin -loglevel error {0} -f {1} ""{2}""", input, container, fileName)) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True, .CreateNoWindow = True}
@@ -127,7 +127,7 @@ Public Class GenWriter
                    ByVal quality As Integer, ByVal bHasAudio As Boolean, ByVal samplesPerSec As Integer, ByVal audioTag As Integer,
                    ByVal panoramaType As IPCType.PanoramaCameraType, ByVal panoramaParams As Object, ByVal bEncrypt As Boolean)
         MyBase.New(fileName, width, height, rate, scale, targetFcc,
-                   "-c:v mjpeg -pix_fmt yuvj420p -q:v " & {12, 12, 6, 2}(Math.Max(0, Math.Min(3, quality))), MediaShare.FourCC_MJPG, "avi")
+                   "-c:v mjpeg -pix_fmt yuvj420p -q:v " & {12, 12, 6, 2}(Math.Max(0, Math.Min(3, quality))), MediaShare.FourCCValue.MJPG, "avi")
     End Sub
 
     Public Function WriteOneFrame(ByVal data As Object, ByVal dataLen As Integer, ByVal fcc As Integer, ByVal captureTime As DateTime,
@@ -153,7 +153,7 @@ Public Class VIMP4Writer
                    ByVal quality As Integer, ByVal bHasAudio As Boolean, ByVal samplesPerSec As Integer, ByVal audioTag As MediaShare.AudioFormatTag,
                    ByVal panoramaType As IPCType.PanoramaCameraType, ByVal panoramaParams As Object, ByVal bEncrypt As Boolean)
         MyBase.New(fileName, width, height, rate, scale, targetFcc,
-                   "-c:v libx264 -preset veryfast -pix_fmt yuv420p -movflags +faststart", MediaShare.FourCC_H264, "mp4")
+                   "-c:v libx264 -preset veryfast -pix_fmt yuv420p -movflags +faststart", MediaShare.FourCCValue.H264, "mp4")
     End Sub
 
     Public Function WriteOneFrame(ByVal data As IntPtr, ByVal dataLen As Integer, ByVal fcc As Integer, ByVal captureTime As DateTime,

@@ -185,7 +185,7 @@ Module Program
                 w.Write(Fps * 1000)
                 w.Write(FrameWidth)
                 w.Write(FrameHeight)
-                w.Write(MediaShare.FourCC_MJPG)
+                w.Write(CInt(MediaShare.FourCCValue.MJPG))
                 w.Write(CByte(0))
             Next
             Return ms.ToArray()
