@@ -40,8 +40,8 @@ Public Class CommandChannelCommandsLtd
                 End If
             End If
 
-            ' Fall back to the plain response
-            If returnedObject Is Nothing Then
+            ' Fall back to the plain response, only from a server that does not encrypt its replies
+            If returnedObject Is Nothing AndAlso Not serverConn.EncrypReturnSpecial Then
                 Try
                     returnedObject = VISerialization.DeserializeObject(byteReturned, 0, byteReturned.Length)
                 Catch oEx As Exception

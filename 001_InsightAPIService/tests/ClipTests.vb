@@ -84,6 +84,12 @@ Public Class ClipTests
     End Sub
 
     <Fact>
+    Public Sub AClipIsRefusedWhenTheTokensUserDoesNotAuthenticate()
+        Dim t = Uri.EscapeDataString(New UserToken("operator", "wrong", 600).Encrypt())
+        Assert.Equal(HttpStatusCode.Unauthorized, _Client.PostAsync($"clips/mp4?id=1&unixStartTime={Start}&unixEndTime={Start + 10}&token={t}", Nothing).Result.StatusCode)
+    End Sub
+
+    <Fact>
     Public Sub ClipOfAnUnknownCameraOrWithoutClipGrantFailsAndTheServiceGoesOn()
         ' The clip thread reports a failed clip on the console; an exception that escaped it would end the service.
         Dim output As New IO.StringWriter(), saved = Console.Out

@@ -39,6 +39,11 @@ Public Class DataRouteTests
     End Sub
 
     <Fact>
+    Public Sub FilesFromAStartTimeAloneRunToTheLastFile()
+        Assert.Equal(Ids("cameras/1/files", "FileID").Where(Function(id) id >= 12), Ids($"cameras/1/files?unixStartTime={DayStart + 36000}", "FileID"))
+    End Sub
+
+    <Fact>
     Public Sub AlarmsAndFilesByTimeRangeCoverEveryCamera()
         Assert.Equal({2, 3, 4, 5, 6}, Ids($"alarms?unixStartTime={DayStart}&unixEndTime={DayEnd}", "AlarmID"))
         Dim files = GetJson($"files?unixStartTime={DayStart + 36000}&unixEndTime={DayStart + 39600}")

@@ -49,6 +49,12 @@ Public Class RecordingServerTests
     End Sub
 
     <Fact>
+    Public Sub APlainReplyIsNotTakenFromAServerThatEncryptsItsReplies()
+        Dim conn As New ServerConnection() With {.ServerID = 1, .IPAddress = "127.0.0.1", .CommandPort = 41001, .EncrypReturnSpecial = True, .ServerKey = New Byte() {1, 2, 3}}
+        Assert.Null(CommandChannelCommandsLtd.GetServerStatus(conn))
+    End Sub
+
+    <Fact>
     Public Sub PtzActionsSendTheirCommands()
         Dim t = Token()
         For Each pair In {(2, "cmdTiltUp"), (5, "cmdHome"), (9, "cmdDownRight"), (11, "cmdZoomOut"), (203, "cmdPanRightStop")}
@@ -79,6 +85,22 @@ Public Class RecordingServerTests
         Assert.NotNull(_Fixture.WaitForLog(41001, "CMD_TRIGGER_EXTERNAL_EVENT", "Int1=3 Int2=1"))
         Assert.NotNull(_Fixture.WaitForLog(41001, "CMD_TRIGGER_EXTERNAL_EVENT", "Int1=3 Int2=0"))
         Assert.Equal(HttpStatusCode.InternalServerError, Status(HttpMethod.Post, $"actions/99?token={t}"))
+    End Sub
+
+    <Fact>
+    Public Sub ATaskWithoutATriggerEventIsNotReportedAsPerformed()
+        CacheManager.Tasks(98) = New InsightAPIService.Task(98, 1, "No trigger", True, 0, New Dictionary(Of Integer, TaskAction), New Dictionary(Of Integer, TaskCondition))
+        Assert.Equal(HttpStatusCode.InternalServerError, Status(HttpMethod.Post, $"actions/98?token={Token()}"))
+        CacheManager.Tasks.TryRemove(98, Nothing)
+    End Sub
+
+    <Fact>
+    Public Sub CommandsAreRefusedWhenTheTokensUserDoesNotAuthenticate()
+        Dim t = Uri.EscapeDataString(New TokenAuth.UserToken("operator", "wrong", 600).Encrypt())
+        Assert.Equal(HttpStatusCode.Unauthorized, Status(HttpMethod.Post, $"actions/trigger?ip=127.0.0.1&port=41002&channel=6&token={t}"))
+        Assert.Equal(HttpStatusCode.Unauthorized, Status(HttpMethod.Post, $"actions/record?ip=127.0.0.1&port=41002&id=4&mode=2&token={t}"))
+        Dim form As New FormUrlEncodedContent({New KeyValuePair(Of String, String)("token", Uri.UnescapeDataString(t)), New KeyValuePair(Of String, String)("data", "Door forced")})
+        Assert.Equal(HttpStatusCode.Unauthorized, _Client.PostAsync($"alarms/plugin/{Guid.NewGuid()}", form).Result.StatusCode)
     End Sub
 
     <Fact>
@@ -121,6 +143,11 @@ Public Class RecordingServerTests
         Assert.Equal((CByte(2), 16UI, 13500UI), record(14 * 60 + 45))
         Assert.Equal(4, Enumerable.Range(0, 1440).Count(Function(m) bytes(m * 9) = 2))
         Assert.Equal(1436, Enumerable.Range(0, 1440).Count(Function(m) bytes(m * 9) = 1))
+    End Sub
+
+    <Fact>
+    Public Sub MotionDataIsRefusedForACameraTheUserMayNotPlayBack()
+        Assert.Equal(HttpStatusCode.Unauthorized, Status(HttpMethod.Get, $"cameras/2/motion?year=2026&month=12&day=1&token={Token("operator", "operator123")}"))
     End Sub
 
     <Fact>

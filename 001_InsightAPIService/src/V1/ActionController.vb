@@ -31,6 +31,8 @@ Public Class ActionController
             Return response
         End If
 
+        response.StatusCode = Net.HttpStatusCode.InternalServerError
+        response.ReasonPhrase = String.Format("The specified Task ID ({0}) has no trigger event on a known server.", id.ToString())
         Dim task As Task = Nothing
         Dim server As Server = Nothing
         If CacheManager.Tasks.TryGetValue(id, task) Then
@@ -97,6 +99,7 @@ Public Class ActionController
         Dim user As User = SecurityHandler.FastAuthenticate(token)
         Dim t As TokenAuth.UserToken = TokenAuth.UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(t)
+        ExceptionHandler.ThrowExceptionOnInvalidCredentials(user)
 
         Try
             Dim arq As New Elvivex.LIB.CommonCMDHeader()
@@ -134,6 +137,7 @@ Public Class ActionController
         Dim user As User = SecurityHandler.FastAuthenticate(token)
         Dim t As TokenAuth.UserToken = TokenAuth.UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(t)
+        ExceptionHandler.ThrowExceptionOnInvalidCredentials(user)
         Try
             Dim arq As New Elvivex.LIB.CommonCMDHeader()
             arq.IntParameter1 = id

@@ -62,6 +62,7 @@ Public Class AlarmsController
         Dim user As User = SecurityHandler.FastAuthenticate(token)
         Dim authToken As UserToken = UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(authToken)
+        ExceptionHandler.ThrowExceptionOnInvalidCredentials(user)
 
         ' Send command to first server
         Dim header As New CommonCMDHeader()

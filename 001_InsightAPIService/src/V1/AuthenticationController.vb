@@ -98,7 +98,7 @@ Public Class AuthenticationController
 
         Dim userName As String = IIf(String.IsNullOrEmpty(name), String.Empty, name).ToString()
 
-        Dim postedPassword As String() = vars.GetValues("password")
+        Dim postedPassword As String() = If(vars Is Nothing, Nothing, vars.GetValues("password"))
         Dim rawPassword As String = String.Empty
 
         If (postedPassword IsNot Nothing) Then

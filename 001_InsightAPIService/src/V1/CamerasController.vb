@@ -93,6 +93,7 @@ Public Class CamerasController
         ExceptionHandler.ThrowExceptionOnInvalidToken(authToken)
         Dim currentUser As User = SecurityHandler.FastAuthenticate(token)
         Dim authenticated As Boolean = (currentUser IsNot Nothing)
+        ExceptionHandler.ThrowExceptionOnInvalidCredentials(currentUser)
 
         ExceptionHandler.ThrowExceptionOnNoPtzPermission(id, currentUser)
 
@@ -139,6 +140,7 @@ Public Class CamerasController
         ExceptionHandler.ThrowExceptionOnInvalidToken(authToken)
         Dim currentUser As User = SecurityHandler.FastAuthenticate(token)
         Dim authenticated As Boolean = (currentUser IsNot Nothing)
+        ExceptionHandler.ThrowExceptionOnInvalidCredentials(currentUser)
 
         ExceptionHandler.ThrowExceptionOnNoPtzPermission(id, currentUser)
 
@@ -194,6 +196,7 @@ Public Class CamerasController
         Dim authToken As UserToken = UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(authToken)
         Dim currentUser As User = SecurityHandler.FastAuthenticate(token)
+        ExceptionHandler.ThrowExceptionOnInvalidCredentials(currentUser)
 
         ExceptionHandler.ThrowExceptionOnNoPtzPermission(id, currentUser)
 
@@ -264,7 +267,7 @@ Public Class CamerasController
         Else
             ' Convert unix time to timezone
             Dim startTime As DateTime = Utilities.GetDateFromUnixTime(unixStartTime)
-            Dim endTime As DateTime = Utilities.GetDateFromUnixTime(unixEndTime)
+            Dim endTime As DateTime = If(unixEndTime = Nothing, DateTime.MaxValue, Utilities.GetDateFromUnixTime(unixEndTime))
 
             Return DataAccess.GetVideoFilesByTimeRange(id, startTime, endTime, 5000)
         End If
@@ -296,6 +299,8 @@ Public Class CamerasController
         ExceptionHandler.ThrowExceptionOnInvalidToken(authToken)
         Dim currentUser As User = SecurityHandler.FastAuthenticate(token)
         Dim authenticated As Boolean = (currentUser IsNot Nothing)
+        ExceptionHandler.ThrowExceptionOnInvalidCredentials(currentUser)
+        ExceptionHandler.ThrowExceptionOnNoPlaybackPermission(id, currentUser)
 
         ' Prepare base data
         Dim dayOfMotion As DateTime = New DateTime(year, month, day)
@@ -365,7 +370,7 @@ Public Class CamerasController
                 With response
                     .Content = result
                     .StatusCode = HttpStatusCode.OK
-                    .Content.Headers.ContentType = New Headers.MediaTypeHeaderValue("application/octet")
+                    .Content.Headers.ContentType = New Headers.MediaTypeHeaderValue("application/octet-stream")
                     .Headers.CacheControl = New Headers.CacheControlHeaderValue()
                     .Headers.CacheControl.[Private] = True
                     .Headers.CacheControl.NoCache = True

@@ -30,6 +30,7 @@ Namespace V1
             Dim u As User = SecurityHandler.FastAuthenticate(token)
             Dim oToken As UserToken = UserToken.Decrypt(token)
             ExceptionHandler.ThrowExceptionOnInvalidToken(oToken)
+            ExceptionHandler.ThrowExceptionOnInvalidCredentials(u)
             Dim thisClipID As Long = Elvivex.LIB.VI.GetUniqueLongID
 
             Dim clipThread As New Threading.Thread(
@@ -48,6 +49,7 @@ Namespace V1
             Dim u As User = SecurityHandler.FastAuthenticate(token)
             Dim oToken As UserToken = UserToken.Decrypt(token)
             ExceptionHandler.ThrowExceptionOnInvalidToken(oToken)
+            ExceptionHandler.ThrowExceptionOnInvalidCredentials(u)
             Dim thisClipID As Long = Elvivex.LIB.VI.GetUniqueLongID
 
             Dim clipThread As New Threading.Thread(
@@ -67,6 +69,7 @@ Namespace V1
             Dim u As User = SecurityHandler.FastAuthenticate(token)
             Dim oToken As UserToken = UserToken.Decrypt(token)
             ExceptionHandler.ThrowExceptionOnInvalidToken(oToken)
+            ExceptionHandler.ThrowExceptionOnInvalidCredentials(u)
 
             Dim clipTask As IClipCreator = Nothing
             If Not CacheManager.ClipTasks.TryGetValue(id, clipTask) Then
@@ -95,7 +98,10 @@ Namespace V1
                     ret.Content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("application/octet-stream")
                     ret.Content.Headers.ContentDisposition = New System.Net.Http.Headers.ContentDispositionHeaderValue("attachment") With {.FileName = strFileName}
                 Catch ex As Exception
-                    ' Do nothing;
+                    If fs IsNot Nothing Then fs.Dispose()
+                    ret.Content = Nothing
+                    ret.StatusCode = HttpStatusCode.InternalServerError
+                    ret.ReasonPhrase = ex.Message
                 End Try
             End If
             Return ret
@@ -150,6 +156,7 @@ Namespace V1
                     End If
                 Catch ex As Exception
                     Dim errMsg As String = ex.Message
+                    Return Success
                 End Try
                 Success = CacheManager.ClipTasks.TryRemove(clipID, clipTask)
             End If
@@ -194,6 +201,7 @@ Namespace V1
 
                 While blnKeepGoing And Not timeout
                     System.Threading.Thread.Sleep(100)
+                    status = aviClip.ClipStatus
                     If status < 0 Then
                         ' Error
                         blnKeepGoing = False
@@ -263,6 +271,7 @@ Namespace V1
 
                 While blnKeepGoing And Not timeout
                     System.Threading.Thread.Sleep(100)
+                    status = aviClip.ClipStatus
                     If status < 0 Then
                         ' Error
                         blnKeepGoing = False
@@ -292,6 +301,7 @@ Namespace V1
             Dim u As User = SecurityHandler.FastAuthenticate(token)
             Dim oToken As UserToken = UserToken.Decrypt(token)
             ExceptionHandler.ThrowExceptionOnInvalidToken(oToken)
+            ExceptionHandler.ThrowExceptionOnInvalidCredentials(u)
 
             Dim clipTask As IClipCreator = Nothing
 
