@@ -27,11 +27,11 @@ Public Class HealthServerManager
 
     Public Function GetHealthCamera(cameraID As Int32, Optional refresh As Boolean = False) As Elvivex.LIB.HealthCamera
 
-        ' With refresh, the camera's server is polled before the cache is read, and that server's
-        ' connection must already be in _ServerConnections.
-        If refresh AndAlso CacheManager.Cameras(cameraID) IsNot Nothing Then
+        ' With refresh, the camera's server is polled before the cache is read, when that server's
+        ' connection is in _ServerConnections.
+        If refresh AndAlso CacheManager.Cameras.ContainsKey(cameraID) Then
             Dim serv As Server = CacheManager.Servers(CacheManager.Cameras(cameraID).ServerID)
-            If serv IsNot Nothing Then
+            If serv IsNot Nothing AndAlso _ServerConnections.ContainsKey(serv.ID) Then
                 UpdateServerStatus(_ServerConnections(serv.ID))
             End If
         End If

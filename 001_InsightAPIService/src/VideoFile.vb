@@ -152,7 +152,8 @@ Public Property ServerID() As Integer
     Public FrameTimeStamps As InxSequenceParser
     ''' <summary>
     ''' Binary search over frame timestamps, which must be ascending. Returns the first probed index
-    ''' whose frame and the next one bracket targetTime. When TotalFrames is 0 or 1 it returns 0
+    ''' whose frame and the next one bracket targetTime; a target before the first frame gives 0 and
+    ''' one after the last frame gives the last index. When TotalFrames is 0 or 1 it returns 0
     ''' without reading timestamps.
     ''' </summary>
     Public Function GetFrameIndexByTimeStamp(targetTime As DateTime) As Integer
@@ -161,26 +162,26 @@ Public Property ServerID() As Integer
         Dim middle As Integer = 0
 
         While (right > left)
-            ' The division yields a Double and Math.Round rounds halves to even: 1.5 gives 2 and
-            ' 2.5 gives 2. With timestamps 10, 20, 30, 40 s and target 25, middle 2 (30) sets
-            ' right to 2, then middle 1 (20..30) brackets the target and 1 is returned.
-            middle = CInt(Math.Round(left + (right - left) / 2))
+            ' The integer division rounds down, so middle stays below right and middle + 1 is a
+            ' frame. With timestamps 10, 20, 30, 40 s and target 25, middle 1 (20..30) brackets
+            ' the target and 1 is returned.
+            middle = left + (right - left) \ 2
 
             Dim leftfTime As DateTime = FrameTimeStamps.GetTimestampDate(middle)
             Dim rightfTime As DateTime = FrameTimeStamps.GetTimestampDate(middle + 1)
 
             If (leftfTime <= targetTime) AndAlso (rightfTime >= targetTime) Then
-                Exit While
+                Return middle
             End If
 
             If (leftfTime > targetTime) Then
                 right = middle
             ElseIf (leftfTime < targetTime) Then
-                left = middle
+                left = middle + 1
             End If
         End While
 
-        Return middle
+        Return left
     End Function
 
     Private _ServerID As Integer

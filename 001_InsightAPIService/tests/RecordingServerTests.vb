@@ -42,10 +42,13 @@ Public Class RecordingServerTests
     End Sub
 
     <Fact>
-    Public Sub StatusOfAServerThatDoesNotAnswerIsNothing()
+    Public Sub StatusOfAServerThatDoesNotAnswerOrIsNotRegisteredIsNothing()
         Dim health As New HealthServerManager()
         health.UpdateServerStatus(New ServerConnection() With {.ServerID = 3, .IPAddress = "127.0.0.1", .CommandPort = 41003})
         Assert.Null(health.GetHealthServer(3, True))
+        ' Camera 1's server 1 has no connection in this manager; camera 99 is not in the cache.
+        Assert.Null(health.GetHealthCamera(1, True))
+        Assert.Null(health.GetHealthCamera(99, True))
     End Sub
 
     <Fact>
@@ -139,6 +142,10 @@ Public Class RecordingServerTests
         Assert.Equal((7, 25), at(#2026-12-01 10:00:05#.AddMilliseconds(100)))
         Assert.Equal((8, 0), at(#2026-12-01 10:00:30#))
         Assert.Equal((8, 49), at(#2026-12-01 10:05:00#))
+        ' A time after the last frame of a file (its end time may be later): the last frame.
+        Dim three As New VideoFile(9, "", 1, 1, 3, #2026-12-01 10:02:00#, #2026-12-01 10:02:01#) With {
+            .FrameTimeStamps = New InxSequenceParser(InxSequenceParser.Build(#2026-12-01 10:02:00#, {0, 200, 400}), 16)}
+        Assert.Equal(2, three.GetFrameIndexByTimeStamp(#2026-12-01 10:02:00#.AddMilliseconds(500)))
     End Sub
 
     <Fact>
