@@ -81,7 +81,7 @@ Friend Class DataAccess
         sqlStr.AppendLine("DECLARE @CameraID int;")
         sqlStr.AppendLine("DECLARE @EventDate nvarchar(50);")
         sqlStr.AppendLine("SET @CameraID = " & cameraID.ToString & ";")
-        sqlStr.AppendLine("SET @EventDate = '" & eventDate.ToString & "';")
+        sqlStr.AppendLine("SET @EventDate = '" & VI.ConvertUSDateTimeString(eventDate) & "';")
         sqlStr.AppendLine("SET NOCOUNT ON;")
         sqlStr.AppendLine("DECLARE @EndDate datetime;")
         sqlStr.AppendLine("DECLARE @dtEventDate datetime;")
@@ -315,10 +315,18 @@ Friend Class DataAccess
         Dim logs As List(Of SystemLog) = New List(Of SystemLog)
         Dim sqlStr As StringBuilder = New StringBuilder
 
+        ' Unix seconds are added to 1970-01-01 as in GetAlarmsByTimeRange. When either time is
+        ' given, only entries with LogTime between them (both bounds inclusive) are returned.
+        sqlStr.AppendLine("DECLARE @StartTime datetime;")
+        sqlStr.AppendLine("DECLARE @EndTime datetime;")
+        sqlStr.AppendLine("SET @StartTime = DATEADD(S, " & unixStartTime.ToString & ", '1970-01-01');")
+        sqlStr.AppendLine("SET @EndTime = DATEADD(S, " & unixEndTime.ToString & ", '1970-01-01');")
+        sqlStr.AppendLine("SET NOCOUNT ON;")
         ' At most the 5000 newest entries are returned. A server ID of 0 or below returns entries
         ' for all servers.
         sqlStr.Append("SELECT TOP 5000 * FROM System_Log")
         If serverID > 0 Then sqlStr.Append(" WHERE ServerID = " & serverID.ToString)
+        If unixStartTime <> 0 OrElse unixEndTime <> 0 Then sqlStr.Append(If(serverID > 0, " AND", " WHERE") & " LogTime >= @StartTime AND LogTime <= @EndTime")
         sqlStr.Append(" ORDER BY LogTime DESC;")
 
         Dim oLog As SystemLog = Nothing

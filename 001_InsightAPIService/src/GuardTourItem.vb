@@ -1,8 +1,7 @@
 Imports System.Runtime.Serialization
 
 ''' <summary>
-''' A guard tour task. No property carries DataMember, so data contract serializers write and read
-''' none of these fields.
+''' A guard tour task. Every property but IsNoteRequired (a view over IntParam3) is a DataMember.
 ''' </summary>
 <DataContract()> _
 Public Class GuardTourItem
@@ -48,6 +47,7 @@ Public Class GuardTourItem
     ''' <summary>
     ''' Exposes the client task ID under the name GuardTourID.
     ''' </summary>
+    <DataMember()> _
     Public Property GuardTourID() As Integer
         Get
             Return _ClientTaskID
@@ -57,6 +57,7 @@ Public Class GuardTourItem
         End Set
     End Property
 
+    <DataMember()> _
     Public Property ServerID() As Integer
         Get
             Return _ServerID
@@ -65,6 +66,7 @@ Public Class GuardTourItem
             _ServerID = value
         End Set
     End Property
+    <DataMember()> _
     Public Property Name() As String
         Get
             Return _Name
@@ -73,6 +75,7 @@ Public Class GuardTourItem
             _Name = value
         End Set
     End Property
+    <DataMember()> _
     Public Property TaskType() As Integer
         Get
             Return _TaskType
@@ -81,6 +84,7 @@ Public Class GuardTourItem
             _TaskType = value
         End Set
     End Property
+    <DataMember()> _
     Public Property StartTime() As DateTime
         Get
             Return _StartTime
@@ -89,6 +93,7 @@ Public Class GuardTourItem
             _StartTime = value
         End Set
     End Property
+    <DataMember()> _
     Public Property EndTime() As DateTime
         Get
             Return _EndTime
@@ -101,6 +106,7 @@ Public Class GuardTourItem
     ''' Stored as Integer but exposed as text, so 7 reads as "7". The setter converts with CType, so
     ''' text that is not a number throws InvalidCastException.
     ''' </summary>
+    <DataMember()> _
     Public Property DestinationType() As String
         Get
             Return CType(_DestinationType, String)
@@ -109,6 +115,7 @@ Public Class GuardTourItem
             _DestinationType = CType(value, Integer)
         End Set
     End Property
+    <DataMember()> _
     Public Property DestinationList() As String
         Get
             Return _DestinationList
@@ -117,6 +124,7 @@ Public Class GuardTourItem
             _DestinationList = value
         End Set
     End Property
+    <DataMember()> _
     Public Property StrParam1() As String
         Get
             Return _StrParam1
@@ -125,6 +133,7 @@ Public Class GuardTourItem
             _StrParam1 = value
         End Set
     End Property
+    <DataMember()> _
     Public Property StrParam2() As String
         Get
             Return _StrParam2
@@ -133,6 +142,7 @@ Public Class GuardTourItem
             _StrParam2 = value
         End Set
     End Property
+    <DataMember()> _
     Public Property StrParam3() As String
         Get
             Return _StrParam3
@@ -141,6 +151,7 @@ Public Class GuardTourItem
             _StrParam3 = value
         End Set
     End Property
+    <DataMember()> _
     Public Property IntParam1 As Integer
         Get
             Return _IntParam1
@@ -149,6 +160,7 @@ Public Class GuardTourItem
             _IntParam1 = value
         End Set
     End Property
+    <DataMember()> _
     Public Property IntParam2 As Integer
         Get
             Return _IntParam2
@@ -157,6 +169,7 @@ Public Class GuardTourItem
             _IntParam2 = value
         End Set
     End Property
+    <DataMember()> _
     Public Property IntParam3 As Integer
         Get
             Return _IntParam3

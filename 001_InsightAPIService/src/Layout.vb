@@ -222,6 +222,7 @@ Public Class CameraLayoutItem
             Return _CameraID
         End Get
         Set(value As Integer)
+            _CameraID = value
         End Set
     End Property
 End Class

@@ -46,7 +46,7 @@ Public Class LayoutGroup
         Dim ser As New DataContractJsonSerializer(Me.GetType)
         Dim ms As New MemoryStream()
         ser.WriteObject(ms, Me)
-        Dim result As String = System.Text.Encoding.Default.GetString(ms.ToArray)
+        Dim result As String = System.Text.Encoding.UTF8.GetString(ms.ToArray)
         ms.Close()
         Return result
     End Function

@@ -169,6 +169,15 @@ Public Property Name() As String
         End Set
     End Property
 
+    <DataMember()> _
+    Public Property Type() As Integer
+        Get
+            Return _Type
+        End Get
+        Set(ByVal value As Integer)
+        End Set
+    End Property
+
 
     <DataMember()> _
 Public Property Active() As Boolean

@@ -51,6 +51,7 @@ Public Class DataRouteTests
         Assert.Equal(41002, CInt(GetJson("servers/2")("CommandPort")))
         Assert.Equal(HttpStatusCode.NotFound, Status("servers/3"))
         Assert.Equal({1, 2}, Ids("servers/1/log", "LogID"))
+        Assert.Equal({2}, Ids($"servers/1/log?unixStartTime={DayStart + 32400}&unixEndTime={DayStart + 36000}", "LogID"))
         Assert.Equal({1, 2, 3, 4, 5}, Ids("logs", "LogID"))
         Assert.Equal({3, 4, 5}, Ids("logs/2", "LogID"))
     End Sub
@@ -58,15 +59,29 @@ Public Class DataRouteTests
     <Fact>
     Public Sub TasksLayoutsAndMaps()
         Assert.Contains(1, Ids("actions", "TaskID"))
+        Assert.Equal(2, CInt(GetJson("actions").Single(Function(t) CInt(t("TaskID")) = 1)("TaskActions")("2")("Type")))
         Dim layout = GetJson("layouts/1")
         Assert.Equal({2, 2, 4, 5}, layout("LayoutItems").Select(Function(i) CInt(i("ItemType"))).OrderBy(Function(x) x).ToArray())
         Assert.Equal({1, 2, 3}, Ids("layouts", "ID"))
+        Assert.Equal(99, CType(New Layout(9, 1, "Gone", 4, "0-99", "").LayoutItems(0), CameraLayoutItem).CameraID)
         Assert.Equal({1, 2}, Ids("maps", "ID"))
         Assert.Equal(3, GetJson("maps/1")("MapItems").Count())
         Assert.Equal(HttpStatusCode.NotFound, Status("maps/9"))
         Dim image = _Client.GetAsync("maps/1/image").Result
         Assert.Equal("image/jpeg", image.Content.Headers.ContentType.MediaType)
         Assert.Equal(New Byte() {&HFF, &HD8}, image.Content.ReadAsByteArrayAsync().Result.Take(2).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub BookmarksOfTheEventDayUnderADayFirstCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("en-GB")
+        Try
+            Dim row = DataAccess.GetBookmarks(1, #12/1/2026#).Tables(0).Rows.Cast(Of Data.DataRow)().Single()
+            Assert.Equal((4, 720), (CInt(row("LogID")), CInt(row("StartPoint"))))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -98,6 +113,9 @@ Public Class DataRouteTests
         Assert.Equal({10}, CacheManager.GetGroupIDsOfUser(1).ToArray())
         Assert.Null(CacheManager.GetUserByName("nobody"))
         Assert.Equal(2, CacheManager.GetCameraPermissionsByUserOrGroupID(1).Single().CameraID)
+        Dim tour As New IO.MemoryStream()
+        Call New Runtime.Serialization.Json.DataContractJsonSerializer(GetType(GuardTourItem)).WriteObject(tour, CacheManager.GuardTours(1))
+        Assert.Contains("""Name"":""Perimeter guard tour""", Text.Encoding.UTF8.GetString(tour.ToArray()))
     End Sub
 
 End Class
