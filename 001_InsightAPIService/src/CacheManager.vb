@@ -190,9 +190,8 @@ Class CacheManager
 
 
     ''' <summary>
-    ''' Returns the first matching row that maps without an exception. If every match throws,
-    ''' result still holds the last partly filled User rather than Nothing; with no match at all
-    ''' it is Nothing.
+    ''' Returns the first matching row that maps without an exception. If every match throws, or
+    ''' there is no match at all, it is Nothing.
     ''' </summary>
     Public Shared Function GetUserByID(id As Long) As User
         Dim result As User = Nothing
@@ -221,7 +220,7 @@ Class CacheManager
                         End With
                         Return result
                     Catch ex As Exception
-
+                        result = Nothing
                     End Try
 
                 Next
@@ -259,7 +258,7 @@ Class CacheManager
                         End With
                         Return result
                     Catch ex As Exception
-
+                        result = Nothing
                     End Try
 
                 Next
@@ -297,7 +296,7 @@ Class CacheManager
                         End With
                         Return result
                     Catch ex As Exception
-
+                        result = Nothing
                     End Try
 
                 Next
@@ -957,19 +956,21 @@ Class CacheManager
                 ' named by position below, and every permission lookup finds them only by
                 ' those names.
                 Dim sqlCmd As String = String.Format("usp_Server_Get_User_Setup 0, 410")
-                _DataSet = Elvivex.LIB.SQLDB.VIExecuteDateset(sqlCmd, "", 0)
-                ' _DataSet is replaced before this check. With any other table count the
+                Dim ds As DataSet = Elvivex.LIB.SQLDB.VIExecuteDateset(sqlCmd, "", 0)
+                ' _DataSet is replaced after this check, so lookups on other threads never see
+                ' the new set before its tables are named. With any other table count the
                 ' tables keep their default names, Tables("Users") and the rest return
                 ' Nothing, and every lookup in this class returns an empty list or Nothing
                 ' until the next refresh.
-                If _DataSet IsNot Nothing AndAlso _DataSet.Tables.Count = 6 Then
-                    _DataSet.Tables(0).TableName = "Customers"
-                    _DataSet.Tables(1).TableName = "Users"
-                    _DataSet.Tables(2).TableName = "Groups"
-                    _DataSet.Tables(3).TableName = "UserAssignment"
-                    _DataSet.Tables(4).TableName = "Permissions"
-                    _DataSet.Tables(5).TableName = "UserResourcePermissions"
+                If ds IsNot Nothing AndAlso ds.Tables.Count = 6 Then
+                    ds.Tables(0).TableName = "Customers"
+                    ds.Tables(1).TableName = "Users"
+                    ds.Tables(2).TableName = "Groups"
+                    ds.Tables(3).TableName = "UserAssignment"
+                    ds.Tables(4).TableName = "Permissions"
+                    ds.Tables(5).TableName = "UserResourcePermissions"
                 End If
+                _DataSet = ds
 
             Finally
 

@@ -58,8 +58,8 @@ Public Class Camera
         _CameraNumber = cameraNumber
         _FrameRate = frameRate
         ' ipAddress must not be Nothing, because IsValidIP trims it. A host name is resolved once,
-        ' here. If the lookup fails, the raw text is stored unchanged.
-        If IsValidIP(ipAddress) Then
+        ' here. If the lookup fails, the raw text is stored unchanged, as is empty or blank text.
+        If IsValidIP(ipAddress) OrElse ipAddress.Trim = String.Empty Then
             _IPAddress = ipAddress
         Else
             _IPAddress = ResolveDnsName(ipAddress)
@@ -251,8 +251,7 @@ Public Class Camera
     End Function
 
     Private Function IsValidIP(ByVal address As String) As Boolean
-        ' Empty or whitespace-only input counts as not an address, so the constructor hands it to
-        ' DNS resolution.
+        ' Empty or whitespace-only input counts as not an address.
         If address.Trim = String.Empty Then Return False
 
         Dim exp_IP As String = "^([1-9]|[1-9][0-9]|1[0-9][0-9]|2[0-4][0-9]|25[0-5])(\.([0-9]|[1-9][0-9]|1[0-9][0-9]|2[0-4][0-9]|25[0-5])){3}$"
@@ -425,15 +424,15 @@ Public Class Camera
 
     ''' <summary>
     ''' Builds the reply text by hand. Example for camera 7 with presets {1:"Gate", 2:"Lobby"}:
-    ''' {cid:"7",ptz_msg:"ok",keys : ["1","2"],vals : ["Gate","Lobby"]}. Keys are unquoted and
-    ''' values are inserted as given. With no presets the result is {cid:"7",ptz_msg:"ok",}. presets
-    ''' must not be Nothing.
+    ''' {cid:"7",ptz_msg:"ok",keys : ["1","2"],vals : ["Gate","Lobby"]}. Keys are unquoted, and
+    ''' a backslash or double quote in the message or a value is escaped. With no presets the
+    ''' result is {cid:"7",ptz_msg:"ok",}. presets must not be Nothing.
     ''' </summary>
     Public Function JsonFormatPtzResponse(ByVal ptzMessage As String, ByVal presets As Dictionary(Of Integer, String)) As String
         Dim returnStr As New StringBuilder
         returnStr.Append("{")
         returnStr.Append("cid:""" & ID.ToString & """,")
-        returnStr.Append("ptz_msg:""" & ptzMessage & """,")
+        returnStr.Append("ptz_msg:""" & ptzMessage.Replace("\", "\\").Replace("""", "\""") & """,")
         Dim presetIDs As New StringBuilder
         Dim presetValues As New StringBuilder
 
@@ -441,7 +440,7 @@ Public Class Camera
             Dim strkey As String = pair.Key.ToString
             Dim strvalue As String = pair.Value.ToString
             presetIDs.Append("""" & strkey & """" & ",")
-            presetValues.Append("""" & strvalue & """" & ",")
+            presetValues.Append("""" & strvalue.Replace("\", "\\").Replace("""", "\""") & """" & ",")
         Next pair
         Dim strKeys As String
         Dim strVals As String

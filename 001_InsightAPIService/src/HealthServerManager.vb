@@ -10,7 +10,7 @@ Imports System.Threading
 Public Class HealthServerManager
 
 
-    Dim _ServerConnections As New Dictionary(Of Int32, ServerConnection)
+    Dim _ServerConnections As New ConcurrentDictionary(Of Int32, ServerConnection)
     Dim _IsClosing As Boolean = False
     Private _UpdateStatusThread As Thread
     Public Sub New()
@@ -63,15 +63,14 @@ Public Class HealthServerManager
 
     Public Sub MonitorServerStatus(connection As ServerConnection)
         If connection Is Nothing Then Throw New ArgumentNullException("connection")
-        If Not _ServerConnections.ContainsKey(connection.ServerID) Then
-            _ServerConnections.Add(connection.ServerID, connection)
+        If _ServerConnections.TryAdd(connection.ServerID, connection) Then
             ' The first registration polls at once on its own task instead of waiting for the next
             ' pass. Later calls with the same server ID are ignored.
             Threading.Tasks.Task.Factory.StartNew(Sub() Me.UpdateServerStatus(connection), TaskCreationOptions.LongRunning)
         End If
     End Sub
 
-    Public Function GetServerConnections() As Dictionary(Of Int32, ServerConnection)
+    Public Function GetServerConnections() As ConcurrentDictionary(Of Int32, ServerConnection)
         ' Returns the live dictionary, not a copy, so changes made by callers alter what gets
         ' polled.
         Return _ServerConnections
@@ -81,15 +80,15 @@ Public Class HealthServerManager
     Private Sub UpdateThread()
         Do Until _IsClosing
             If _ServerConnections IsNot Nothing Then
-                Try
-                    ' An exception from any server, or from the dictionary changing during
-                    ' enumeration, ends this pass. The remaining servers wait for the next pass.
-                    For Each conn As ServerConnection In _ServerConnections.Values
+                ' An exception from one server is written to the console and the remaining
+                ' servers are still polled in this pass.
+                For Each conn As ServerConnection In _ServerConnections.Values
+                    Try
                         UpdateServerStatus(conn)
-                    Next
-                Catch ex As Exception
-
-                End Try
+                    Catch ex As Exception
+                        Console.WriteLine(ex.Message)
+                    End Try
+                Next
             End If
 
             ' 300000 ms is 5 minutes between passes.
@@ -98,9 +97,7 @@ Public Class HealthServerManager
     End Sub
 
     Public Sub UpdateServerStatus(serverConn As ServerConnection, Optional oUser As User = Nothing)
-        If Not _ServerConnections.ContainsKey(serverConn.ServerID) Then
-            _ServerConnections.Add(serverConn.ServerID, serverConn)
-        End If
+        _ServerConnections.TryAdd(serverConn.ServerID, serverConn)
 
 
         Dim status As Elvivex.LIB.HealthMonitorStatus = CommandChannelCommandsLtd.GetServerStatus(serverConn, oUser)
