@@ -151,10 +151,9 @@ Public Property ServerID() As Integer
     ''' </summary>
     Public FrameTimeStamps As InxSequenceParser
     ''' <summary>
-    ''' Binary search over frame timestamps, which must be ascending. Returns the first probed index
-    ''' whose frame and the next one bracket targetTime; a target before the first frame gives 0 and
-    ''' one after the last frame gives the last index. When TotalFrames is 0 or 1 it returns 0
-    ''' without reading timestamps.
+    ''' Binary search over frame timestamps, which must be ascending. Returns the index of the last
+    ''' frame at or before targetTime; a target before the first frame gives 0. When TotalFrames is
+    ''' 0 or 1 it returns 0 without reading timestamps.
     ''' </summary>
     Public Function GetFrameIndexByTimeStamp(targetTime As DateTime) As Integer
         Dim left As Integer = 0
@@ -164,19 +163,19 @@ Public Property ServerID() As Integer
         While (right > left)
             ' The integer division rounds down, so middle stays below right and middle + 1 is a
             ' frame. With timestamps 10, 20, 30, 40 s and target 25, middle 1 (20..30) brackets
-            ' the target and 1 is returned.
+            ' the target and 1 is returned; target 30 moves left to 2, and middle 2 returns 2.
             middle = left + (right - left) \ 2
 
             Dim leftfTime As DateTime = FrameTimeStamps.GetTimestampDate(middle)
             Dim rightfTime As DateTime = FrameTimeStamps.GetTimestampDate(middle + 1)
 
-            If (leftfTime <= targetTime) AndAlso (rightfTime >= targetTime) Then
+            If (leftfTime <= targetTime) AndAlso (rightfTime > targetTime) Then
                 Return middle
             End If
 
             If (leftfTime > targetTime) Then
                 right = middle
-            ElseIf (leftfTime < targetTime) Then
+            Else
                 left = middle + 1
             End If
         End While
