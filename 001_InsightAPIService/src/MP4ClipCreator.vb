@@ -1045,8 +1045,8 @@ normal_exit:
             If m_bAttachFileEndWatermark Then BurnAVICheckSum(strMP4FileName)
         End If
 
-        ' write final progress value
-        m_Progress = 100
+        ' write final progress value (a failed clip keeps -1)
+        If m_Progress <> -1 Then m_Progress = 100
         'adjust progress to make overall progress linear
         If m_bMakeExe Then
             ' With an executable, this stores 125, so the Progress property reports exactly

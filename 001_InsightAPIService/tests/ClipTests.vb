@@ -84,6 +84,27 @@ Public Class ClipTests
     End Sub
 
     <Fact>
+    Public Sub ClipWhoseFileCannotBeWrittenReportsAnError()
+        ' A folder where the clip file goes makes the writer fail.
+        Dim first = RequestClip("clips/mp4", 1, 5, "admin")
+        Do While Status(first) < 100
+            Threading.Thread.Sleep(100)
+        Loop
+        Dim file = CStr(Listed(first)("FileName"))
+        _Client.DeleteAsync($"clips/{first}?token={Token("admin")}").Result.EnsureSuccessStatusCode()
+        IO.Directory.CreateDirectory(file)
+        Try
+            Dim id = RequestClip("clips/mp4", 1, 5, "admin")
+            Threading.SpinWait.SpinUntil(Function() {100, -1}.Contains(Status(id)), 60000)
+            Threading.Thread.Sleep(1000)
+            Assert.Equal(-1, Status(id))
+            _Client.DeleteAsync($"clips/{id}?token={Token("admin")}").Result.EnsureSuccessStatusCode()
+        Finally
+            IO.Directory.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ClipOfAnUnknownCameraOrWithoutClipGrantFailsAndTheServiceGoesOn()
         ' The clip thread reports a failed clip on the console; an exception that escaped it would end the service.
         Dim output As New IO.StringWriter(), saved = Console.Out
