@@ -254,11 +254,11 @@ Public Class MP4ClipCreator
 
     Public Property ClipStatus() As TimeRangeClipBase.ClipState Implements IClipCreator.ClipStatus
         Get
-            ' 0 to 99 maps to state 0 and exactly 100 maps to state 1. Any other value,
-            ' including -1, maps to state -1.
-            If m_Progress >= 0 AndAlso m_Progress < 100 Then
+            ' A reported progress of 0 to 99 maps to state 0 and exactly 100 maps to state 1.
+            ' Any other value, including -1, maps to state -1.
+            If Progress >= 0 AndAlso Progress < 100 Then
                 Return CType(0, TimeRangeClipBase.ClipState)
-            ElseIf m_Progress = 100 Then
+            ElseIf Progress = 100 Then
                 Return CType(1, TimeRangeClipBase.ClipState)
             Else
                 Return CType(-1, TimeRangeClipBase.ClipState)

@@ -105,6 +105,18 @@ Public Class ClipTests
     End Sub
 
     <Fact>
+    Public Sub ClipForAnExecutableIsCompleteAtTheEnd()
+        Dim startTime = DateTimeOffset.FromUnixTimeSeconds(Start).LocalDateTime
+        Dim clip As New AVIClipCreator(1, "admin", "admin123", 1, "127.0.0.1", 41001, startTime, startTime.AddSeconds(5),
+                                       IO.Path.Combine(IO.Path.GetTempPath(), $"exe{Guid.NewGuid():N}.avi"), True, False, False)
+        clip.StartClipProcessing()
+        Threading.SpinWait.SpinUntil(Function() clip.Progress = 100, 60000)
+        clip.Close()
+        IO.File.Delete(clip.FileName)
+        Assert.Equal(TimeRangeClipBase.ClipState.Complete, clip.ClipStatus)
+    End Sub
+
+    <Fact>
     Public Sub ClipOfAnUnknownCameraOrWithoutClipGrantFailsAndTheServiceGoesOn()
         ' The clip thread reports a failed clip on the console; an exception that escaped it would end the service.
         Dim output As New IO.StringWriter(), saved = Console.Out
