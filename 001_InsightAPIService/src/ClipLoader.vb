@@ -212,8 +212,8 @@ Public Class ClipLoader
         Get
             Dim dRet As Double = m_RoundedMaxFrameRate
             ' In single layout with audio, the current file's own rate is used instead of the
-            ' clip maximum. This needs a file already opened by LoadData.
-            If (m_bIsSingleLayout AndAlso m_cVideoFile.bHasAudio) Then
+            ' clip maximum. Before LoadData has opened a file, the clip maximum is used.
+            If (m_bIsSingleLayout AndAlso m_cVideoFile IsNot Nothing AndAlso m_cVideoFile.bHasAudio) Then
                 dRet = m_cVideoFile.FrameRate
             End If
             Return dRet

@@ -46,6 +46,16 @@ Public Class ClipLoaderTests
     End Sub
 
     <Fact>
+    Public Sub SingleLayoutGivesTheClipRateBeforeAnyFileIsLoaded()
+        ' File f at 5 fps by the stats reply.
+        Dim stats As New MemoryStream(), w As New BinaryWriter(stats)
+        w.Write(0S) : w.Write(5000) : w.Write(320) : w.Write(240) : w.Write(CInt(MediaShare.FourCCValue.MJPG)) : w.Write(CByte(0))
+        Dim server As New ScriptedServer(Function(r) If(r.CommandCode = VITypes.CommandCodes.VS_GET_ALLCAMERA_SEARCHRESULT_FW, FileList(("f", 0, 1)), stats.ToArray()))
+        Dim loader As New ClipLoader(7, "127.0.0.1", server.Port, "u", "p", 1, Nothing, 0, T0, T0.AddSeconds(1), 320, 240) With {.bIsSingleLayout = True}
+        Assert.Equal(5.0, loader.RoundedMaxFrameRate)
+    End Sub
+
+    <Fact>
     Public Sub StreamingReplyGivesFrameTimesFromTheIndexTableAndKeyFlagsFromTheIndex()
         ' File f: 10 frames, 300 ms apart by its timestamp table (its header claims 5 fps).
         Dim answer = Function(r As CommandRequest) As Byte()
