@@ -1190,7 +1190,7 @@ Public Class ClipLoader
                 cVideoFrameUnit = m_VideoFrameQueue.Dequeue()
             Catch ex As Exception
             Finally
-                m_Locker.ReleaseReaderLock()
+                If m_Locker.IsReaderLockHeld Then m_Locker.ReleaseReaderLock()
             End Try
 
             If (Not cVideoFrameUnit Is Nothing) Then
@@ -1367,7 +1367,7 @@ Public Class ClipLoader
                 End If
             Catch ex As Exception
             Finally
-                m_Locker.ReleaseReaderLock()
+                If m_Locker.IsReaderLockHeld Then m_Locker.ReleaseReaderLock()
             End Try
         End If
         m_bNeedUpdateNextLoadTime = True
@@ -1447,7 +1447,7 @@ Public Class ClipLoader
                 End If
             Catch ex As Exception
             Finally
-                m_Locker.ReleaseReaderLock()
+                If m_Locker.IsReaderLockHeld Then m_Locker.ReleaseReaderLock()
             End Try
         End If
         Return bRet
