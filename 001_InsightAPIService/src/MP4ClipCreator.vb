@@ -146,9 +146,11 @@ Public Class MP4ClipCreator
         m_ClipCamCtrlList = New Dictionary(Of Integer, ClipLoader)
 
         ' Doubled slashes or backslashes collapse into one backslash. C:\\Clips\\a.avi becomes
-        ' C:\Clips\a.avi.
+        ' C:\Clips\a.avi. The leading two of a network share path (\\server\share\a.avi) stay.
+        Dim bSharePath As Boolean = clipfn.StartsWith("\\")
         clipfn = clipfn.Replace("//", "\")
         clipfn = clipfn.Replace("\\", "\")
+        If bSharePath Then clipfn = "\" & clipfn
 
         Try
             ' Spaces in the first six characters become underscores. A name shorter than six
