@@ -571,6 +571,9 @@ Public Class ClipLoader
                             End If
                         Else
                             i += 16
+                            ' The skipped record's audio flag, and its wave-format block.
+                            If (retBuf(i) = 1) Then i += 20
+                            i += 1
                         End If
                         If (iLastIndex < FileIndex) Then
                             iLastIndex = FileIndex
@@ -1212,7 +1215,7 @@ Public Class ClipLoader
                                 End If
                             End If
                             If (Not m_bNeedClipSplit) Then 'If Frame Time is ok, we still need to check FrameRate of Audio format
-                                If (Not (Math.Abs(m_PrevVUnit.gfps - cVideoFrameUnit.gfps) < 0.2 AndAlso m_PrevVUnit.gWfx.wFormatTag = cVideoFrameUnit.gWfx.wFormatTag AndAlso _
+                                If (Not (Math.Abs(m_PrevVUnit.gfps - cVideoFrameUnit.gfps) < cDeltaFpsDiff AndAlso m_PrevVUnit.gWfx.wFormatTag = cVideoFrameUnit.gWfx.wFormatTag AndAlso _
                                         m_PrevVUnit.gWfx.nSamplesPerSec = cVideoFrameUnit.gWfx.nSamplesPerSec AndAlso m_PrevVUnit.gWfx.nChannels = cVideoFrameUnit.gWfx.nChannels) OrElse _
                                         Not (m_PrevVUnit.gWfx.nBlockAlign = cVideoFrameUnit.gWfx.nBlockAlign)) Then
                                     m_bNeedClipSplit = True
@@ -1398,7 +1401,13 @@ Public Class ClipLoader
         ' Between frame removals, the cached time is returned without peeking at the queue
         ' again.
         If (m_bNeedUpdateNextLoadTime) Then
-            cVideoFrameUnit = m_VideoFrameQueue.Peek()
+            Try
+                m_Locker.AcquireReaderLock(50)
+                cVideoFrameUnit = m_VideoFrameQueue.Peek()
+            Catch ex As Exception
+            Finally
+                If m_Locker.IsReaderLockHeld Then m_Locker.ReleaseReaderLock()
+            End Try
             If (Not cVideoFrameUnit Is Nothing) Then
                 m_NextLoadTime = cVideoFrameUnit.gFrameTime
             End If
@@ -1409,10 +1418,9 @@ Public Class ClipLoader
     End Function
 
     Public Function GetNextLoadAudioSampleTime(ByRef nTime As DateTime, ByRef bNoMoreSamples As Boolean) As Boolean
-        ' An empty audio queue always reports bNoMoreSamples True, whether or not the clip has
-        ' ended.
+        ' An empty audio queue reports bNoMoreSamples True only once the clip has ended.
         If (m_AudioSampleQueue Is Nothing OrElse m_AudioSampleQueue.Count = 0) Then
-            bNoMoreSamples = True
+            bNoMoreSamples = m_bReachEndOfClip
             Return False
         End If
         Dim bRet As Boolean = False
@@ -1424,7 +1432,13 @@ Public Class ClipLoader
             Return bRet
         End If
         Dim cSample As AudioSample = Nothing
-        cSample = m_AudioSampleQueue.Peek()
+        Try
+            m_Locker.AcquireReaderLock(50)
+            cSample = m_AudioSampleQueue.Peek()
+        Catch ex As Exception
+        Finally
+            If m_Locker.IsReaderLockHeld Then m_Locker.ReleaseReaderLock()
+        End Try
         If (Not cSample Is Nothing) Then
             nTime = cSample.StartTime
         End If
@@ -1694,7 +1708,7 @@ Public Class ClipLoader
                 Next
             End If
             DstData = m_RGBImgROI
-            DstDataLen = m_RGBImgROISize
+            DstDataLen = CopyLen
             DstWidth = w
             DstHeight = h
             bRet = True
