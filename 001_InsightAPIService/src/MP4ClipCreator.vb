@@ -473,6 +473,7 @@ Public Class MP4ClipCreator
                 g = Graphics.FromImage(bm)
                 g.FillRectangle(grayBrush, New Rectangle(0, 0, bm.Width, bm.Height))
                 g.DrawString("No Video", font, rectBrush, 0, 0)
+                font.Dispose()
 
                 Dim tStartX As Integer = lRec.Left + ((lRec.Width - tX) >> 1)
                 ' This is the bottom edge of the vertically centred text box in top-down
@@ -494,6 +495,8 @@ Public Class MP4ClipCreator
                 End If
             End Try
         Next
+        rectBrush.Dispose()
+        grayBrush.Dispose()
     End Sub
 
     Private Function BurnTimeStamp_RGB24(ByVal ImageDataAddr As IntPtr, ByVal sLogobmp As Bitmap, ByVal ImageWidth As Integer) As Boolean
@@ -1055,6 +1058,7 @@ normal_exit:
             ' 100 (125 * 0.8).
             m_Progress = CType((m_Progress / ExeProgressScaler), Integer)
         End If
+        m_bGo = False
         m_ThreadGenerateClip = Nothing
     End Sub
 
