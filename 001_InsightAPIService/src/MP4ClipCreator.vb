@@ -146,9 +146,11 @@ Public Class MP4ClipCreator
         m_ClipCamCtrlList = New Dictionary(Of Integer, ClipLoader)
 
         ' Doubled slashes or backslashes collapse into one backslash. C:\\Clips\\a.avi becomes
-        ' C:\Clips\a.avi.
+        ' C:\Clips\a.avi. The leading two of a network share path (\\server\share\a.avi) stay.
+        Dim bSharePath As Boolean = clipfn.StartsWith("\\")
         clipfn = clipfn.Replace("//", "\")
         clipfn = clipfn.Replace("\\", "\")
+        If bSharePath Then clipfn = "\" & clipfn
 
         Try
             ' Spaces in the first six characters become underscores. A name shorter than six
@@ -254,11 +256,11 @@ Public Class MP4ClipCreator
 
     Public Property ClipStatus() As TimeRangeClipBase.ClipState Implements IClipCreator.ClipStatus
         Get
-            ' 0 to 99 maps to state 0 and exactly 100 maps to state 1. Any other value,
-            ' including -1, maps to state -1.
-            If m_Progress >= 0 AndAlso m_Progress < 100 Then
+            ' A reported progress of 0 to 99 maps to state 0 and exactly 100 maps to state 1.
+            ' Any other value, including -1, maps to state -1.
+            If Progress >= 0 AndAlso Progress < 100 Then
                 Return CType(0, TimeRangeClipBase.ClipState)
-            ElseIf m_Progress = 100 Then
+            ElseIf Progress = 100 Then
                 Return CType(1, TimeRangeClipBase.ClipState)
             Else
                 Return CType(-1, TimeRangeClipBase.ClipState)
@@ -471,6 +473,7 @@ Public Class MP4ClipCreator
                 g = Graphics.FromImage(bm)
                 g.FillRectangle(grayBrush, New Rectangle(0, 0, bm.Width, bm.Height))
                 g.DrawString("No Video", font, rectBrush, 0, 0)
+                font.Dispose()
 
                 Dim tStartX As Integer = lRec.Left + ((lRec.Width - tX) >> 1)
                 ' This is the bottom edge of the vertically centred text box in top-down
@@ -492,6 +495,8 @@ Public Class MP4ClipCreator
                 End If
             End Try
         Next
+        rectBrush.Dispose()
+        grayBrush.Dispose()
     End Sub
 
     Private Function BurnTimeStamp_RGB24(ByVal ImageDataAddr As IntPtr, ByVal sLogobmp As Bitmap, ByVal ImageWidth As Integer) As Boolean
@@ -1045,14 +1050,15 @@ normal_exit:
             If m_bAttachFileEndWatermark Then BurnAVICheckSum(strMP4FileName)
         End If
 
-        ' write final progress value
-        m_Progress = 100
+        ' write final progress value (a failed clip keeps -1)
+        If m_Progress <> -1 Then m_Progress = 100
         'adjust progress to make overall progress linear
         If m_bMakeExe Then
             ' With an executable, this stores 125, so the Progress property reports exactly
             ' 100 (125 * 0.8).
             m_Progress = CType((m_Progress / ExeProgressScaler), Integer)
         End If
+        m_bGo = False
         m_ThreadGenerateClip = Nothing
     End Sub
 

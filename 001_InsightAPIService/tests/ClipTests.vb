@@ -90,6 +90,39 @@ Public Class ClipTests
     End Sub
 
     <Fact>
+    Public Sub ClipWhoseFileCannotBeWrittenReportsAnError()
+        ' A folder where the clip file goes makes the writer fail.
+        Dim first = RequestClip("clips/mp4", 1, 5, "admin")
+        Do While Status(first) < 100
+            Threading.Thread.Sleep(100)
+        Loop
+        Dim file = CStr(Listed(first)("FileName"))
+        _Client.DeleteAsync($"clips/{first}?token={Token("admin")}").Result.EnsureSuccessStatusCode()
+        IO.Directory.CreateDirectory(file)
+        Try
+            Dim id = RequestClip("clips/mp4", 1, 5, "admin")
+            Threading.SpinWait.SpinUntil(Function() {100, -1}.Contains(Status(id)), 60000)
+            Threading.Thread.Sleep(1000)
+            Assert.Equal(-1, Status(id))
+            _Client.DeleteAsync($"clips/{id}?token={Token("admin")}").Result.EnsureSuccessStatusCode()
+        Finally
+            IO.Directory.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClipForAnExecutableIsCompleteAtTheEnd()
+        Dim startTime = DateTimeOffset.FromUnixTimeSeconds(Start).LocalDateTime
+        Dim clip As New AVIClipCreator(1, "admin", "admin123", 1, "127.0.0.1", 41001, startTime, startTime.AddSeconds(5),
+                                       IO.Path.Combine(IO.Path.GetTempPath(), $"exe{Guid.NewGuid():N}.avi"), True, False, False)
+        clip.StartClipProcessing()
+        Threading.SpinWait.SpinUntil(Function() clip.Progress = 100, 60000)
+        clip.Close()
+        IO.File.Delete(clip.FileName)
+        Assert.Equal(TimeRangeClipBase.ClipState.Complete, clip.ClipStatus)
+    End Sub
+
+    <Fact>
     Public Sub ClipOfAnUnknownCameraOrWithoutClipGrantFailsAndTheServiceGoesOn()
         ' The clip thread reports a failed clip on the console; an exception that escaped it would end the service.
         Dim output As New IO.StringWriter(), saved = Console.Out
