@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Diagnostics;
 using System.Drawing;
 using System.Linq;
 using System.Reflection;
@@ -162,6 +163,75 @@ public class ViewerTests
 
             var rewound = After(() => viewer.SendPlaybackCommand(PlaybackCommand.Rewind), 12).Skip(2).ToList();
             Assert.True(rewound.Last() < rewound.First());
+        }
+        finally { viewer.DestroyConnection(); }
+    }
+
+    static T Field<T>(object owner, string name) =>
+        (T)owner.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(owner);
+
+    [Fact]
+    public void PlaybackRequestsReturnAndTheirFirstFrameComesWithoutAFiveSecondWait()
+    {
+        var viewer = Connected("1");
+        var streamer = Field<CameraStreamer>(viewer, "_streamManager");
+        var frame = new ManualResetEventSlim();
+        streamer.FrameReceived += e => frame.Set();
+        try
+        {
+            // The first request starts the streaming loop; the second comes once its start is more than 5 s past.
+            var watch = Stopwatch.StartNew();
+            viewer.GotoPlaybackTime(TenOClock.UtcDateTime, true);
+            Assert.True(frame.Wait(3000));
+            Assert.InRange(watch.Elapsed, TimeSpan.Zero, TimeSpan.FromSeconds(3));
+
+            Thread.Sleep(6000);
+            watch.Restart();
+            viewer.GotoPlaybackTime(TenOClock.UtcDateTime, true);
+            Assert.InRange(watch.Elapsed, TimeSpan.Zero, TimeSpan.FromSeconds(3));
+        }
+        finally { viewer.DestroyConnection(); }
+    }
+
+    [Fact]
+    public void StepAfterPauseLeavesOneStreamingLoop()
+    {
+        var viewer = Connected("1");
+        var streamer = Field<CameraStreamer>(viewer, "_streamManager");
+        var frame = new ManualResetEventSlim();
+        streamer.FrameReceived += e => frame.Set();
+        try
+        {
+            viewer.GotoPlaybackTime(TenOClock.UtcDateTime, true);
+            Assert.True(frame.Wait(20000));
+            viewer.SendPlaybackCommand(PlaybackCommand.Pause);
+            Thread.Sleep(1000);
+            var pausedLoop = Field<Thread>(streamer, "m_Thread");
+
+            viewer.SendPlaybackCommand(PlaybackCommand.Step);
+
+            Assert.True(pausedLoop.Join(10000));
+            Assert.True(Field<Thread>(streamer, "m_Thread").IsAlive);
+        }
+        finally { viewer.DestroyConnection(); }
+    }
+
+    [Fact]
+    public void EachFrameShownReleasesTheImageShownBefore()
+    {
+        var panel = new Panel { Size = new Size(320, 240) };
+        var viewer = Viewer("1");
+        viewer.InitialiseUILicensed(panel, null);
+        viewer.Connect(true);
+        var picture = (PictureBox)panel.Controls[0];
+        var shown = new List<Image>();
+        Field<CameraStreamer>(viewer, "_streamManager").FrameReceived += e => { lock (shown) shown.Add(picture.Image); };
+        try
+        {
+            viewer.GotoPlaybackTime(TenOClock.UtcDateTime, true);
+            Assert.True(SpinWait.SpinUntil(() => { lock (shown) return shown.Count >= 3; }, 20000));
+
+            lock (shown) Assert.Throws<ArgumentException>(() => shown[0].Width);
         }
         finally { viewer.DestroyConnection(); }
     }

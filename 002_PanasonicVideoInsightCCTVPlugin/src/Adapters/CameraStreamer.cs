@@ -175,10 +175,10 @@ namespace Adapters
             lock (m_streamingLock)
                 requestManager.SetPlaybackTime(date, m_CameraInfo);
 
-            // m_Abort is set only by the timer in ThreadAbort, so this branch blocks for another 5
-            // seconds once a prior wait has expired.
+            // m_Abort is set only by the timer in ThreadAbort, so once a prior wait has expired a
+            // new 5-second wait starts, on a pool thread rather than the caller's.
             if (m_Abort)
-                ThreadAbort();
+                System.Threading.Tasks.Task.Run(() => ThreadAbort());
         }
 
         public void Restart()
@@ -217,15 +217,15 @@ namespace Adapters
 
                 m_Logging.Log(LogLevel.Debug, "Lumexis Playback - StartStreaming for camera :" + m_CameraInfo.Id + ".");
                 m_Thread.Start();
-                // Because of ThreadAbort, starting a thread blocks the caller for about 5 seconds
-                // while m_Abort is raised.
-                ThreadAbort();
+                // ThreadAbort waits about 5 seconds before m_Abort is raised, so it runs on a pool
+                // thread rather than blocking the caller (and the streaming lock it may hold).
+                System.Threading.Tasks.Task.Run(() => ThreadAbort());
             }
         }
 
         /// <summary>
-        /// This only clears the flag. The loop finishes its current pass, including any wait on
-        /// m_Reset, before it exits.
+        /// This only clears the flag. The loop finishes its current pass, or its wait on m_Reset,
+        /// before it exits.
         /// </summary>
         public void Stop()
         {
@@ -238,7 +238,7 @@ namespace Adapters
             AutoResetEvent autoEvent = new AutoResetEvent(false);
             m_Abort = false;
             // The timer fires once, after 5 seconds. It sets m_Abort and releases the wait, so
-            // this call always blocks its caller for about 5 seconds.
+            // this call always blocks its thread for about 5 seconds.
             using (System.Threading.Timer timer = new System.Threading.Timer(new TimerCallback((state) => { Abort(autoEvent); }), null, (int)TimeSpan.FromSeconds(5).TotalMilliseconds, Timeout.Infinite))
             {
                 autoEvent.WaitOne();
@@ -256,12 +256,13 @@ namespace Adapters
         }
 
         /// <summary>
-        /// Streaming is stopped before the event and the request manager are disposed, so the loop
-        /// ends on its own flag.
+        /// Streaming is stopped and a paused loop woken before the event and the request manager
+        /// are disposed, so the loop ends on its own flag.
         /// </summary>
         public void Dispose()
         {
             Stop();
+            m_Reset.Set();
             m_Reset.Dispose();
             requestManager.Dispose();
         }
@@ -288,6 +289,9 @@ namespace Adapters
                     // Each pass waits on m_Reset. Seek and Restart set it, and ResetFrameSignal
                     // clears it, which pauses playback.
                     m_Reset.WaitOne();
+                    // A loop stopped while it waited, or replaced by a newer one, ends here.
+                    if (!IsStreaming || m_Thread != Thread.CurrentThread)
+                        break;
 
                     PanasonicVideoInsightImage result = new PanasonicVideoInsightImage();
 
@@ -302,8 +306,10 @@ namespace Adapters
                         RaiseCameraStarted(new CameraStartedEventArgs(m_CameraInfo));
                     }
 
-                    // The picture box image is replaced from the streaming thread on every frame.
-                    m_Picture.Image = result.Image;
+                    // The picture box image is replaced on the control's thread on every frame, and
+                    // the image it showed before is released.
+                    MethodInvoker show = delegate { Image previous = m_Picture.Image; m_Picture.Image = result.Image; previous?.Dispose(); };
+                    if (m_Picture.InvokeRequired) m_Picture.Invoke(show); else show();
                     // When a seek asked for a restart, one frame is shown at the new time and then
                     // the signal is cleared. The loop then waits for the next Seek or Restart.
                     if (m_ResetTime)
