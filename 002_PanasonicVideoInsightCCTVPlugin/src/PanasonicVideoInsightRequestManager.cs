@@ -182,13 +182,13 @@ namespace PanasonicVideoInsightCCTVPlugin
                 var timeBytes = content.Skip(content.Count() - 16).Take(4).ToArray();
 
                 var image = new PanasonicVideoInsightImage();
-                using (Stream str = new MemoryStream(imageBytes))
-                {
-                    image.Image = Image.FromStream(str);
-                    // The trailer value is read with the machine's byte order and treated as Unix
-                    // seconds (a 32-bit unsigned value reaches the year 2106).
-                    image.TimeStamp = DateTimeOffset.FromUnixTimeSeconds(BitConverter.ToUInt32(timeBytes, 0));
-                }
+                // GDI+ reads the image from its stream for the image's whole life, so the stream is
+                // left open here (a MemoryStream holds nothing but the bytes).
+                Stream str = new MemoryStream(imageBytes);
+                image.Image = Image.FromStream(str);
+                // The trailer value is read with the machine's byte order and treated as Unix
+                // seconds (a 32-bit unsigned value reaches the year 2106).
+                image.TimeStamp = DateTimeOffset.FromUnixTimeSeconds(BitConverter.ToUInt32(timeBytes, 0));
 
                 return image;
             }
@@ -224,11 +224,11 @@ namespace PanasonicVideoInsightCCTVPlugin
                 };
 
                 var url = string.Format("cameras/{0}/ptz/presets", device.ExternalId);
-                ptzPresets = httpRequestManager.SendHttpGetRequest<ArrayOfPtzPreset>(url, queryParams);
+                ptzPresets = httpRequestManager.SendHttpGetRequest<ArrayOfPtzPreset>(url, queryParams) ?? new ArrayOfPtzPreset();
             });
 
-            // If the request yields null, ptzPresets is null at this point, since there is no
-            // fallback object here, unlike the list methods above.
+            // A request that yields null is replaced with an empty list, as in the list methods
+            // above.
             return ptzPresets.PtzPresets;
         }
 
@@ -259,11 +259,13 @@ namespace PanasonicVideoInsightCCTVPlugin
 
                 // This request only checks that the server accepts the new token; its body is not
                 // used.
-                var response = httpRequestManager.SendHttpGetRequest("authenticate", new NameValueCollection { { "token", token } });
-                if (response.StatusCode != System.Net.HttpStatusCode.OK)
+                using (var response = httpRequestManager.SendHttpGetRequest("authenticate", new NameValueCollection { { "token", token } }))
                 {
-                    throw new HttpException((int)response.StatusCode,
-                        $"Unable to log into VideoInsight as {recorderData.HttpConnectionOptions.Username}{Environment.NewLine}reason: {response.ReasonPhrase}{Environment.NewLine}Request:{response.RequestMessage}{Environment.NewLine}Code:{response.StatusCode.ToString()}");
+                    if (response.StatusCode != System.Net.HttpStatusCode.OK)
+                    {
+                        throw new HttpException((int)response.StatusCode,
+                            $"Unable to log into VideoInsight as {recorderData.HttpConnectionOptions.Username}{Environment.NewLine}reason: {response.ReasonPhrase}{Environment.NewLine}Request:{response.RequestMessage}{Environment.NewLine}Code:{response.StatusCode.ToString()}");
+                    }
                 }
             }
             catch (Exception e)
