@@ -170,7 +170,10 @@ namespace PanasonicVideoInsightCCTVPlugin
         private void _streamManager_CameraStarted(CameraStreamer.CameraStartedEventArgs e)
         {
             _loggingOracle.Log(LogLevel.Info, $"Stream has started successfully {e.CameraInfo.Name}");
-            this._currentControl.HideAll();
+            this._videoWindow?.Invoke((MethodInvoker)delegate
+            {
+                this._currentControl.HideAll();
+            });
         }
 
         private void _streamManager_CameraError(CameraStreamer.CameraErrorEventArgs e)
@@ -197,6 +200,8 @@ namespace PanasonicVideoInsightCCTVPlugin
             _videoWindow.DoubleClick -= OnVideoWindowDoubleClick;
             _videoWindow.Click -= OnVideoWindowClick;
             _videoWindow.DoubleClick -= OnVideoWindowDoubleClick;
+            if (_videoWindow.Parent != null)
+                _videoWindow.Parent.SizeChanged -= OnParentPanelSize;
 
 
             // remove the streamManager events
@@ -330,13 +335,14 @@ namespace PanasonicVideoInsightCCTVPlugin
             catch (Exception exc)
             {
                 // Only a failure whose message contains "ScaleValueTooLarge" stops the stream and
-                // is rethrown; any other exception from Seek is swallowed, so the command silently
-                // has no effect.
+                // is rethrown as an unrecognised command; any other exception from Seek is rethrown
+                // as it is.
                 if (exc.Message.Contains("ScaleValueTooLarge"))
                 {
                     this._streamManager.Stop();
                     throw new Exception($"Unrecognised playback command {request.Command} for {_info.Name}", exc);
                 }
+                throw;
             }
         }
 
@@ -392,6 +398,8 @@ namespace PanasonicVideoInsightCCTVPlugin
                     _ptzController.DigitalPtzCommand(request.GetPtzCommand(), request.GetStopFlag());
                     return;
                 }
+                if (_currentMode == StreamMode.Playback)
+                    return;
             }
 
             PluginDescription.PanasonicVideoInsightPTZController.SendPTZCommand(_loggingOracle, request, _api);
