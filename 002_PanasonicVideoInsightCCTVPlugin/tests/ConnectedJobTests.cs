@@ -115,6 +115,29 @@ public class ConnectedJobTests
     }
 
     [Fact]
+    public void LogsAddedLaterAtTheLatestReportedTimeAreReportedOnceEach()
+    {
+        var recorder = RefreshedRecorder();
+        PanasonicVideoInsightRecorderDataConnectionManager.Instance.RegisterRecorder(null, recorder);
+        try
+        {
+            var log = Connection.s_activePersistedConnections[recorder.Id].Logger;
+            var time = DateTime.Now.AddSeconds(2);
+            // Read server by server, newest first: "Second" comes before the reported "First", "Third" after it.
+            _service.AddSystemLog(2, 0, 4, "First", time);
+            Assert.True(SpinWait.SpinUntil(() => Copy(log.QueuedEvents).Count == 1, 10000));
+            _service.AddSystemLog(1, 0, 4, "Second", time);
+            Assert.True(SpinWait.SpinUntil(() => Copy(log.QueuedEvents).Count == 2, 10000));
+            _service.AddSystemLog(2, 0, 4, "Third", time);
+            Assert.True(SpinWait.SpinUntil(() => Copy(log.QueuedEvents).Count == 3, 10000));
+            Thread.Sleep(3000);
+
+            Assert.Equal(new[] { "First", "Second", "Third" }, Copy(log.QueuedEvents).Select(e => e.Description));
+        }
+        finally { PanasonicVideoInsightRecorderDataConnectionManager.Instance.StopRecorderConnection(recorder.Id); }
+    }
+
+    [Fact]
     public void StoppingThePersistedConnectionEndsItsMonitoring()
     {
         var recorder = RefreshedRecorder();

@@ -103,8 +103,10 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 			// map, and the timer retries it.
 			PanasonicVideoInsightConnectionDetails idleConnectionDetails = ToIdleConnectionDetails(deviceInfo);
 			// The connection is registered as active before the ping, so the idle overload can
-			// find it and move it to the idle map when the ping fails.
-			s_activePersistedConnections[idleConnectionDetails.Id] = idleConnectionDetails;
+			// find it and move it to the idle map when the ping fails. Both maps are written
+			// under idleConnectionsLocker, as the timer thread writes them too.
+			lock (idleConnectionsLocker)
+				s_activePersistedConnections[idleConnectionDetails.Id] = idleConnectionDetails;
 
 			if (!PingAndActivatePersistedConnection(idleConnectionDetails))
 			{
@@ -206,15 +208,16 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 			if (s_activePersistedConnections.TryGetValue(deviceId, out var value))
 			{
 				MakePersistedConnectionIdle(value);
-				s_activePersistedConnections.Remove(deviceId);
+				lock (idleConnectionsLocker)
+					s_activePersistedConnections.Remove(deviceId);
 			}
 			PanasonicVideoInsightConnectionDetails panasonicVideoInsightConnectionDetails = value ?? idleValue;
 			panasonicVideoInsightConnectionDetails?.Logger?.LogInformation(panasonicVideoInsightConnectionDetails.DeviceInfo, "Connection was stopped");
 		}
 
 		/// <summary>
-		/// Clearing IsActive ends both monitor loops once they finish their current sleep. The
-		/// threads are not joined.
+		/// Clearing IsActive ends both monitor loops once they finish their current sleep, unless a
+		/// reactivation came first; then its new threads replace them. The threads are not joined.
 		/// </summary>
 		private static void MakePersistedConnectionIdle(PanasonicVideoInsightConnectionDetails persistedConnectionDetails)
 		{
@@ -239,9 +242,9 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 			}
 			if (s_activePersistedConnections.ContainsKey(persistedConnectionDetails.Id))
 			{
-				s_activePersistedConnections.Remove(persistedConnectionDetails.Id);
 				lock (idleConnectionsLocker)
 				{
+					s_activePersistedConnections.Remove(persistedConnectionDetails.Id);
 					s_idleConnections[persistedConnectionDetails.Id] = persistedConnectionDetails;
 				}
 				// The retry timer is rearmed so the first retry runs 10 s after going idle and
@@ -259,8 +262,8 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 					try
 					{
 						// If a retry succeeds, IsActive is set and fresh monitor threads are
-						// started. Threads from an earlier activation exit only once they see
-						// IsActive as false.
+						// started. Threads from an earlier activation exit once they see that
+						// they have been replaced.
 						if (PingAndActivatePersistedConnection(item))
 						{
 							s_idleConnections.Remove(item.Id);
@@ -293,7 +296,8 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 			// This short delay lets the Online states seeded at start be reported before the first
 			// poll.
 			Thread.Sleep(TimeSpan.FromMilliseconds(500.0));
-			while (panasonicVideoInsightConnectionDetails.IsActive)
+			// A thread that a later activation has replaced ends as well.
+			while (panasonicVideoInsightConnectionDetails.IsActive && panasonicVideoInsightConnectionDetails.CameraStatusMonitorThread == Thread.CurrentThread)
 			{
 				try
 				{
@@ -351,7 +355,8 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				logger.LogError("Event monitor thread started without connection details");
 				return;
 			}
-			while (panasonicVideoInsightConnectionDetails.IsActive)
+			// A thread that a later activation has replaced ends as well.
+			while (panasonicVideoInsightConnectionDetails.IsActive && panasonicVideoInsightConnectionDetails.EventMonitorThread == Thread.CurrentThread)
 			{
 				try
 				{
@@ -380,10 +385,14 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 			foreach (SystemLog item in list)
 			{
 				DateTimeOffset logTime;
-				// The loop stops at the first log already reported at the previous latest
-				// timestamp, or at the first unparseable time. Everything after that entry in the
-				// batch is dropped for this round.
-				if (persistedConnectionDetails.LogsAtLatestTime.Contains(item.LogID) || !DateTimeOffset.TryParse(item.LogTime, out logTime))
+				// A log already reported at the previous latest timestamp is skipped, as logs of one
+				// time come in no set order. The loop stops at the first unparseable time;
+				// everything after that entry in the batch is dropped for this round.
+				if (persistedConnectionDetails.LogsAtLatestTime.Contains(item.LogID))
+				{
+					continue;
+				}
+				if (!DateTimeOffset.TryParse(item.LogTime, out logTime))
 				{
 					break;
 				}
@@ -393,7 +402,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				{
 					break;
 				}
-				if (logTime > lastLogTime)
+				if (logTime >= lastLogTime)
 				{
 					lastLogTime = logTime;
 					systemLog = item;
