@@ -123,12 +123,12 @@ public class ConnectedJobTests
         {
             var log = Connection.s_activePersistedConnections[recorder.Id].Logger;
             var time = DateTime.Now.AddSeconds(2);
-            // Read server by server, newest first: "Second" comes before the reported "First", "Third" after it.
-            _service.AddSystemLog(2, 0, 4, "First", time);
+            // Logs of one time are read server by server: "Second" (server 2) comes after the reported "First".
+            _service.AddSystemLog(1, 0, 4, "First", time);
             Assert.True(SpinWait.SpinUntil(() => Copy(log.QueuedEvents).Count == 1, 10000));
-            _service.AddSystemLog(1, 0, 4, "Second", time);
+            _service.AddSystemLog(2, 0, 4, "Second", time);
             Assert.True(SpinWait.SpinUntil(() => Copy(log.QueuedEvents).Count == 2, 10000));
-            _service.AddSystemLog(2, 0, 4, "Third", time);
+            _service.AddSystemLog(1, 0, 4, "Third", time);
             Assert.True(SpinWait.SpinUntil(() => Copy(log.QueuedEvents).Count == 3, 10000));
             Thread.Sleep(3000);
 
