@@ -188,7 +188,7 @@ namespace Adapters
             // to 1.
             m_Time = 1;
             RequestFrame(DateTimeOffset.Now);
-            bool result = m_Reset.Set();
+            m_Reset.Set();
             StartStreamingThread();
         }
 
@@ -198,7 +198,7 @@ namespace Adapters
             m_Time = time;
             lock (m_streamingLock)
             {
-                bool result = m_Reset.Set();
+                m_Reset.Set();
                 StartStreamingThread();
             }
         }
@@ -252,7 +252,7 @@ namespace Adapters
         {
             AutoResetEvent autoEvent = stateInfo as AutoResetEvent;
             m_Abort = true;
-            bool result = autoEvent.Set();
+            autoEvent.Set();
         }
 
         /// <summary>
