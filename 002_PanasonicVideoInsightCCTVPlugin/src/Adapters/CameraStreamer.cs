@@ -136,7 +136,7 @@ namespace Adapters
         private Thread m_Thread = null;
         private ManualResetEvent m_Reset = new ManualResetEvent(false);
         private object m_streamingLock = new object();
-        private object m_bitmapLock = new object();
+        private object m_isStreamingLock = new object();
         double m_Time = 0;
         bool m_ResetTime = false;
         private PictureBox m_Picture;
@@ -212,7 +212,7 @@ namespace Adapters
                 m_Thread = new Thread(MainLoop);
                 m_Thread.IsBackground = true;
 
-                lock (m_bitmapLock)
+                lock (m_isStreamingLock)
                     IsStreaming = true;
 
                 m_Logging.Log(LogLevel.Debug, "Lumexis Playback - StartStreaming for camera :" + m_CameraInfo.Id + ".");
@@ -229,7 +229,7 @@ namespace Adapters
         /// </summary>
         public void Stop()
         {
-            lock (m_bitmapLock)
+            lock (m_isStreamingLock)
                 IsStreaming = false;
         }
 
@@ -388,7 +388,7 @@ namespace Adapters
         {
             showingGreenLight = false;
 
-            lock (m_bitmapLock)
+            lock (m_isStreamingLock)
                 IsStreaming = false;
 
             RaiseAuthenticationFailed(new AuthenticationFailedEventArgs(m_CameraInfo, ex));
