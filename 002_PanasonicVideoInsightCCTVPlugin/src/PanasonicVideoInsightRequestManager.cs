@@ -184,8 +184,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                 var image = new PanasonicVideoInsightImage();
                 // GDI+ reads the image from its stream for the image's whole life, so the stream is
                 // left open here (a MemoryStream holds nothing but the bytes).
-                Stream str = new MemoryStream(imageBytes);
-                image.Image = Image.FromStream(str);
+                image.Image = Image.FromStream(new MemoryStream(imageBytes));
                 // The trailer value is read with the machine's byte order and treated as Unix
                 // seconds (a 32-bit unsigned value reaches the year 2106).
                 image.TimeStamp = DateTimeOffset.FromUnixTimeSeconds(BitConverter.ToUInt32(timeBytes, 0));
@@ -209,7 +208,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                 };
 
                 var url = string.Format("cameras/{0}/ptz", device.ExternalId);
-                var response = httpRequestManager.SendHttpGetRequest<string>(url, queryParams);
+                httpRequestManager.SendHttpGetRequest<string>(url, queryParams);
             });
         }
 
