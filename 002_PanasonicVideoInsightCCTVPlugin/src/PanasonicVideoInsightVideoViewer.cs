@@ -137,10 +137,10 @@ namespace PanasonicVideoInsightCCTVPlugin
 
             // The camera's frame rate is looked up once per connection and handed to the
             // streamer.
-            uint methodInUse = (uint)_api.GetStatusForCamera(_currentCamera).FrameRate;
+            uint frameRate = (uint)_api.GetStatusForCamera(_currentCamera).FrameRate;
 
             _streamManager = new CameraStreamer(_videoWindow, _info, _recorderData,
-                methodInUse, _loggingOracle);
+                frameRate, _loggingOracle);
 
 
             _streamManager.CameraError += _streamManager_CameraError;
