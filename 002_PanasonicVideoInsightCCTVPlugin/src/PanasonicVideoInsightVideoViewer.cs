@@ -188,8 +188,7 @@ namespace PanasonicVideoInsightCCTVPlugin
 
         public bool IsConnected()
         {
-            var result = this._api != null && this._streamManager != null;
-            return result;
+            return this._api != null && this._streamManager != null;
         }
 
         public void DestroyConnection()
@@ -355,7 +354,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             // Without startPlayback the command is None. SendPlaybackCommand still seeks to the
             // time and then returns at the None case without setting a speed.
             request.Command = (startPlayback) ? PlaybackCommand.Play : PlaybackCommand.None;
-            request.Time = (DateTimeOffset)(time);
+            request.Time = time;
 
             this.SendPlaybackCommand(request);
         }
