@@ -410,7 +410,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				// An event code that is not defined in EventType is mapped to -1 for the
 				// transition lookup. The event name passed to QueueEvent still uses the raw code.
 				EventType eventType = Enum.IsDefined(typeof(EventType), item.LogType) ? (EventType)item.LogType : EventType.Unknown;
-				IXLAVO.Integriti.Integration.Interface.Transitions transition = IXLAVO.Integriti.Integration.Interface.InterfaceFactory.GetEventType((Enum)eventType, IXLAVO.Integriti.Integration.Interface.Transitions.Unknown, null);
+				IXLAVO.Integriti.Integration.Interface.Transitions transition = IXLAVO.Integriti.Integration.Interface.InterfaceFactory.GetEventType(eventType, IXLAVO.Integriti.Integration.Interface.Transitions.Unknown, null);
 				// A camera id with no match leaves camera null. The event is still queued against
 				// the recorder.
 				persistedConnectionDetails.RecorderData.AllAdvancedCamerasByIdMap.TryGetValue(item.CameraID, out var camera);
