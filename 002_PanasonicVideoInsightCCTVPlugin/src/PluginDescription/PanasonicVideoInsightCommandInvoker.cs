@@ -36,7 +36,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 					var cd = commandData as PanasonicVideoInsightPtzCommandData;
 					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), $"Triggering PTZ preset for {cd.Uri}");
 					// The PTZ move is sent through the session opened and closed around it.
-					SendPtzCommand(log, ProviderDeviceInfo, recData, p =>
+					SendCommand(log, ProviderDeviceInfo, recData, p =>
 					{
 						p.SendCameraToPtzPreset(deviceInfo, cd.Uri);
 					});
@@ -44,7 +44,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				case PanasonicVideoInsightCommandType.TriggerRule:
 					var tc = commandData as PanasonicVITriggerRuleCommandData;
 					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), "Triggering rule through portal, ruleName '" + tc.Rule.PanasonicVIRuleName + "', ruleid '" + ProviderDeviceInfo.Name + "'");
-					SendPtzCommand(log, ProviderDeviceInfo, recData, p =>
+					SendCommand(log, ProviderDeviceInfo, recData, p =>
 					{
 						p.TriggerRule(tc.Rule.PanasonicVIRuleId);
 					});
@@ -58,7 +58,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 		/// <summary>
 		/// Opens one session per command and disposes it afterwards, even when the action throws.
 		/// </summary>
-		private static void SendPtzCommand(LoggingOracle log, InterfaceTypes.DeviceInfo providerDeviceInfo, PanasonicVideoInsightRecorderData recData, Action<PanasonicVideoInsightRequestManager> act)
+		private static void SendCommand(LoggingOracle log, InterfaceTypes.DeviceInfo providerDeviceInfo, PanasonicVideoInsightRecorderData recData, Action<PanasonicVideoInsightRequestManager> act)
 		{
 			using (var provider = new PanasonicVideoInsightRequestManager(log, recData))
 			{
