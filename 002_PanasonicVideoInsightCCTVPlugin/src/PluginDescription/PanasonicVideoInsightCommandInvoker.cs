@@ -33,20 +33,20 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 			switch (commandType)
 			{
 				case PanasonicVideoInsightCommandType.PtzPreset:
-					var cd = commandData as PanasonicVideoInsightPtzCommandData;
-					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), $"Triggering PTZ preset for {cd.Uri}");
+					var ptzData = commandData as PanasonicVideoInsightPtzCommandData;
+					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), $"Triggering PTZ preset for {ptzData.Uri}");
 					// The PTZ move is sent through the session opened and closed around it.
 					SendCommand(log, ProviderDeviceInfo, recData, p =>
 					{
-						p.SendCameraToPtzPreset(deviceInfo, cd.Uri);
+						p.SendCameraToPtzPreset(deviceInfo, ptzData.Uri);
 					});
 					return true;
 				case PanasonicVideoInsightCommandType.TriggerRule:
-					var tc = commandData as PanasonicVITriggerRuleCommandData;
-					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), "Triggering rule through portal, ruleName '" + tc.Rule.PanasonicVIRuleName + "', ruleid '" + ProviderDeviceInfo.Name + "'");
+					var ruleData = commandData as PanasonicVITriggerRuleCommandData;
+					log.RecordInfo(deviceInfo, commandType.GetNameAndDescription(), "Triggering rule through portal, ruleName '" + ruleData.Rule.PanasonicVIRuleName + "', ruleid '" + ProviderDeviceInfo.Name + "'");
 					SendCommand(log, ProviderDeviceInfo, recData, p =>
 					{
-						p.TriggerRule(tc.Rule.PanasonicVIRuleId);
+						p.TriggerRule(ruleData.Rule.PanasonicVIRuleId);
 					});
 					return true;
 			}
