@@ -32,14 +32,14 @@ public class DescriptionTests
     public void EveryOtherEntryWithALicenceCheckIsRefused(string entry)
     {
         var recorder = Recorder(new PanasonicVideoInsightRecorderData());
-        var camera = new DeviceInfo { DeviceType = DeviceType.HOST, ParentDevice = recorder };
+        var device = new DeviceInfo { DeviceType = DeviceType.HOST, ParentDevice = recorder };
         var command = IntegrationSerializeHelper.SerializeItem(new PanasonicVITriggerRuleCommandData());
         switch (entry)
         {
             case "BeginPersistedConnection": Assert.Throws<LicenseException>(() => _plugin.BeginPersistedConnection(recorder)); break;
             case "RefreshDevice": Assert.Throws<LicenseException>(() => _plugin.RefreshDevice(recorder)); break;
             case "RefreshChildDevices": Assert.Throws<LicenseException>(() => _plugin.RefreshChildDevices(recorder)); break;
-            case "InvokeCommand": Assert.Throws<LicenseException>(() => _plugin.InvokeCommand(camera, 3, command)); break;
+            case "InvokeCommand": Assert.Throws<LicenseException>(() => _plugin.InvokeCommand(device, 3, command)); break;
         }
     }
 
