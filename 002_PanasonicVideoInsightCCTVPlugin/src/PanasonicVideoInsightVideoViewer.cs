@@ -137,10 +137,10 @@ namespace PanasonicVideoInsightCCTVPlugin
 
             // The camera's frame rate is looked up once per connection and handed to the
             // streamer.
-            uint methodInUse = (uint)_api.GetStatusForCamera(_currentCamera).FrameRate;
+            uint frameRate = (uint)_api.GetStatusForCamera(_currentCamera).FrameRate;
 
             _streamManager = new CameraStreamer(_videoWindow, _info, _recorderData,
-                methodInUse, _loggingOracle);
+                frameRate, _loggingOracle);
 
 
             _streamManager.CameraError += _streamManager_CameraError;
@@ -188,8 +188,7 @@ namespace PanasonicVideoInsightCCTVPlugin
 
         public bool IsConnected()
         {
-            var result = this._api != null && this._streamManager != null;
-            return result;
+            return this._api != null && this._streamManager != null;
         }
 
         public void DestroyConnection()
@@ -355,7 +354,7 @@ namespace PanasonicVideoInsightCCTVPlugin
             // Without startPlayback the command is None. SendPlaybackCommand still seeks to the
             // time and then returns at the None case without setting a speed.
             request.Command = (startPlayback) ? PlaybackCommand.Play : PlaybackCommand.None;
-            request.Time = (DateTimeOffset)(time);
+            request.Time = time;
 
             this.SendPlaybackCommand(request);
         }
