@@ -419,7 +419,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 			persistedConnectionDetails.LastLogTime = lastLogTime;
 			if (systemLog != null)
 			{
-				// This keeps the ids of every log sharing the newest timestamp. GetLogsSince is
+				// This keeps the ids of every log sharing the newest timestamp. GetSystemLogs is
 				// called with that same time next round, and these ids let the loop stop before
 				// reporting them again. The query is lazy, so it runs against this batch each time
 				// it is enumerated.

@@ -55,7 +55,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
             }
             finally
             {
-                // Disposed in finally so the connection closes even when GetCameras throws; no
+                // Disposed in finally so the connection closes even when GetCameraList throws; no
                 // partial list is returned then.
                 requestManager.Dispose();
             }

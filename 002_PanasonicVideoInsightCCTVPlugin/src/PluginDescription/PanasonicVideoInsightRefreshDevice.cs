@@ -33,7 +33,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                 logger.LogDeviceRefresh(deviceInfo);
 
                 // Both lists are cleared first so items removed on the recorder do not linger; if
-                // GetTasks throws, nothing is written back.
+                // GetConfiguredTasks throws, nothing is written back.
                 attributes.TriggerRuleCommands.Clear();
                 attributes.TriggerRules.Clear();
 
