@@ -104,13 +104,13 @@ Public Class ActionController
         Try
             Dim arq As New Elvivex.LIB.CommonCMDHeader()
             arq.IntParameter1 = channel
-            arq.IntParameter2 = 1
+            arq.IntParameter2 = TRIGGER_ON
             Dim hd As Byte() = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, arq)
             Elvivex.LIB.VI.SendRemoteRequest(ip, hd, port)
 
             System.Threading.Thread.Sleep(200)
 
-            arq.IntParameter2 = 0
+            arq.IntParameter2 = TRIGGER_OFF
             hd = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, arq)
             Elvivex.LIB.VI.SendRemoteRequest(ip, hd, port)
             response.StatusCode = Net.HttpStatusCode.OK
