@@ -317,7 +317,7 @@ Public Class CamerasController
         Next
 
         ' Prepare new data
-        Dim fileIndexList(0 To 1439) As Integer
+        Dim fileIDList(0 To 1439) As Integer
         Dim frameIndexList(0 To 1439) As Integer
 
         ' Set log file and streaming info information for each video file
@@ -337,7 +337,7 @@ Public Class CamerasController
         ' Declaration
         Dim requestedTimeStamp As DateTime
         Dim fileID As Integer
-        Dim fileIndex As Integer
+        Dim frameIndex As Integer
         Dim strTimeLineOfFileAndFrameCharacters(0 To 1439) As String
         Dim index As Integer = 0
 
@@ -346,13 +346,13 @@ Public Class CamerasController
                 For index = 0 To 1439
 
                     requestedTimeStamp = oStartSearchDate.Date.AddMinutes(index)
-                    fileIndex = 0
-                    If GetVideoFileAndIndexByTime(vidFiles, requestedTimeStamp, fileID, fileIndex) Then
-                        fileIndexList(index) = fileID
-                        frameIndexList(index) = fileIndex
+                    frameIndex = 0
+                    If GetVideoFileAndIndexByTime(vidFiles, requestedTimeStamp, fileID, frameIndex) Then
+                        fileIDList(index) = fileID
+                        frameIndexList(index) = frameIndex
 
                         writer.Write(Convert.ToByte(motionCheck(index)))
-                        writer.Write(Convert.ToUInt32(fileIndexList(index)))
+                        writer.Write(Convert.ToUInt32(fileIDList(index)))
                         writer.Write(Convert.ToUInt32(frameIndexList(index)))
                     Else
                         writer.Write(Convert.ToByte(0))
