@@ -117,8 +117,7 @@ Public Class AuthenticationController
             Throw New HttpResponseException(oResponseMessage)
         End If
 
-        Dim encryptedString As String = token.Encrypt()
-        Return encryptedString
+        Return token.Encrypt()
     End Function
 
 #End Region

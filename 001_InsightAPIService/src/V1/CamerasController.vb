@@ -72,9 +72,7 @@ Public Class CamerasController
     Public Function GetCameraByID(id As Integer) As Camera
 
         ExceptionHandler.ThrowExceptionOnInvalidCameraID(id)
-        Dim oCamera As Camera = CacheManager.Cameras.Item(id)
-
-        Return oCamera
+        Return CacheManager.Cameras.Item(id)
     End Function
 
     ' http://www.onvif.org/specs/srv/ptz/ONVIF-PTZ-Service-Spec-v1712.pdf

@@ -216,8 +216,7 @@ Namespace V1
                     End If
                 End While
             Catch ex As Exception
-                Dim strError As String = ex.Message
-                Console.WriteLine(strError)
+                Console.WriteLine(ex.Message)
             Finally
                 If aviClip IsNot Nothing Then aviClip.Close()
             End Try
@@ -286,8 +285,7 @@ Namespace V1
                     End If
                 End While
             Catch ex As Exception
-                Dim strError As String = ex.Message
-                Console.WriteLine(strError)
+                Console.WriteLine(ex.Message)
             Finally
                 If aviClip IsNot Nothing Then aviClip.Close()
             End Try
