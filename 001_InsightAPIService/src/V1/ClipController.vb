@@ -230,7 +230,7 @@ Namespace V1
             Dim nPort As Integer = 0
             Dim dateStart As New DateTime(1970, 1, 1, 0, 0, 0, 0)
             Dim dateEnd As New DateTime(1970, 1, 1, 0, 0, 0, 0)
-            Dim aviClip As MP4ClipCreator = Nothing
+            Dim mp4Clip As MP4ClipCreator = Nothing
             dateStart = dateStart.ToLocalTime.AddSeconds(unixStartTime)
             dateEnd = dateEnd.ToLocalTime.AddSeconds(unixEndTime)
             If dateStart.IsDaylightSavingTime Then dateStart = dateStart.AddHours(1)
@@ -257,29 +257,29 @@ Namespace V1
                 Dim _pw As Byte
                 _pw = Nothing
 
-                aviClip = New MP4ClipCreator(strFileName, 0, cams, strServerIP, nPort, oUser.UserName, oUser.Password, oUserToken.SessionID, dateStart, dateEnd, MP4ClipCreator.SyncPlayerClipResolution.NORMAL, 3, False, False, False, Nothing, Nothing, Nothing, True, True, True)
+                mp4Clip = New MP4ClipCreator(strFileName, 0, cams, strServerIP, nPort, oUser.UserName, oUser.Password, oUserToken.SessionID, dateStart, dateEnd, MP4ClipCreator.SyncPlayerClipResolution.NORMAL, 3, False, False, False, Nothing, Nothing, Nothing, True, True, True)
 
-                CacheManager.ClipTasks.TryAdd(clipID, aviClip)
-                aviClip.StartClipProcessing()
+                CacheManager.ClipTasks.TryAdd(clipID, mp4Clip)
+                mp4Clip.StartClipProcessing()
 
                 Dim blnKeepGoing As Boolean = True
                 Dim dateTimeout As DateTime = DateTime.Now.Add(New TimeSpan(0, 30, 0))
                 Dim timeout As Boolean = False
 
-                Dim status = aviClip.ClipStatus
+                Dim status = mp4Clip.ClipStatus
 
                 While blnKeepGoing And Not timeout
                     System.Threading.Thread.Sleep(100)
-                    status = aviClip.ClipStatus
+                    status = mp4Clip.ClipStatus
                     If status < 0 Then
                         ' Error
                         blnKeepGoing = False
                         Return Nothing
                     Else
-                        If aviClip.Progress = 100 Then
+                        If mp4Clip.Progress = 100 Then
                             blnKeepGoing = False
                         Else
-                            blnKeepGoing = String.IsNullOrEmpty(aviClip.StatusMessage) ' Keep going until you encounter a message or get to 100% progress
+                            blnKeepGoing = String.IsNullOrEmpty(mp4Clip.StatusMessage) ' Keep going until you encounter a message or get to 100% progress
                             timeout = DateTime.Now.Ticks > dateTimeout.Ticks
                         End If
                     End If
@@ -287,7 +287,7 @@ Namespace V1
             Catch ex As Exception
                 Console.WriteLine(ex.Message)
             Finally
-                If aviClip IsNot Nothing Then aviClip.Close()
+                If mp4Clip IsNot Nothing Then mp4Clip.Close()
             End Try
 
 
