@@ -3,7 +3,7 @@ Imports System.Web.Http
 
 Namespace V1
 <RoutePrefix("api/v1/security/users")> _
-Public Class PermissionsController
+Public Class UsersController
     Inherits ApiController
 
     Public Sub New()

@@ -4,7 +4,7 @@ Namespace V1
 
 
     <RoutePrefix("api/v1/security/permissions")>
-    Public Class UsersController
+    Public Class PermissionsController
         Inherits ApiController
 
 
