@@ -407,17 +407,15 @@ Public Class CamerasController
                     If foundVf.StartTime <= timestamp Then
                         If Not foundVf.EndTime < timestamp Then
                             ' We Have a hit
-                            Dim vf As VideoFile = foundVf
-                            fileID = vf.FileID
-                            frameIndex = vf.GetFrameIndexByTimeStamp(timestamp)
+                            fileID = foundVf.FileID
+                            frameIndex = foundVf.GetFrameIndexByTimeStamp(timestamp)
                             Exit For
                         End If
                     Else
                         If foundVf.StartTime > timestamp Then
 
                             ' Use the start of the next file after this time.
-                            Dim vf As VideoFile = foundVf
-                            fileID = vf.FileID
+                            fileID = foundVf.FileID
                             frameIndex = 0
                             Exit For
                         End If
@@ -427,8 +425,7 @@ Public Class CamerasController
         Else
             ' Use the start of the first file.
             foundVf = videoFiles(0)
-            Dim vf As VideoFile = foundVf
-            fileID = vf.FileID
+            fileID = foundVf.FileID
             frameIndex = 0
 
         End If
