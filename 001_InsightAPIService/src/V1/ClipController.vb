@@ -85,8 +85,7 @@ Namespace V1
                 ret.ReasonPhrase = "The request could not be processed.  The clip is still being created.  You may wait longer or cancel the clip in progress by sending the appropriate command.  See API documentation for details."
                 Throw New HttpResponseException(ret)
             Else
-                Dim nCameraID As Integer = clipTask.CameraID
-                ExceptionHandler.ThrowExceptionOnNoClipPermission(nCameraID, u)
+                ExceptionHandler.ThrowExceptionOnNoClipPermission(clipTask.CameraID, u)
                 Dim strFileName = clipTask.FileName.Replace(ApplicationManager.GetTempDirectory, "")
                 Dim fs As IO.FileStream = Nothing
                 Try
@@ -307,8 +306,7 @@ Namespace V1
                 ret.StatusCode = HttpStatusCode.InternalServerError
                 ret.ReasonPhrase = "The request could not be processed.  There are no clips with the specified ID {" & id.ToString & "}"
             Else
-                Dim nCameraID As Integer = clipTask.CameraID
-                ExceptionHandler.ThrowExceptionOnNoClipPermission(nCameraID, u)
+                ExceptionHandler.ThrowExceptionOnNoClipPermission(clipTask.CameraID, u)
                 Dim success As Boolean = False
                 success = Me.CancelClip(clipTask, id)
                 If success Then
