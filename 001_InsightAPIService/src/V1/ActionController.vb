@@ -102,17 +102,17 @@ Public Class ActionController
         ExceptionHandler.ThrowExceptionOnInvalidCredentials(user)
 
         Try
-            Dim arq As New Elvivex.LIB.CommonCMDHeader()
-            arq.IntParameter1 = channel
-            arq.IntParameter2 = TRIGGER_ON
-            Dim hd As Byte() = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, arq)
-            Elvivex.LIB.VI.SendRemoteRequest(ip, hd, port)
+            Dim cmd As New Elvivex.LIB.CommonCMDHeader()
+            cmd.IntParameter1 = channel
+            cmd.IntParameter2 = TRIGGER_ON
+            Dim requestBytes As Byte() = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, cmd)
+            Elvivex.LIB.VI.SendRemoteRequest(ip, requestBytes, port)
 
             System.Threading.Thread.Sleep(200)
 
-            arq.IntParameter2 = TRIGGER_OFF
-            hd = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, arq)
-            Elvivex.LIB.VI.SendRemoteRequest(ip, hd, port)
+            cmd.IntParameter2 = TRIGGER_OFF
+            requestBytes = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_TRIGGER_EXTERNAL_EVENT, t.UserName, t.Password, t.SessionID, cmd)
+            Elvivex.LIB.VI.SendRemoteRequest(ip, requestBytes, port)
             response.StatusCode = Net.HttpStatusCode.OK
         Catch ex As Exception
             response.StatusCode = Net.HttpStatusCode.InternalServerError
@@ -139,11 +139,11 @@ Public Class ActionController
         ExceptionHandler.ThrowExceptionOnInvalidToken(t)
         ExceptionHandler.ThrowExceptionOnInvalidCredentials(user)
         Try
-            Dim arq As New Elvivex.LIB.CommonCMDHeader()
-            arq.IntParameter1 = id
-            arq.IntParameter2 = CInt(mode)
-            Dim hd As Byte() = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_SET_CAMERA_RECORDING_MODE, t.UserName, t.Password, t.SessionID, arq)
-            Elvivex.LIB.VI.SendRemoteRequest(ip, hd, CInt(port))
+            Dim cmd As New Elvivex.LIB.CommonCMDHeader()
+            cmd.IntParameter1 = id
+            cmd.IntParameter2 = CInt(mode)
+            Dim requestBytes As Byte() = Elvivex.LIB.VI.SetRequestHeaderObj(Elvivex.LIB.VITypes.ClientType.NodeClient, Elvivex.LIB.VITypes.CommandCodes.CMD_SET_CAMERA_RECORDING_MODE, t.UserName, t.Password, t.SessionID, cmd)
+            Elvivex.LIB.VI.SendRemoteRequest(ip, requestBytes, CInt(port))
             response.StatusCode = Net.HttpStatusCode.OK
         Catch ex As Exception
             response.StatusCode = Net.HttpStatusCode.InternalServerError
