@@ -110,22 +110,22 @@ Namespace V1
         <Route("{id:long}/status"), HttpGet()>
         Public Function GetClipProgress(id As Long) As Integer
             Dim clipTask As IClipCreator = Nothing
-            Dim pc As Integer = 0
+            Dim progress As Integer = 0
             Dim strFileName As String = ""
             If CacheManager.ClipTasks.TryGetValue(id, clipTask) Then
                 If clipTask.StatusMessage.Length > 0 Then
                     ExceptionHandler.ThrowHttpResponseException(HttpStatusCode.InternalServerError, clipTask.StatusMessage)
                 Else
-                    pc = clipTask.Progress
+                    progress = clipTask.Progress
                     strFileName = clipTask.FileName
-                    If pc = 100 Then clipTask.ClipStatus = TimeRangeClipBase.ClipState.Complete
+                    If progress = 100 Then clipTask.ClipStatus = TimeRangeClipBase.ClipState.Complete
                 End If
 
-                If clipTask.ClipStatus = TimeRangeClipBase.ClipState.Error Then pc = -1
+                If clipTask.ClipStatus = TimeRangeClipBase.ClipState.Error Then progress = -1
             Else
-                pc = 0
+                progress = 0
             End If
-            Return pc
+            Return progress
         End Function
 
         <Route("{id:long}/name"), HttpGet()>
