@@ -30,8 +30,8 @@ Public Class AuthenticationController
         Dim authToken As UserToken = UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(authToken)
 
-        Dim libUser As User = SecurityHandler.AuthenticateUser(authToken)
-        Dim authenticated As Boolean = (libUser IsNot Nothing)
+        Dim user As User = SecurityHandler.AuthenticateUser(authToken)
+        Dim authenticated As Boolean = (user IsNot Nothing)
 
         Dim oResponseMessage As New HttpResponseMessage()
 
@@ -65,8 +65,8 @@ Public Class AuthenticationController
         Dim authToken As UserToken = UserToken.Decrypt(token)
         ExceptionHandler.ThrowExceptionOnInvalidToken(authToken)
 
-        Dim libUser As User = SecurityHandler.AuthenticateUser(authToken)
-        Dim authenticated As Boolean = (libUser IsNot Nothing)
+        Dim user As User = SecurityHandler.AuthenticateUser(authToken)
+        Dim authenticated As Boolean = (user IsNot Nothing)
 
         Dim oResponseMessage As New HttpResponseMessage()
 
@@ -107,8 +107,8 @@ Public Class AuthenticationController
 
         ' Create the encrypted token and send it back to the client
         Dim token As New UserToken(userName, rawPassword, expiresInSeconds)
-        Dim libUser As User = SecurityHandler.AuthenticateUser(token)
-        Dim authenticated As Boolean = (libUser IsNot Nothing)
+        Dim user As User = SecurityHandler.AuthenticateUser(token)
+        Dim authenticated As Boolean = (user IsNot Nothing)
 
         If Not authenticated Then
             Dim oResponseMessage As New HttpResponseMessage()
