@@ -440,7 +440,7 @@ Public Class CamerasController
         Dim cmdHeader As New CommonCMDHeader()
 
         Dim byteReturned As Byte()
-        Dim byteResultHeader As Byte()
+        Dim requestBytes As Byte()
 
         Dim vid As VideoPerMinute = Nothing
 
@@ -455,8 +455,8 @@ Public Class CamerasController
         If oProfile IsNot Nothing Then
             Dim sHostName As String = oProfile.IPAddress
             Dim iPort As Integer = oProfile.CommandPort
-            byteResultHeader = VI.SetRequestHeaderObj(VITypes.ClientType.Viewer, VITypes.CommandCodes.CMD_GET_DAILY_RECORDED_FLAGS, userName, password, sessionID, cmdHeader)
-            byteReturned = VI.GetRemoteRequest(sHostName, byteResultHeader, iPort)
+            requestBytes = VI.SetRequestHeaderObj(VITypes.ClientType.Viewer, VITypes.CommandCodes.CMD_GET_DAILY_RECORDED_FLAGS, userName, password, sessionID, cmdHeader)
+            byteReturned = VI.GetRemoteRequest(sHostName, requestBytes, iPort)
             If byteReturned IsNot Nothing Then
                 If byteReturned.Length = 192 Then
                     vid = New VideoPerMinute(byteReturned)
