@@ -16,10 +16,10 @@ Namespace V1
         <Route(""), HttpGet()>
         Public Function GetClipTasks() As List(Of Clip)
             Dim lstClips As New List(Of Clip)
-            For Each ClipTask As KeyValuePair(Of Long, IClipCreator) In CacheManager.ClipTasks
-                Dim clipId As Long = ClipTask.Key
-                Dim tmpClipTask As IClipCreator = ClipTask.Value
-                lstClips.Add(New Clip(clipId, tmpClipTask.FileName, tmpClipTask.CameraID, tmpClipTask.ClipStart, tmpClipTask.ClipEnd, tmpClipTask.Progress, tmpClipTask.UserName))
+            For Each entry As KeyValuePair(Of Long, IClipCreator) In CacheManager.ClipTasks
+                Dim clipId As Long = entry.Key
+                Dim clipTask As IClipCreator = entry.Value
+                lstClips.Add(New Clip(clipId, clipTask.FileName, clipTask.CameraID, clipTask.ClipStart, clipTask.ClipEnd, clipTask.Progress, clipTask.UserName))
             Next
             Return lstClips
         End Function
