@@ -116,8 +116,7 @@ Public Class CamerasController
             onvifPresets.Add(ptzPreset)
         Next
 
-        Dim oResponseMessage As New HttpResponseMessage()
-        Return oResponseMessage
+        Return New HttpResponseMessage()
 
     End Function
 
@@ -171,8 +170,7 @@ Public Class CamerasController
             Throw New HttpResponseException(HttpStatusCode.InternalServerError)
         End Try
 
-        Dim oResponseMessage As New HttpResponseMessage()
-        Return oResponseMessage
+        Return New HttpResponseMessage()
 
     End Function
 
