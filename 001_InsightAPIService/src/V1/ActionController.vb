@@ -38,8 +38,7 @@ Public Class ActionController
         If CacheManager.Tasks.TryGetValue(id, task) Then
             If CacheManager.Servers.TryGetValue(task.ServerID, server) Then
                 If task.TaskConditions.Count > 0 Then
-                    Dim conditionList As List(Of TaskCondition) = task.TaskConditions.Values.ToList()
-                    For Each condition As TaskCondition In conditionList
+                    For Each condition As TaskCondition In task.TaskConditions.Values.ToList()
                         If condition.Type = InsightAPIService.TaskConditionTypes.Trigger_Event Then 'Trigger Event
                             response = TriggerEvent(server.NetworkProfiles(0).IPAddress, server.NetworkProfiles(0).CommandPort, condition.IntParameter1, token)
                         End If
