@@ -72,9 +72,7 @@ Public Class CamerasController
     Public Function GetCameraByID(id As Integer) As Camera
 
         ExceptionHandler.ThrowExceptionOnInvalidCameraID(id)
-        Dim oCamera As Camera = CacheManager.Cameras.Item(id)
-
-        Return oCamera
+        Return CacheManager.Cameras.Item(id)
     End Function
 
     ' http://www.onvif.org/specs/srv/ptz/ONVIF-PTZ-Service-Spec-v1712.pdf
@@ -118,8 +116,7 @@ Public Class CamerasController
             onvifPresets.Add(ptzPreset)
         Next
 
-        Dim oResponseMessage As New HttpResponseMessage()
-        Return oResponseMessage
+        Return New HttpResponseMessage()
 
     End Function
 
@@ -173,8 +170,7 @@ Public Class CamerasController
             Throw New HttpResponseException(HttpStatusCode.InternalServerError)
         End Try
 
-        Dim oResponseMessage As New HttpResponseMessage()
-        Return oResponseMessage
+        Return New HttpResponseMessage()
 
     End Function
 
@@ -317,7 +313,7 @@ Public Class CamerasController
         Next
 
         ' Prepare new data
-        Dim fileIndexList(0 To 1439) As Integer
+        Dim fileIDList(0 To 1439) As Integer
         Dim frameIndexList(0 To 1439) As Integer
 
         ' Set log file and streaming info information for each video file
@@ -337,7 +333,7 @@ Public Class CamerasController
         ' Declaration
         Dim requestedTimeStamp As DateTime
         Dim fileID As Integer
-        Dim fileIndex As Integer
+        Dim frameIndex As Integer
         Dim strTimeLineOfFileAndFrameCharacters(0 To 1439) As String
         Dim index As Integer = 0
 
@@ -346,13 +342,13 @@ Public Class CamerasController
                 For index = 0 To 1439
 
                     requestedTimeStamp = oStartSearchDate.Date.AddMinutes(index)
-                    fileIndex = 0
-                    If GetVideoFileAndIndexByTime(vidFiles, requestedTimeStamp, fileID, fileIndex) Then
-                        fileIndexList(index) = fileID
-                        frameIndexList(index) = fileIndex
+                    frameIndex = 0
+                    If GetVideoFileAndIndexByTime(vidFiles, requestedTimeStamp, fileID, frameIndex) Then
+                        fileIDList(index) = fileID
+                        frameIndexList(index) = frameIndex
 
                         writer.Write(Convert.ToByte(motionCheck(index)))
-                        writer.Write(Convert.ToUInt32(fileIndexList(index)))
+                        writer.Write(Convert.ToUInt32(fileIDList(index)))
                         writer.Write(Convert.ToUInt32(frameIndexList(index)))
                     Else
                         writer.Write(Convert.ToByte(0))
@@ -409,17 +405,15 @@ Public Class CamerasController
                     If foundVf.StartTime <= timestamp Then
                         If Not foundVf.EndTime < timestamp Then
                             ' We Have a hit
-                            Dim vf As VideoFile = foundVf
-                            fileID = vf.FileID
-                            frameIndex = vf.GetFrameIndexByTimeStamp(timestamp)
+                            fileID = foundVf.FileID
+                            frameIndex = foundVf.GetFrameIndexByTimeStamp(timestamp)
                             Exit For
                         End If
                     Else
                         If foundVf.StartTime > timestamp Then
 
                             ' Use the start of the next file after this time.
-                            Dim vf As VideoFile = foundVf
-                            fileID = vf.FileID
+                            fileID = foundVf.FileID
                             frameIndex = 0
                             Exit For
                         End If
@@ -429,8 +423,7 @@ Public Class CamerasController
         Else
             ' Use the start of the first file.
             foundVf = videoFiles(0)
-            Dim vf As VideoFile = foundVf
-            fileID = vf.FileID
+            fileID = foundVf.FileID
             frameIndex = 0
 
         End If
@@ -445,7 +438,7 @@ Public Class CamerasController
         Dim cmdHeader As New CommonCMDHeader()
 
         Dim byteReturned As Byte()
-        Dim byteResultHeader As Byte()
+        Dim requestBytes As Byte()
 
         Dim vid As VideoPerMinute = Nothing
 
@@ -460,8 +453,8 @@ Public Class CamerasController
         If oProfile IsNot Nothing Then
             Dim sHostName As String = oProfile.IPAddress
             Dim iPort As Integer = oProfile.CommandPort
-            byteResultHeader = VI.SetRequestHeaderObj(VITypes.ClientType.Viewer, VITypes.CommandCodes.CMD_GET_DAILY_RECORDED_FLAGS, userName, password, sessionID, cmdHeader)
-            byteReturned = VI.GetRemoteRequest(sHostName, byteResultHeader, iPort)
+            requestBytes = VI.SetRequestHeaderObj(VITypes.ClientType.Viewer, VITypes.CommandCodes.CMD_GET_DAILY_RECORDED_FLAGS, userName, password, sessionID, cmdHeader)
+            byteReturned = VI.GetRemoteRequest(sHostName, requestBytes, iPort)
             If byteReturned IsNot Nothing Then
                 If byteReturned.Length = 192 Then
                     vid = New VideoPerMinute(byteReturned)

@@ -16,10 +16,10 @@ Namespace V1
         <Route(""), HttpGet()>
         Public Function GetClipTasks() As List(Of Clip)
             Dim lstClips As New List(Of Clip)
-            For Each ClipTask As KeyValuePair(Of Long, IClipCreator) In CacheManager.ClipTasks
-                Dim clipId As Long = ClipTask.Key
-                Dim tmpClipTask As IClipCreator = ClipTask.Value
-                lstClips.Add(New Clip(clipId, tmpClipTask.FileName, tmpClipTask.CameraID, tmpClipTask.ClipStart, tmpClipTask.ClipEnd, tmpClipTask.Progress, tmpClipTask.UserName))
+            For Each entry As KeyValuePair(Of Long, IClipCreator) In CacheManager.ClipTasks
+                Dim clipId As Long = entry.Key
+                Dim clipTask As IClipCreator = entry.Value
+                lstClips.Add(New Clip(clipId, clipTask.FileName, clipTask.CameraID, clipTask.ClipStart, clipTask.ClipEnd, clipTask.Progress, clipTask.UserName))
             Next
             Return lstClips
         End Function
@@ -85,8 +85,7 @@ Namespace V1
                 ret.ReasonPhrase = "The request could not be processed.  The clip is still being created.  You may wait longer or cancel the clip in progress by sending the appropriate command.  See API documentation for details."
                 Throw New HttpResponseException(ret)
             Else
-                Dim nCameraID As Integer = clipTask.CameraID
-                ExceptionHandler.ThrowExceptionOnNoClipPermission(nCameraID, u)
+                ExceptionHandler.ThrowExceptionOnNoClipPermission(clipTask.CameraID, u)
                 Dim strFileName = clipTask.FileName.Replace(ApplicationManager.GetTempDirectory, "")
                 Dim fs As IO.FileStream = Nothing
                 Try
@@ -111,22 +110,22 @@ Namespace V1
         <Route("{id:long}/status"), HttpGet()>
         Public Function GetClipProgress(id As Long) As Integer
             Dim clipTask As IClipCreator = Nothing
-            Dim pc As Integer = 0
+            Dim progress As Integer = 0
             Dim strFileName As String = ""
             If CacheManager.ClipTasks.TryGetValue(id, clipTask) Then
                 If clipTask.StatusMessage.Length > 0 Then
                     ExceptionHandler.ThrowHttpResponseException(HttpStatusCode.InternalServerError, clipTask.StatusMessage)
                 Else
-                    pc = clipTask.Progress
+                    progress = clipTask.Progress
                     strFileName = clipTask.FileName
-                    If pc = 100 Then clipTask.ClipStatus = TimeRangeClipBase.ClipState.Complete
+                    If progress = 100 Then clipTask.ClipStatus = TimeRangeClipBase.ClipState.Complete
                 End If
 
-                If clipTask.ClipStatus = TimeRangeClipBase.ClipState.Error Then pc = -1
+                If clipTask.ClipStatus = TimeRangeClipBase.ClipState.Error Then progress = -1
             Else
-                pc = 0
+                progress = 0
             End If
-            Return pc
+            Return progress
         End Function
 
         <Route("{id:long}/name"), HttpGet()>
@@ -216,8 +215,7 @@ Namespace V1
                     End If
                 End While
             Catch ex As Exception
-                Dim strError As String = ex.Message
-                Console.WriteLine(strError)
+                Console.WriteLine(ex.Message)
             Finally
                 If aviClip IsNot Nothing Then aviClip.Close()
             End Try
@@ -231,7 +229,7 @@ Namespace V1
             Dim nPort As Integer = 0
             Dim dateStart As New DateTime(1970, 1, 1, 0, 0, 0, 0)
             Dim dateEnd As New DateTime(1970, 1, 1, 0, 0, 0, 0)
-            Dim aviClip As MP4ClipCreator = Nothing
+            Dim mp4Clip As MP4ClipCreator = Nothing
             dateStart = dateStart.ToLocalTime.AddSeconds(unixStartTime)
             dateEnd = dateEnd.ToLocalTime.AddSeconds(unixEndTime)
             If dateStart.IsDaylightSavingTime Then dateStart = dateStart.AddHours(1)
@@ -258,38 +256,37 @@ Namespace V1
                 Dim _pw As Byte
                 _pw = Nothing
 
-                aviClip = New MP4ClipCreator(strFileName, 0, cams, strServerIP, nPort, oUser.UserName, oUser.Password, oUserToken.SessionID, dateStart, dateEnd, MP4ClipCreator.SyncPlayerClipResolution.NORMAL, 3, False, False, False, Nothing, Nothing, Nothing, True, True, True)
+                mp4Clip = New MP4ClipCreator(strFileName, 0, cams, strServerIP, nPort, oUser.UserName, oUser.Password, oUserToken.SessionID, dateStart, dateEnd, MP4ClipCreator.SyncPlayerClipResolution.NORMAL, 3, False, False, False, Nothing, Nothing, Nothing, True, True, True)
 
-                CacheManager.ClipTasks.TryAdd(clipID, aviClip)
-                aviClip.StartClipProcessing()
+                CacheManager.ClipTasks.TryAdd(clipID, mp4Clip)
+                mp4Clip.StartClipProcessing()
 
                 Dim blnKeepGoing As Boolean = True
                 Dim dateTimeout As DateTime = DateTime.Now.Add(New TimeSpan(0, 30, 0))
                 Dim timeout As Boolean = False
 
-                Dim status = aviClip.ClipStatus
+                Dim status = mp4Clip.ClipStatus
 
                 While blnKeepGoing And Not timeout
                     System.Threading.Thread.Sleep(100)
-                    status = aviClip.ClipStatus
+                    status = mp4Clip.ClipStatus
                     If status < 0 Then
                         ' Error
                         blnKeepGoing = False
                         Return Nothing
                     Else
-                        If aviClip.Progress = 100 Then
+                        If mp4Clip.Progress = 100 Then
                             blnKeepGoing = False
                         Else
-                            blnKeepGoing = String.IsNullOrEmpty(aviClip.StatusMessage) ' Keep going until you encounter a message or get to 100% progress
+                            blnKeepGoing = String.IsNullOrEmpty(mp4Clip.StatusMessage) ' Keep going until you encounter a message or get to 100% progress
                             timeout = DateTime.Now.Ticks > dateTimeout.Ticks
                         End If
                     End If
                 End While
             Catch ex As Exception
-                Dim strError As String = ex.Message
-                Console.WriteLine(strError)
+                Console.WriteLine(ex.Message)
             Finally
-                If aviClip IsNot Nothing Then aviClip.Close()
+                If mp4Clip IsNot Nothing Then mp4Clip.Close()
             End Try
 
 
@@ -309,8 +306,7 @@ Namespace V1
                 ret.StatusCode = HttpStatusCode.InternalServerError
                 ret.ReasonPhrase = "The request could not be processed.  There are no clips with the specified ID {" & id.ToString & "}"
             Else
-                Dim nCameraID As Integer = clipTask.CameraID
-                ExceptionHandler.ThrowExceptionOnNoClipPermission(nCameraID, u)
+                ExceptionHandler.ThrowExceptionOnNoClipPermission(clipTask.CameraID, u)
                 Dim success As Boolean = False
                 success = Me.CancelClip(clipTask, id)
                 If success Then
