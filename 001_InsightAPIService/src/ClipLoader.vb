@@ -220,7 +220,7 @@ Public Class ClipLoader
         End Get
     End Property
 
-    Public ReadOnly Property CamerID() As Integer
+    Public ReadOnly Property CameraID() As Integer
         Get
             Return m_CamID
         End Get

@@ -828,7 +828,7 @@ normal_exit:
             ' The earliest camera is always entry 0 of m_localCamCtrlList. The frame writer
             ' and the audio writer both read that entry.
             For Each clipCamCtrl In m_ClipCamCtrlList.Values
-                If (clipCamCtrl IsNot Nothing AndAlso clipCamCtrl.CamerID <> earliestCam.CamerID) Then
+                If (clipCamCtrl IsNot Nothing AndAlso clipCamCtrl.CameraID <> earliestCam.CameraID) Then
                     If clipCamCtrl.GetNextLoadFrameTime(curLoadTime, bReachEndOfClip) Then
                         ' Cameras whose next frame lies within m_FrameGapThreshold ms of the
                         ' earliest one, on either side, are drawn into the same output frame.
@@ -943,7 +943,7 @@ normal_exit:
                                             If DateTime.Compare(curRelativeTime, m_StartTime) >= 0 AndAlso DateTime.Compare(curRelativeTime, m_EndTime) <= 0 Then
                                                 ' Frames outside the padded time range are not drawn
                                                 ' onto the canvas.
-                                                If GetCamPosition(clipCamCtrl.CamerID, rRoi) Then
+                                                If GetCamPosition(clipCamCtrl.CameraID, rRoi) Then
                                                     'mutex object on m_AllImagesBuf
                                                     SyncLock (m_AllImageBufLocker)
                                                         bRet = UpdateOneImage(pLayoutImgData, lImgDataLen, rRoi.Left, rRoi.Top, rRoi.Width, rRoi.Height)
@@ -1661,7 +1661,7 @@ normal_exit:
         Dim camCtrl As ClipLoader = Nothing
         Dim bSet As Boolean = False
         For Each camCtrl In m_ClipCamCtrlList.Values
-            If camCtrl IsNot Nothing AndAlso camCtrl.CamerID = CamID Then
+            If camCtrl IsNot Nothing AndAlso camCtrl.CameraID = CamID Then
                 camCtrl.SetROI(nsx, nsy, nw, nh)
             End If
         Next
