@@ -750,11 +750,11 @@ skip:
     '***** Thread method that loads data from loading stream *******
     Private Sub LoadData()
         Dim clipCamCtrl As ClipLoader = Nothing
-        Dim bDiff As Boolean
+        Dim bAllReachEnd As Boolean
         If m_ClipCamCtrlList.Count = 0 Then Return
         Dim loopcount As Long = 0
         While (m_bGo = True)
-            bDiff = True
+            bAllReachEnd = True
             'use next loaded frame
             For Each clipCamCtrl In m_ClipCamCtrlList.Values
                 If m_bGo = False Then
@@ -769,12 +769,12 @@ skip:
                     End If
 
                     'a flag to indicate whether clip loading reaches the end
-                    If clipCamCtrl.bReachEndOfClip = False Then bDiff = False
+                    If clipCamCtrl.bReachEndOfClip = False Then bAllReachEnd = False
                 End If
             Next
 
             ' This exits once every loader reports the end of the clip.
-            If bDiff Then Exit While
+            If bAllReachEnd Then Exit While
             loopcount += 1
             ' Sleeps 10 ms every 50 passes to yield the CPU.
             If loopcount >= cSleepModS Then
@@ -868,8 +868,8 @@ normal_exit:
         Dim loopcount As Long = 0
         Dim i As Integer
         Dim bWithAudio As Boolean = False
-        Dim lLayoutAudioObj As Object = Nothing
-        Dim lLayoutAudioDataLen As Integer = 0
+        Dim lLayoutFrameObj As Object = Nothing
+        Dim lLayoutFrameDataLen As Integer = 0
         Dim bHasIndexData As Boolean = False
         Dim bHasLegacyMultipleCamera As Boolean = False
 
@@ -919,8 +919,8 @@ normal_exit:
                                     ' audio.
                                     bHasIndexData = True
                                     If clipCamCtrl.GetOneOrigFrame(lImgData, lOrigDataLen, lImgWidth, lImgHeight, curRelativeTime, bIsKeyFrame, SameVideoFcc, bWithAudio) Then
-                                        lLayoutAudioObj = lImgData
-                                        lLayoutAudioDataLen = lOrigDataLen
+                                        lLayoutFrameObj = lImgData
+                                        lLayoutFrameDataLen = lOrigDataLen
                                         bRet = True
                                     End If
                                 Else
@@ -956,8 +956,8 @@ normal_exit:
                                         ' In a multi-camera group, this ends up holding the
                                         ' last camera's data. The composed path only uses it
                                         ' as a "data present" signal.
-                                        lLayoutAudioObj = pLayoutImgData
-                                        lLayoutAudioDataLen = lImgDataLen
+                                        lLayoutFrameObj = pLayoutImgData
+                                        lLayoutFrameDataLen = lImgDataLen
                                     End If
                                 End If
                             End If
@@ -986,7 +986,7 @@ normal_exit:
                             End If
 
                             If Not m_bGo Then Exit While
-                            bRet = WriteOneFrameToClip(preCaptureTime, frameCaptureTime, bHasIndexData, lLayoutAudioObj, lLayoutAudioDataLen, SameVideoFcc, bIsKeyFrame, bWithAudio)
+                            bRet = WriteOneFrameToClip(preCaptureTime, frameCaptureTime, bHasIndexData, lLayoutFrameObj, lLayoutFrameDataLen, SameVideoFcc, bIsKeyFrame, bWithAudio)
                             ' This counts attempts, including writes that report failure.
                             m_NumFramesWrittenToClip += 1
 
@@ -1133,7 +1133,7 @@ normal_exit:
 
         ' Only samples stamped before the last written video frame are taken, so audio never
         ' runs ahead of video. The rest wait for a later frame.
-        Dim bAudioSampleWritten As Boolean = False
+        Dim bAudioWriteFailed As Boolean = False
         'Check that this audio sample is not in the future. If so, do not retrieve the audio sample. Just return for now.
         While (DateTime.Compare(curCaptureTime, m_CaptureTimeOfLastFrameWritten) < 0)
             If clipCamCtrl.GetOneAudioSample(lLayoutAudioSample) = False Then
@@ -1143,11 +1143,11 @@ normal_exit:
             If m_bUseMP4File Then
                 ' The writer's result is negated here. The loop stops when a write reports
                 ' False, and otherwise records that audio has been written.
-                bAudioSampleWritten = Not m_MP4Writer.WriteAudioSamplesToMP4File(lLayoutAudioSample.AudioData, lLayoutAudioSample.AudioDataLen, 1, lLayoutAudioSample.WFormat)
+                bAudioWriteFailed = Not m_MP4Writer.WriteAudioSamplesToMP4File(lLayoutAudioSample.AudioData, lLayoutAudioSample.AudioDataLen, 1, lLayoutAudioSample.WFormat)
             Else
-                bAudioSampleWritten = Not m_Writer.WriteAudioSamplesToAviFile(lLayoutAudioSample.AudioData, lLayoutAudioSample.AudioDataLen, 1, lLayoutAudioSample.WFormat)
+                bAudioWriteFailed = Not m_Writer.WriteAudioSamplesToAviFile(lLayoutAudioSample.AudioData, lLayoutAudioSample.AudioDataLen, 1, lLayoutAudioSample.WFormat)
             End If
-            If bAudioSampleWritten Then
+            If bAudioWriteFailed Then
                 Exit While
             Else
                 If m_bIsAudioDataWritten = False Then m_bIsAudioDataWritten = True
