@@ -259,11 +259,11 @@ Public Class MP4ClipCreator
             ' A reported progress of 0 to 99 maps to state 0 and exactly 100 maps to state 1.
             ' Any other value, including -1, maps to state -1.
             If Progress >= 0 AndAlso Progress < 100 Then
-                Return CType(0, TimeRangeClipBase.ClipState)
+                Return TimeRangeClipBase.ClipState.Processing
             ElseIf Progress = 100 Then
-                Return CType(1, TimeRangeClipBase.ClipState)
+                Return TimeRangeClipBase.ClipState.Complete
             Else
-                Return CType(-1, TimeRangeClipBase.ClipState)
+                Return TimeRangeClipBase.ClipState.[Error]
             End If
         End Get
         Set(ByVal value As TimeRangeClipBase.ClipState)
@@ -1218,7 +1218,7 @@ normal_exit:
             m_lMaxFileSize = 1610612736 '1.5 GB
             ' AVI files split on a key frame, or on any frame when the writer's codec is the
             ' value the trailing comment names. Motion JPEG frames each stand alone.
-            If (m_Writer IsNot Nothing) AndAlso (m_Writer.VideoCodecFcc = CType(1196444237, FourCCValue) OrElse bIsKeyFrm) AndAlso (m_Writer.FileSize >= m_lMaxFileSize OrElse bHasToSplit) Then bFileSizeReached = True '"MJPG"
+            If (m_Writer IsNot Nothing) AndAlso (m_Writer.VideoCodecFcc = FourCCValue.MJPG OrElse bIsKeyFrm) AndAlso (m_Writer.FileSize >= m_lMaxFileSize OrElse bHasToSplit) Then bFileSizeReached = True '"MJPG"
         End If
 
         ' On a split, the current file is closed, and its checksum is added when requested. On
@@ -1336,7 +1336,7 @@ normal_exit:
 
             If bSingleLayout AndAlso clipCamCtrl IsNot Nothing AndAlso clipCamCtrl.bIsROIClip = False Then
                 Dim sTargetFcc As FourCCValue = 0
-                Dim sVideoFormatFcc As FourCCValue = CType(1196444237, FourCCValue) '"MJPG"
+                Dim sVideoFormatFcc As FourCCValue = FourCCValue.MJPG
                 Dim lWidth As Integer = m_ClipWidth
                 Dim lHeight As Integer = m_ClipHeight
 
@@ -1369,7 +1369,7 @@ normal_exit:
                 If m_bUseMP4File Then
                     'keep original data in MP4 only for H.264 ("H264") and "DIVX" video
                     If sTargetFcc <> FourCCValue.H264 AndAlso sTargetFcc <> CType(1482049860, FourCCValue) Then
-                        lNewFileFormat = CType(9, FileFormat)
+                        lNewFileFormat = FileFormat.H264
                         sTargetFcc = 0
                         m_bKeepOriginalData = False
                     End If
@@ -1384,21 +1384,21 @@ normal_exit:
                     End If
                     ' The frame rate is passed scaled by 1000 against a base of 1000. For
                     ' example, 25 fps is passed as 25000 / 1000.
-                    m_MP4Writer = New VIMP4Writer(strNewFileName, lWidth, lHeight, CType((m_IntFrameRate * 1000.0), Integer), 1000, sTargetFcc, 24, lNewFileFormat, CType(3, FileTypeFormat), 0, bHasAudio, lAudioFmt.nSamplesPerSec, CType(lAudioFmt.wFormatTag, AudioFormatTag), PanoramaCameraType.NONE, Nothing, False)
+                    m_MP4Writer = New VIMP4Writer(strNewFileName, lWidth, lHeight, CType((m_IntFrameRate * 1000.0), Integer), 1000, sTargetFcc, 24, lNewFileFormat, FileTypeFormat.MP4, 0, bHasAudio, lAudioFmt.nSamplesPerSec, CType(lAudioFmt.wFormatTag, AudioFormatTag), PanoramaCameraType.NONE, Nothing, False)
                 Else
                     'pass panorama type to GenWriter ctor
-                    m_Writer = New GenWriter(strNewFileName, lWidth, lHeight, CInt(m_IntFrameRate * 1000.0), 1000, sTargetFcc, 24, lNewFileFormat, CType(0, FileTypeFormat), m_Quality, False, 0, 0, clipCamCtrl.PanoramaType, Nothing, False)
+                    m_Writer = New GenWriter(strNewFileName, lWidth, lHeight, CInt(m_IntFrameRate * 1000.0), 1000, sTargetFcc, 24, lNewFileFormat, FileTypeFormat.AVI, m_Quality, False, 0, 0, clipCamCtrl.PanoramaType, Nothing, False)
                     ' Only the AVI writer receives panorama orientation and model data.
                     If clipCamCtrl.PanoramaType <> PanoramaCameraType.NONE Then
                         m_Writer.PanoramaOrientation = clipCamCtrl.CamPosition
                         m_OrigPanoramaType = clipCamCtrl.PanoramaType
                         'add support for 360 modeling
-                        If clipCamCtrl.PanoramaType = CType(2, PanoramaCameraType) Then
+                        If clipCamCtrl.PanoramaType = PanoramaCameraType.ePanoCameraPanomorph Then
                             m_Writer.PanoramaModelType = clipCamCtrl.CamRPLIndex
                         End If
 
                         'add support for PTZ camera modeling
-                        If clipCamCtrl.PanoramaType = CType(1, PanoramaCameraType) OrElse clipCamCtrl.PanoramaType = CType(7, PanoramaCameraType) Then
+                        If clipCamCtrl.PanoramaType = PanoramaCameraType.ePanoCameraFishEye OrElse clipCamCtrl.PanoramaType = PanoramaCameraType.ePanoFisheyeSourceCamH264Box Then
                             m_Writer.CenterX = clipCamCtrl.CenterX
                             m_Writer.CenterY = clipCamCtrl.CenterY
                             m_Writer.Radius = clipCamCtrl.Radius
@@ -1408,9 +1408,9 @@ normal_exit:
             Else
                 ' Composed clips are written from the canvas at canvas size.
                 If (m_bUseMP4File) Then
-                    m_MP4Writer = New VIMP4Writer(strNewFileName, m_ClipWidth, m_ClipHeight, CInt(m_IntFrameRate * 1000.0), 1000, 0, 24, CType(9, FileFormat), CType(3, FileTypeFormat), 0, False, 0, 0, PanoramaCameraType.NONE, Nothing, False)
+                    m_MP4Writer = New VIMP4Writer(strNewFileName, m_ClipWidth, m_ClipHeight, CInt(m_IntFrameRate * 1000.0), 1000, 0, 24, FileFormat.H264, FileTypeFormat.MP4, 0, False, 0, 0, PanoramaCameraType.NONE, Nothing, False)
                 Else
-                    m_Writer = New GenWriter(strNewFileName, m_ClipWidth, m_ClipHeight, CInt(m_IntFrameRate * 1000.0), 1000, 0, 24, CType(2, FileFormat), CType(0, FileTypeFormat), m_Quality, False, 0, 0, PanoramaCameraType.NONE, Nothing, False)
+                    m_Writer = New GenWriter(strNewFileName, m_ClipWidth, m_ClipHeight, CInt(m_IntFrameRate * 1000.0), 1000, 0, 24, FileFormat.MJPG, FileTypeFormat.AVI, m_Quality, False, 0, 0, PanoramaCameraType.NONE, Nothing, False)
                 End If
             End If
 
