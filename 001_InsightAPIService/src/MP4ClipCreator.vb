@@ -91,7 +91,7 @@ Public Class MP4ClipCreator
     Private Const ExeProgressScaler As Double = 0.8
     Private m_bUseMP4File As Boolean = False 'Output mp4 file
     Private m_MP4Writer As VIMP4Writer = Nothing 'mp4 file writer
-    Private m_bAllImageBufRefrreshed As Boolean = False
+    Private m_bAllImageBufRefreshed As Boolean = False
     ''' <summary>
     ''' Both gap values are recomputed when the writer is created. These are the defaults until
     ''' then.
@@ -1101,7 +1101,7 @@ normal_exit:
             bRet = True
             ' The only copy check is for null pointers. The source must hold at least width *
             ' height * 3 bytes.
-            m_bAllImageBufRefrreshed = True
+            m_bAllImageBufRefreshed = True
         Catch ex As Exception
             'ignore Exception
         End Try
@@ -1170,7 +1170,7 @@ normal_exit:
     End Function
 
     Private Function WriteOneFrameToClip(ByVal preCaptureTime As Date, ByVal curCaptureTime As DateTime, ByVal bSingleLayout As Boolean, ByVal lData As Object, ByVal lDataLen As Integer, _
-                            ByVal sVideoFcc As FourCCValue, ByVal bIsKeyFrm As Boolean, ByVal bWidthAudio As Boolean) As Boolean
+                            ByVal sVideoFcc As FourCCValue, ByVal bIsKeyFrm As Boolean, ByVal bWithAudio As Boolean) As Boolean
 
         Dim bRet As Boolean = False
 
@@ -1285,7 +1285,7 @@ normal_exit:
             End If
             m_ClipFileSplitIndex += 1
 
-            If bWidthAudio Then
+            If bWithAudio Then
                 strNewName2 = strFileNameWithoutExt & "_Split_" & CType(m_ClipFileSplitIndex, String) & "_Audio." & strFileExtName
             Else
                 strNewName2 = strFileNameWithoutExt & "_Split_" & CType(m_ClipFileSplitIndex, String) & "." & strFileExtName
@@ -1377,7 +1377,7 @@ normal_exit:
                     ' Audio goes into the MP4 only when this frame carries audio and the
                     ' loader supplies a wave format. Otherwise the format fields stay zero.
                     Dim lAudioFmt As WAVEFORMATEX
-                    If clipCamCtrl IsNot Nothing AndAlso bWidthAudio Then
+                    If clipCamCtrl IsNot Nothing AndAlso bWithAudio Then
                         If clipCamCtrl.CurAudioWaveFormat(lAudioFmt) Then
                             bHasAudio = True
                         End If
@@ -1467,7 +1467,7 @@ normal_exit:
 
                 ' With audio, a frame with no data still gets a null sample so the video track
                 ' keeps a sample at that time. Without audio, an empty frame writes nothing.
-                If bWidthAudio Then
+                If bWithAudio Then
                     If lData IsNot Nothing AndAlso lDataLen > 0 Then
                         bRet = m_MP4Writer.WriteOneFrameToMP4File(lData, lDataLen, curCaptureTime, bIsKeyFrm, sVideoFcc)
                     Else
@@ -1481,7 +1481,7 @@ normal_exit:
             Else
                 If m_Writer.FrameIndex = 0 AndAlso bIsKeyFrm = False Then Return True
 
-                If bWidthAudio Then
+                If bWithAudio Then
                     If lData IsNot Nothing AndAlso lDataLen > 0 Then
                         bRet = m_Writer.WriteOneFrame(lData, lDataLen, sVideoFcc, curCaptureTime, bIsKeyFrm, m_FrameIndex, 0)
                     Else
@@ -1502,7 +1502,7 @@ normal_exit:
                         bRet = m_MP4Writer.WriteOneFrame(m_AllImagesBuf, lAllFrameBufSize, 0, curCaptureTime, True, m_FrameIndex, 0)
                     End SyncLock
                 Else
-                    If bWidthAudio Then bRet = m_MP4Writer.InsertNullVideoSample()
+                    If bWithAudio Then bRet = m_MP4Writer.InsertNullVideoSample()
                 End If
             Else
                 If lData IsNot Nothing AndAlso lDataLen > 0 Then
@@ -1511,7 +1511,7 @@ normal_exit:
                     End SyncLock
 
                 Else
-                    If bWidthAudio Then bRet = m_Writer.InsertNullVideoSample(curCaptureTime)
+                    If bWithAudio Then bRet = m_Writer.InsertNullVideoSample(curCaptureTime)
                 End If
             End If
         End If
