@@ -351,7 +351,7 @@ Public Class MP4ClipCreator
         End If
 
         Dim i As Integer
-        Dim z As Rectangle
+        Dim camRect As Rectangle
         Dim camID As Integer
         If m_CamIDList.Count = 1 Then
             camID = CType(m_CamIDList(0), Integer)
@@ -362,10 +362,10 @@ Public Class MP4ClipCreator
                 m_window.DisplayWidth = m_ClipWidth
                 m_window.DisplayHeight = m_ClipHeight
 
-                z = New Rectangle(m_window.DisplayLeft, m_window.DisplayTop, m_window.DisplayWidth, m_window.DisplayHeight)
+                camRect = New Rectangle(m_window.DisplayLeft, m_window.DisplayTop, m_window.DisplayWidth, m_window.DisplayHeight)
 
                 If m_CamWindowRectList.ContainsKey(camID) Then m_CamWindowRectList.Remove(camID)
-                m_CamWindowRectList.Add(camID, z)
+                m_CamWindowRectList.Add(camID, camRect)
             End If
         Else
             For i = 0 To m_CamIDList.Count - 1
@@ -375,10 +375,10 @@ Public Class MP4ClipCreator
                 ' later cameras keep their place. If an ID appears twice, its last slot wins.
                 If camID > 0 Then
                     m_window.DrawNew(m_LayoutID, i + 1, m_ClipHeight, m_ClipWidth, True, 1.3333333333333333) '4.0/3.0
-                    z = New Rectangle(m_window.DisplayLeft, m_window.DisplayTop, m_window.DisplayWidth, m_window.DisplayHeight)
+                    camRect = New Rectangle(m_window.DisplayLeft, m_window.DisplayTop, m_window.DisplayWidth, m_window.DisplayHeight)
                     If m_CamWindowRectList.ContainsKey(camID) Then m_CamWindowRectList.Remove(camID)
 
-                    m_CamWindowRectList.Add(camID, z)
+                    m_CamWindowRectList.Add(camID, camRect)
                 End If
             Next
         End If
@@ -1037,17 +1037,17 @@ normal_exit:
         '*****  Current reading frame has reached end of clip. Now release avi file writer  *******
         LogDebugInfo("About to close the writer. . . ")
 
-        Dim strMP4FileName As String = Nothing
+        Dim strClipFileName As String = Nothing
         ' The file name is read before CloseWriter drops the writer, because the checksum goes
         ' into the closed file. After splits, this is the last part.
         If m_MP4Writer IsNot Nothing OrElse m_Writer IsNot Nothing Then
             If m_bUseMP4File Then
-                strMP4FileName = m_MP4Writer.FileName
+                strClipFileName = m_MP4Writer.FileName
             Else
-                strMP4FileName = m_Writer.FileName
+                strClipFileName = m_Writer.FileName
             End If
             CloseWriter()
-            If m_bAttachFileEndWatermark Then BurnAVICheckSum(strMP4FileName)
+            If m_bAttachFileEndWatermark Then BurnAVICheckSum(strClipFileName)
         End If
 
         ' write final progress value (a failed clip keeps -1)
@@ -1226,7 +1226,7 @@ normal_exit:
         If bFileSizeReached Then
             Dim strOldName As String
             Dim bHasAudio As Boolean = False
-            Dim oldRef As Integer
+            Dim iDotLoc As Integer
             Dim prefixName As String
             Dim strFileExtName As String
             Dim strFileNameWithoutExt As String
@@ -1251,9 +1251,9 @@ normal_exit:
 
             ' For example, C:\Clips\cam1.mp4 becomes cam1_Split_0.mp4, and the next part is
             ' cam1_Split_1.mp4. If there is audio, _Audio is added before the dot.
-            oldRef = strNewFileName.LastIndexOf(".")
-            strFileExtName = strNewFileName.Substring(oldRef + 1, strNewFileName.Length - oldRef - 1)
-            strFileNameWithoutExt = strNewFileName.Substring(0, oldRef)
+            iDotLoc = strNewFileName.LastIndexOf(".")
+            strFileExtName = strNewFileName.Substring(iDotLoc + 1, strNewFileName.Length - iDotLoc - 1)
+            strFileNameWithoutExt = strNewFileName.Substring(0, iDotLoc)
 
             ' The renamed first file is marked _Audio only if its writer stored audio samples.
             ' New parts are marked by whether the current frame has audio.
