@@ -654,27 +654,27 @@ Public Class ClipLoader
 
     'get the frametime with 0 based frame index
     Private Function GetFrameTime(ByVal cInx() As Byte, ByVal FrameIndex As Integer, ByVal StartTime As DateTime, ByVal FrameRate As Double) As DateTime
-        Dim bRet As DateTime = Nothing
+        Dim frameTime As DateTime = Nothing
         Try
             If (FrameIndex = 0) Then
                 Return StartTime
             Else
                 If (cInx Is Nothing OrElse cInx.Length < 8) Then
                     If (FrameRate > 0) Then
-                        bRet = StartTime.AddMilliseconds((1000.0 * FrameIndex) / FrameRate)
+                        frameTime = StartTime.AddMilliseconds((1000.0 * FrameIndex) / FrameRate)
                     End If
                 Else
                     ' The index table holds an Int64 start tick count in bytes 0 to 7,
                     ' followed by one Int32 millisecond offset per frame. Frame n's offset
                     ' sits at byte 4*n+4, so frame 3 reads bytes 16 to 19. Frame 0 returns
                     ' early because its slot would overlap the Int64.
-                    bRet = StartTime.AddMilliseconds(BitConverter.ToInt32(cInx, 4 * FrameIndex + 4))
+                    frameTime = StartTime.AddMilliseconds(BitConverter.ToInt32(cInx, 4 * FrameIndex + 4))
                 End If
             End If
         Catch
 
         End Try
-        Return bRet
+        Return frameTime
     End Function
 
     Private Function ParserStreaming(ByVal aReturn() As Byte) As Boolean
@@ -889,13 +889,13 @@ Public Class ClipLoader
         Catch ex As Exception
             Return
         End Try
-        Dim cAggregated As CommonCMDHeader = New CommonCMDHeader
+        Dim cmd As CommonCMDHeader = New CommonCMDHeader
 
         If (bNewfile) Then 'New File
             Try
-                cAggregated.StrParameter1 = m_cVideoFile.FileName
-                cAggregated.IntParameter1 = m_CamID
-                Dim cBuf() As Byte = VI.SetRequestHeaderObj(ClientType.eClientWinController, CommandCodes.VS_GET_FILESTATS_FW, _UserName, _UserPassword, _SessionID, cAggregated)
+                cmd.StrParameter1 = m_cVideoFile.FileName
+                cmd.IntParameter1 = m_CamID
+                Dim cBuf() As Byte = VI.SetRequestHeaderObj(ClientType.eClientWinController, CommandCodes.VS_GET_FILESTATS_FW, _UserName, _UserPassword, _SessionID, cmd)
                 Dim statBuf() As Byte = VI.GetRemoteRequest(_ServerAddress, cBuf, _ServerPort)
                 ' A stats reply of 4 bytes or less, or one that fails to parse or has an
                 ' unaccepted codec, makes ErrorFileHandling skip to the next file.
@@ -940,20 +940,20 @@ Public Class ClipLoader
         ' Requests everything from the next unloaded frame to the file's last frame.
         ' IntParameter3 = -1 asks for no audio. Audio is requested only in single layout for
         ' files that have samples.
-        cAggregated.IntParameter1 = m_LastLoadFrameIndex + 1
-        cAggregated.IntParameter2 = m_cVideoFile.TotalFrames - 1
-        cAggregated.IntParameter3 = -1
+        cmd.IntParameter1 = m_LastLoadFrameIndex + 1
+        cmd.IntParameter2 = m_cVideoFile.TotalFrames - 1
+        cmd.IntParameter3 = -1
         If (m_bIsSingleLayout) Then
             If (m_cVideoFile.bHasAudio AndAlso m_cVideoFile.TotalAudioSamples > 0) Then
-                cAggregated.IntParameter3 = m_LastLoadSampleIndex + 1
+                cmd.IntParameter3 = m_LastLoadSampleIndex + 1
                 ' Clamps the audio start to 0..TotalAudioSamples-1.
-                cAggregated.IntParameter3 = Math.Max(0, Math.Min(m_cVideoFile.TotalAudioSamples - 1, cAggregated.IntParameter3))
+                cmd.IntParameter3 = Math.Max(0, Math.Min(m_cVideoFile.TotalAudioSamples - 1, cmd.IntParameter3))
             End If
         End If
-        cAggregated.StrParameter1 = m_cVideoFile.FileName
-        cAggregated.StrParameter2 = "" 'Not Set header
-        cAggregated.StrParameter3 = m_CamID & ";" & m_cVideoFile.TotalFrames & ";0" 'Not set data ""
-        Dim ReqBuf As Byte() = VI.SetRequestHeaderObj(ClientType.eClientWinController, CommandCodes.VS_GET_FILESTREAMINGEX_FW, _UserName, _UserPassword, _SessionID, cAggregated)
+        cmd.StrParameter1 = m_cVideoFile.FileName
+        cmd.StrParameter2 = "" 'Not Set header
+        cmd.StrParameter3 = m_CamID & ";" & m_cVideoFile.TotalFrames & ";0" 'Not set data ""
+        Dim ReqBuf As Byte() = VI.SetRequestHeaderObj(ClientType.eClientWinController, CommandCodes.VS_GET_FILESTREAMINGEX_FW, _UserName, _UserPassword, _SessionID, cmd)
         Dim retBuf As Byte() = VI.GetRemoteRequest(_ServerAddress, ReqBuf, _ServerPort)
         If (retBuf IsNot Nothing) Then
             bRet = ParserStreaming(retBuf)
