@@ -480,7 +480,7 @@ Public Class ClipLoader
                             Not sFileList(j).EndTime < m_StartTime Then
                             sFile = New SP_VideoFileEx()
                             sFile.DeepCopyFromBase(sFileList(j))
-                            dict.Add(CType(sFile, SP_VideoFile).StartTime, sFile)
+                            dict.Add(sFile.StartTime, sFile)
                         End If
                     Next
                     For Each sFile In dict.Values
