@@ -312,8 +312,7 @@ Public Class MP4ClipCreator
     '******* Trunc to minute **********
     Private Function TruncSecond(ByVal [source] As DateTime)
         ' Drops seconds and milliseconds, so 10:15:42.300 becomes 10:15:00.
-        Dim valTime As New DateTime(source.Year, source.Month, source.Day, source.Hour, source.Minute, 0, 0)
-        Return valTime
+        Return New DateTime(source.Year, source.Month, source.Day, source.Hour, source.Minute, 0, 0)
     End Function
     Private Sub InitLayouts()
         If m_bInitLayoutWindow Then Return
@@ -1671,8 +1670,7 @@ normal_exit:
         ' These are shared fields, so the debug switch applies to all instances.
         If m_bDebug = False Then Return
 
-        Dim logStr As String = Now.ToLongTimeString & " - " & strMessage
-        Elvivex.LIB.VI.SaveToLog(logStr, MP4ClipCreator.m_strDebugFile)
+        Elvivex.LIB.VI.SaveToLog(Now.ToLongTimeString & " - " & strMessage, MP4ClipCreator.m_strDebugFile)
     End Sub
     Public ReadOnly Property IsProcessing() As Boolean Implements IClipCreator.IsProcessing
         Get
