@@ -784,8 +784,7 @@ Public Class ClipLoader
                     iIndex += nLen
                 Next
                 bRet = True
-            Catch ex As Exception
-                Dim strError As String = ex.Message
+            Catch
             End Try
         End If
         Return bRet
@@ -932,8 +931,7 @@ Public Class ClipLoader
                         End If
                     Next
                 End If
-            Catch ex As Exception
-                Dim dummy As Byte = 0
+            Catch
 
             End Try
         End If
@@ -1712,8 +1710,7 @@ Public Class ClipLoader
             DstWidth = w
             DstHeight = h
             bRet = True
-        Catch ex As Exception
-            Dim dummy As Byte = 0
+        Catch
         End Try
         Return bRet
     End Function

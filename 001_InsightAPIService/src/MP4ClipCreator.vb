@@ -450,7 +450,6 @@ Public Class MP4ClipCreator
         Dim i As Integer
         Dim lCamID As Integer
         Dim lRec As Rectangle
-        Dim ret As Boolean = False
 
         For i = 0 To m_CamIDList.Count - 1
             lCamID = CType(m_CamIDList(i), Integer)
@@ -483,7 +482,7 @@ Public Class MP4ClipCreator
                 tStartY = m_ClipHeight - tStartY
 
                 Dim lStartPos As IntPtr = New IntPtr(m_AllImagesBuf.ToInt64 + (tStartY * m_ClipWidth + tStartX) * 3)
-                ret = BurnTimeStamp_RGB24(lStartPos, bm, m_ClipWidth)
+                BurnTimeStamp_RGB24(lStartPos, bm, m_ClipWidth)
             Catch ex As Exception
             Finally
                 If bm IsNot Nothing Then
@@ -1424,7 +1423,6 @@ normal_exit:
         If m_CamIDList.Count > 1 Then
             'insert null video samples between two video frames if they are too far apart for N cameras layout
             Dim dbSpan As Double = curCaptureTime.Subtract(preCaptureTime).TotalMilliseconds
-            Dim tBuckets As Integer = 0
             ' Null samples fill the gap only when it spans at least one and a half frame
             ' intervals and no more than m_FrameGapUpperBound. At 25 fps (40 ms interval, 200
             ' ms upper bound), a 130 ms gap gets samples at +40, +80 and +120 ms. A 50 ms gap
@@ -1454,7 +1452,6 @@ normal_exit:
             End SyncLock
         End If
 
-        Dim bLogoBurned As Boolean = False
         If m_EnCompanyLogoWaterMark Then
         End If
 
@@ -1593,7 +1590,7 @@ normal_exit:
             m_CamWaterMark = New CameraTitleWatermark(width, height, 0, 24, " ", m_CamWaterMarkPosition, m_CamWaterMarkColor, True, False)
         End If
 
-        Dim bRet As Boolean = m_CamWaterMark.BurnTitle(lImgData, cTime, width, height, False)
+        m_CamWaterMark.BurnTitle(lImgData, cTime, width, height, False)
     End Sub
     'need to call InitTimeBurner() before AddTimeStamp, but m_Font, m_TimeBackground are initialized twice.
     Private Function AddTimeStamp(ByVal ImageAddr As IntPtr, ByVal ImageSize As Integer, ByVal cTime As DateTime) As Boolean
@@ -1658,7 +1655,6 @@ normal_exit:
     Public Sub SetROI(ByVal CamID As Integer, ByVal nsx As Double, ByVal nsy As Double, ByVal nw As Double, ByVal nh As Double)
         If CamID = 0 OrElse m_ClipCamCtrlList Is Nothing OrElse m_ClipCamCtrlList.Count = 0 Then Return
         Dim camCtrl As ClipLoader = Nothing
-        Dim bSet As Boolean = False
         For Each camCtrl In m_ClipCamCtrlList.Values
             If camCtrl IsNot Nothing AndAlso camCtrl.CameraID = CamID Then
                 camCtrl.SetROI(nsx, nsy, nw, nh)
