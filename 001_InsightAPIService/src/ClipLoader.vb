@@ -1116,11 +1116,11 @@ Public Class ClipLoader
                 (cVideoFile.VideoFcc <> 861293911) AndAlso _
                 (cVideoFile.VideoFcc <> 1482049860) AndAlso _
                 (cVideoFile.VideoFcc <> 1145656920) AndAlso _
-                (cVideoFile.VideoFcc <> 875967048) AndAlso _
+                (cVideoFile.VideoFcc <> FourCCValue.H264) AndAlso _
                 (cVideoFile.VideoFcc <> 859189832) AndAlso _
                 (cVideoFile.VideoFcc <> 1129727304) AndAlso _
                 (cVideoFile.VideoFcc <> 877676886) AndAlso _
-                (cVideoFile.VideoFcc <> 1196444237) AndAlso _
+                (cVideoFile.VideoFcc <> FourCCValue.MJPG) AndAlso _
                 (cVideoFile.VideoFcc <> 1127369293) AndAlso _
                 (cVideoFile.VideoFcc <> 1196447821) AndAlso _
                 (cVideoFile.VideoFcc <> 1280333901))) OrElse _

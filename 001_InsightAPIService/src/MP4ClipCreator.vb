@@ -1343,7 +1343,7 @@ normal_exit:
                 ' original format. Keeping it sizes the file to the source frame. It also
                 ' turns both burn-in options off for the rest of the clip, so later split
                 ' files get no burn-in either.
-                If Not ((m_EnBurnTimeStamp OrElse m_EnCompanyLogoWaterMark OrElse clipCamCtrl.bKeepOriginalVideoFormat = False) AndAlso clipCamCtrl.PanoramaType <> CType(3, PanoramaCameraType)) OrElse clipCamCtrl.PanoramaType = CType(8, PanoramaCameraType) Then
+                If Not ((m_EnBurnTimeStamp OrElse m_EnCompanyLogoWaterMark OrElse clipCamCtrl.bKeepOriginalVideoFormat = False) AndAlso clipCamCtrl.PanoramaType <> PanoramaCameraType.ePanoCameraFlatView2P) OrElse clipCamCtrl.PanoramaType = PanoramaCameraType.ePanoCameraFlatView2PPlus2PlusVerticalImage Then
                     ' When SameVideoFcc is Integer.MaxValue, the clip stays on the default
                     ' encoded path at canvas size.
                     If clipCamCtrl.SameVideoFcc <> Integer.MaxValue Then
