@@ -1096,13 +1096,13 @@ Public Class ClipLoader
                 Array.Copy(aRetBuf, i, pInx, 0, pInx.Length)
                 If (pInx.Length > 8) Then
                     Try
-                        Dim tm As DateTime = New DateTime(BitConverter.ToInt64(pInx, 0))
+                        Dim fileStartTime As DateTime = New DateTime(BitConverter.ToInt64(pInx, 0))
                         ' The end time uses the offset at TotalFrames*4, which is the last
                         ' frame's slot (4*(TotalFrames-1)+4). The offset is clamped to the
                         ' last 4 bytes of the table in case TotalFrames overstates it.
-                        Dim tm1 As DateTime = tm.AddMilliseconds(BitConverter.ToInt32(pInx, Math.Min(pInx.Length - 4, cVideoFile.TotalFrames << 2)))
-                        cVideoFile.StartTime = tm
-                        cVideoFile.EndTime = tm1
+                        Dim fileEndTime As DateTime = fileStartTime.AddMilliseconds(BitConverter.ToInt32(pInx, Math.Min(pInx.Length - 4, cVideoFile.TotalFrames << 2)))
+                        cVideoFile.StartTime = fileStartTime
+                        cVideoFile.EndTime = fileEndTime
                     Catch ex As Exception
                     End Try
                 End If
