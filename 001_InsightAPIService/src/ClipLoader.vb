@@ -220,7 +220,7 @@ Public Class ClipLoader
         End Get
     End Property
 
-    Public ReadOnly Property CamerID() As Integer
+    Public ReadOnly Property CameraID() As Integer
         Get
             Return m_CamID
         End Get
@@ -480,7 +480,7 @@ Public Class ClipLoader
                             Not sFileList(j).EndTime < m_StartTime Then
                             sFile = New SP_VideoFileEx()
                             sFile.DeepCopyFromBase(sFileList(j))
-                            dict.Add(CType(sFile, SP_VideoFile).StartTime, sFile)
+                            dict.Add(sFile.StartTime, sFile)
                         End If
                     Next
                     For Each sFile In dict.Values
@@ -654,27 +654,27 @@ Public Class ClipLoader
 
     'get the frametime with 0 based frame index
     Private Function GetFrameTime(ByVal cInx() As Byte, ByVal FrameIndex As Integer, ByVal StartTime As DateTime, ByVal FrameRate As Double) As DateTime
-        Dim bRet As DateTime = Nothing
+        Dim frameTime As DateTime = Nothing
         Try
             If (FrameIndex = 0) Then
                 Return StartTime
             Else
                 If (cInx Is Nothing OrElse cInx.Length < 8) Then
                     If (FrameRate > 0) Then
-                        bRet = StartTime.AddMilliseconds((1000.0 * FrameIndex) / FrameRate)
+                        frameTime = StartTime.AddMilliseconds((1000.0 * FrameIndex) / FrameRate)
                     End If
                 Else
                     ' The index table holds an Int64 start tick count in bytes 0 to 7,
                     ' followed by one Int32 millisecond offset per frame. Frame n's offset
                     ' sits at byte 4*n+4, so frame 3 reads bytes 16 to 19. Frame 0 returns
                     ' early because its slot would overlap the Int64.
-                    bRet = StartTime.AddMilliseconds(BitConverter.ToInt32(cInx, 4 * FrameIndex + 4))
+                    frameTime = StartTime.AddMilliseconds(BitConverter.ToInt32(cInx, 4 * FrameIndex + 4))
                 End If
             End If
         Catch
 
         End Try
-        Return bRet
+        Return frameTime
     End Function
 
     Private Function ParserStreaming(ByVal aReturn() As Byte) As Boolean
@@ -784,8 +784,7 @@ Public Class ClipLoader
                     iIndex += nLen
                 Next
                 bRet = True
-            Catch ex As Exception
-                Dim strError As String = ex.Message
+            Catch
             End Try
         End If
         Return bRet
@@ -889,13 +888,13 @@ Public Class ClipLoader
         Catch ex As Exception
             Return
         End Try
-        Dim cAggregated As CommonCMDHeader = New CommonCMDHeader
+        Dim cmd As CommonCMDHeader = New CommonCMDHeader
 
         If (bNewfile) Then 'New File
             Try
-                cAggregated.StrParameter1 = m_cVideoFile.FileName
-                cAggregated.IntParameter1 = m_CamID
-                Dim cBuf() As Byte = VI.SetRequestHeaderObj(ClientType.eClientWinController, CommandCodes.VS_GET_FILESTATS_FW, _UserName, _UserPassword, _SessionID, cAggregated)
+                cmd.StrParameter1 = m_cVideoFile.FileName
+                cmd.IntParameter1 = m_CamID
+                Dim cBuf() As Byte = VI.SetRequestHeaderObj(ClientType.eClientWinController, CommandCodes.VS_GET_FILESTATS_FW, _UserName, _UserPassword, _SessionID, cmd)
                 Dim statBuf() As Byte = VI.GetRemoteRequest(_ServerAddress, cBuf, _ServerPort)
                 ' A stats reply of 4 bytes or less, or one that fails to parse or has an
                 ' unaccepted codec, makes ErrorFileHandling skip to the next file.
@@ -932,28 +931,27 @@ Public Class ClipLoader
                         End If
                     Next
                 End If
-            Catch ex As Exception
-                Dim dummy As Byte = 0
+            Catch
 
             End Try
         End If
         ' Requests everything from the next unloaded frame to the file's last frame.
         ' IntParameter3 = -1 asks for no audio. Audio is requested only in single layout for
         ' files that have samples.
-        cAggregated.IntParameter1 = m_LastLoadFrameIndex + 1
-        cAggregated.IntParameter2 = m_cVideoFile.TotalFrames - 1
-        cAggregated.IntParameter3 = -1
+        cmd.IntParameter1 = m_LastLoadFrameIndex + 1
+        cmd.IntParameter2 = m_cVideoFile.TotalFrames - 1
+        cmd.IntParameter3 = -1
         If (m_bIsSingleLayout) Then
             If (m_cVideoFile.bHasAudio AndAlso m_cVideoFile.TotalAudioSamples > 0) Then
-                cAggregated.IntParameter3 = m_LastLoadSampleIndex + 1
+                cmd.IntParameter3 = m_LastLoadSampleIndex + 1
                 ' Clamps the audio start to 0..TotalAudioSamples-1.
-                cAggregated.IntParameter3 = Math.Max(0, Math.Min(m_cVideoFile.TotalAudioSamples - 1, cAggregated.IntParameter3))
+                cmd.IntParameter3 = Math.Max(0, Math.Min(m_cVideoFile.TotalAudioSamples - 1, cmd.IntParameter3))
             End If
         End If
-        cAggregated.StrParameter1 = m_cVideoFile.FileName
-        cAggregated.StrParameter2 = "" 'Not Set header
-        cAggregated.StrParameter3 = m_CamID & ";" & m_cVideoFile.TotalFrames & ";0" 'Not set data ""
-        Dim ReqBuf As Byte() = VI.SetRequestHeaderObj(ClientType.eClientWinController, CommandCodes.VS_GET_FILESTREAMINGEX_FW, _UserName, _UserPassword, _SessionID, cAggregated)
+        cmd.StrParameter1 = m_cVideoFile.FileName
+        cmd.StrParameter2 = "" 'Not Set header
+        cmd.StrParameter3 = m_CamID & ";" & m_cVideoFile.TotalFrames & ";0" 'Not set data ""
+        Dim ReqBuf As Byte() = VI.SetRequestHeaderObj(ClientType.eClientWinController, CommandCodes.VS_GET_FILESTREAMINGEX_FW, _UserName, _UserPassword, _SessionID, cmd)
         Dim retBuf As Byte() = VI.GetRemoteRequest(_ServerAddress, ReqBuf, _ServerPort)
         If (retBuf IsNot Nothing) Then
             bRet = ParserStreaming(retBuf)
@@ -1098,13 +1096,13 @@ Public Class ClipLoader
                 Array.Copy(aRetBuf, i, pInx, 0, pInx.Length)
                 If (pInx.Length > 8) Then
                     Try
-                        Dim tm As DateTime = New DateTime(BitConverter.ToInt64(pInx, 0))
+                        Dim fileStartTime As DateTime = New DateTime(BitConverter.ToInt64(pInx, 0))
                         ' The end time uses the offset at TotalFrames*4, which is the last
                         ' frame's slot (4*(TotalFrames-1)+4). The offset is clamped to the
                         ' last 4 bytes of the table in case TotalFrames overstates it.
-                        Dim tm1 As DateTime = tm.AddMilliseconds(BitConverter.ToInt32(pInx, Math.Min(pInx.Length - 4, cVideoFile.TotalFrames << 2)))
-                        cVideoFile.StartTime = tm
-                        cVideoFile.EndTime = tm1
+                        Dim fileEndTime As DateTime = fileStartTime.AddMilliseconds(BitConverter.ToInt32(pInx, Math.Min(pInx.Length - 4, cVideoFile.TotalFrames << 2)))
+                        cVideoFile.StartTime = fileStartTime
+                        cVideoFile.EndTime = fileEndTime
                     Catch ex As Exception
                     End Try
                 End If
@@ -1118,11 +1116,11 @@ Public Class ClipLoader
                 (cVideoFile.VideoFcc <> 861293911) AndAlso _
                 (cVideoFile.VideoFcc <> 1482049860) AndAlso _
                 (cVideoFile.VideoFcc <> 1145656920) AndAlso _
-                (cVideoFile.VideoFcc <> 875967048) AndAlso _
+                (cVideoFile.VideoFcc <> FourCCValue.H264) AndAlso _
                 (cVideoFile.VideoFcc <> 859189832) AndAlso _
                 (cVideoFile.VideoFcc <> 1129727304) AndAlso _
                 (cVideoFile.VideoFcc <> 877676886) AndAlso _
-                (cVideoFile.VideoFcc <> 1196444237) AndAlso _
+                (cVideoFile.VideoFcc <> FourCCValue.MJPG) AndAlso _
                 (cVideoFile.VideoFcc <> 1127369293) AndAlso _
                 (cVideoFile.VideoFcc <> 1196447821) AndAlso _
                 (cVideoFile.VideoFcc <> 1280333901))) OrElse _
@@ -1712,8 +1710,7 @@ Public Class ClipLoader
             DstWidth = w
             DstHeight = h
             bRet = True
-        Catch ex As Exception
-            Dim dummy As Byte = 0
+        Catch
         End Try
         Return bRet
     End Function

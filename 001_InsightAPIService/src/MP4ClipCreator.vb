@@ -91,7 +91,7 @@ Public Class MP4ClipCreator
     Private Const ExeProgressScaler As Double = 0.8
     Private m_bUseMP4File As Boolean = False 'Output mp4 file
     Private m_MP4Writer As VIMP4Writer = Nothing 'mp4 file writer
-    Private m_bAllImageBufRefrreshed As Boolean = False
+    Private m_bAllImageBufRefreshed As Boolean = False
     ''' <summary>
     ''' Both gap values are recomputed when the writer is created. These are the defaults until
     ''' then.
@@ -259,11 +259,11 @@ Public Class MP4ClipCreator
             ' A reported progress of 0 to 99 maps to state 0 and exactly 100 maps to state 1.
             ' Any other value, including -1, maps to state -1.
             If Progress >= 0 AndAlso Progress < 100 Then
-                Return CType(0, TimeRangeClipBase.ClipState)
+                Return TimeRangeClipBase.ClipState.Processing
             ElseIf Progress = 100 Then
-                Return CType(1, TimeRangeClipBase.ClipState)
+                Return TimeRangeClipBase.ClipState.Complete
             Else
-                Return CType(-1, TimeRangeClipBase.ClipState)
+                Return TimeRangeClipBase.ClipState.[Error]
             End If
         End Get
         Set(ByVal value As TimeRangeClipBase.ClipState)
@@ -312,8 +312,7 @@ Public Class MP4ClipCreator
     '******* Trunc to minute **********
     Private Function TruncSecond(ByVal [source] As DateTime)
         ' Drops seconds and milliseconds, so 10:15:42.300 becomes 10:15:00.
-        Dim valTime As New DateTime(source.Year, source.Month, source.Day, source.Hour, source.Minute, 0, 0)
-        Return valTime
+        Return New DateTime(source.Year, source.Month, source.Day, source.Hour, source.Minute, 0, 0)
     End Function
     Private Sub InitLayouts()
         If m_bInitLayoutWindow Then Return
@@ -351,7 +350,7 @@ Public Class MP4ClipCreator
         End If
 
         Dim i As Integer
-        Dim z As Rectangle
+        Dim camRect As Rectangle
         Dim camID As Integer
         If m_CamIDList.Count = 1 Then
             camID = CType(m_CamIDList(0), Integer)
@@ -362,10 +361,10 @@ Public Class MP4ClipCreator
                 m_window.DisplayWidth = m_ClipWidth
                 m_window.DisplayHeight = m_ClipHeight
 
-                z = New Rectangle(m_window.DisplayLeft, m_window.DisplayTop, m_window.DisplayWidth, m_window.DisplayHeight)
+                camRect = New Rectangle(m_window.DisplayLeft, m_window.DisplayTop, m_window.DisplayWidth, m_window.DisplayHeight)
 
                 If m_CamWindowRectList.ContainsKey(camID) Then m_CamWindowRectList.Remove(camID)
-                m_CamWindowRectList.Add(camID, z)
+                m_CamWindowRectList.Add(camID, camRect)
             End If
         Else
             For i = 0 To m_CamIDList.Count - 1
@@ -375,10 +374,10 @@ Public Class MP4ClipCreator
                 ' later cameras keep their place. If an ID appears twice, its last slot wins.
                 If camID > 0 Then
                     m_window.DrawNew(m_LayoutID, i + 1, m_ClipHeight, m_ClipWidth, True, 1.3333333333333333) '4.0/3.0
-                    z = New Rectangle(m_window.DisplayLeft, m_window.DisplayTop, m_window.DisplayWidth, m_window.DisplayHeight)
+                    camRect = New Rectangle(m_window.DisplayLeft, m_window.DisplayTop, m_window.DisplayWidth, m_window.DisplayHeight)
                     If m_CamWindowRectList.ContainsKey(camID) Then m_CamWindowRectList.Remove(camID)
 
-                    m_CamWindowRectList.Add(camID, z)
+                    m_CamWindowRectList.Add(camID, camRect)
                 End If
             Next
         End If
@@ -451,7 +450,6 @@ Public Class MP4ClipCreator
         Dim i As Integer
         Dim lCamID As Integer
         Dim lRec As Rectangle
-        Dim ret As Boolean = False
 
         For i = 0 To m_CamIDList.Count - 1
             lCamID = CType(m_CamIDList(i), Integer)
@@ -484,7 +482,7 @@ Public Class MP4ClipCreator
                 tStartY = m_ClipHeight - tStartY
 
                 Dim lStartPos As IntPtr = New IntPtr(m_AllImagesBuf.ToInt64 + (tStartY * m_ClipWidth + tStartX) * 3)
-                ret = BurnTimeStamp_RGB24(lStartPos, bm, m_ClipWidth)
+                BurnTimeStamp_RGB24(lStartPos, bm, m_ClipWidth)
             Catch ex As Exception
             Finally
                 If bm IsNot Nothing Then
@@ -750,11 +748,11 @@ skip:
     '***** Thread method that loads data from loading stream *******
     Private Sub LoadData()
         Dim clipCamCtrl As ClipLoader = Nothing
-        Dim bDiff As Boolean
+        Dim bAllReachEnd As Boolean
         If m_ClipCamCtrlList.Count = 0 Then Return
         Dim loopcount As Long = 0
         While (m_bGo = True)
-            bDiff = True
+            bAllReachEnd = True
             'use next loaded frame
             For Each clipCamCtrl In m_ClipCamCtrlList.Values
                 If m_bGo = False Then
@@ -769,12 +767,12 @@ skip:
                     End If
 
                     'a flag to indicate whether clip loading reaches the end
-                    If clipCamCtrl.bReachEndOfClip = False Then bDiff = False
+                    If clipCamCtrl.bReachEndOfClip = False Then bAllReachEnd = False
                 End If
             Next
 
             ' This exits once every loader reports the end of the clip.
-            If bDiff Then Exit While
+            If bAllReachEnd Then Exit While
             loopcount += 1
             ' Sleeps 10 ms every 50 passes to yield the CPU.
             If loopcount >= cSleepModS Then
@@ -828,7 +826,7 @@ normal_exit:
             ' The earliest camera is always entry 0 of m_localCamCtrlList. The frame writer
             ' and the audio writer both read that entry.
             For Each clipCamCtrl In m_ClipCamCtrlList.Values
-                If (clipCamCtrl IsNot Nothing AndAlso clipCamCtrl.CamerID <> earliestCam.CamerID) Then
+                If (clipCamCtrl IsNot Nothing AndAlso clipCamCtrl.CameraID <> earliestCam.CameraID) Then
                     If clipCamCtrl.GetNextLoadFrameTime(curLoadTime, bReachEndOfClip) Then
                         ' Cameras whose next frame lies within m_FrameGapThreshold ms of the
                         ' earliest one, on either side, are drawn into the same output frame.
@@ -868,8 +866,8 @@ normal_exit:
         Dim loopcount As Long = 0
         Dim i As Integer
         Dim bWithAudio As Boolean = False
-        Dim lLayoutAudioObj As Object = Nothing
-        Dim lLayoutAudioDataLen As Integer = 0
+        Dim lLayoutFrameObj As Object = Nothing
+        Dim lLayoutFrameDataLen As Integer = 0
         Dim bHasIndexData As Boolean = False
         Dim bHasLegacyMultipleCamera As Boolean = False
 
@@ -919,8 +917,8 @@ normal_exit:
                                     ' audio.
                                     bHasIndexData = True
                                     If clipCamCtrl.GetOneOrigFrame(lImgData, lOrigDataLen, lImgWidth, lImgHeight, curRelativeTime, bIsKeyFrame, SameVideoFcc, bWithAudio) Then
-                                        lLayoutAudioObj = lImgData
-                                        lLayoutAudioDataLen = lOrigDataLen
+                                        lLayoutFrameObj = lImgData
+                                        lLayoutFrameDataLen = lOrigDataLen
                                         bRet = True
                                     End If
                                 Else
@@ -943,7 +941,7 @@ normal_exit:
                                             If DateTime.Compare(curRelativeTime, m_StartTime) >= 0 AndAlso DateTime.Compare(curRelativeTime, m_EndTime) <= 0 Then
                                                 ' Frames outside the padded time range are not drawn
                                                 ' onto the canvas.
-                                                If GetCamPosition(clipCamCtrl.CamerID, rRoi) Then
+                                                If GetCamPosition(clipCamCtrl.CameraID, rRoi) Then
                                                     'mutex object on m_AllImagesBuf
                                                     SyncLock (m_AllImageBufLocker)
                                                         bRet = UpdateOneImage(pLayoutImgData, lImgDataLen, rRoi.Left, rRoi.Top, rRoi.Width, rRoi.Height)
@@ -956,8 +954,8 @@ normal_exit:
                                         ' In a multi-camera group, this ends up holding the
                                         ' last camera's data. The composed path only uses it
                                         ' as a "data present" signal.
-                                        lLayoutAudioObj = pLayoutImgData
-                                        lLayoutAudioDataLen = lImgDataLen
+                                        lLayoutFrameObj = pLayoutImgData
+                                        lLayoutFrameDataLen = lImgDataLen
                                     End If
                                 End If
                             End If
@@ -986,7 +984,7 @@ normal_exit:
                             End If
 
                             If Not m_bGo Then Exit While
-                            bRet = WriteOneFrameToClip(preCaptureTime, frameCaptureTime, bHasIndexData, lLayoutAudioObj, lLayoutAudioDataLen, SameVideoFcc, bIsKeyFrame, bWithAudio)
+                            bRet = WriteOneFrameToClip(preCaptureTime, frameCaptureTime, bHasIndexData, lLayoutFrameObj, lLayoutFrameDataLen, SameVideoFcc, bIsKeyFrame, bWithAudio)
                             ' This counts attempts, including writes that report failure.
                             m_NumFramesWrittenToClip += 1
 
@@ -1037,17 +1035,17 @@ normal_exit:
         '*****  Current reading frame has reached end of clip. Now release avi file writer  *******
         LogDebugInfo("About to close the writer. . . ")
 
-        Dim strMP4FileName As String = Nothing
+        Dim strClipFileName As String = Nothing
         ' The file name is read before CloseWriter drops the writer, because the checksum goes
         ' into the closed file. After splits, this is the last part.
         If m_MP4Writer IsNot Nothing OrElse m_Writer IsNot Nothing Then
             If m_bUseMP4File Then
-                strMP4FileName = m_MP4Writer.FileName
+                strClipFileName = m_MP4Writer.FileName
             Else
-                strMP4FileName = m_Writer.FileName
+                strClipFileName = m_Writer.FileName
             End If
             CloseWriter()
-            If m_bAttachFileEndWatermark Then BurnAVICheckSum(strMP4FileName)
+            If m_bAttachFileEndWatermark Then BurnAVICheckSum(strClipFileName)
         End If
 
         ' write final progress value (a failed clip keeps -1)
@@ -1101,7 +1099,7 @@ normal_exit:
             bRet = True
             ' The only copy check is for null pointers. The source must hold at least width *
             ' height * 3 bytes.
-            m_bAllImageBufRefrreshed = True
+            m_bAllImageBufRefreshed = True
         Catch ex As Exception
             'ignore Exception
         End Try
@@ -1133,7 +1131,7 @@ normal_exit:
 
         ' Only samples stamped before the last written video frame are taken, so audio never
         ' runs ahead of video. The rest wait for a later frame.
-        Dim bAudioSampleWritten As Boolean = False
+        Dim bAudioWriteFailed As Boolean = False
         'Check that this audio sample is not in the future. If so, do not retrieve the audio sample. Just return for now.
         While (DateTime.Compare(curCaptureTime, m_CaptureTimeOfLastFrameWritten) < 0)
             If clipCamCtrl.GetOneAudioSample(lLayoutAudioSample) = False Then
@@ -1143,11 +1141,11 @@ normal_exit:
             If m_bUseMP4File Then
                 ' The writer's result is negated here. The loop stops when a write reports
                 ' False, and otherwise records that audio has been written.
-                bAudioSampleWritten = Not m_MP4Writer.WriteAudioSamplesToMP4File(lLayoutAudioSample.AudioData, lLayoutAudioSample.AudioDataLen, 1, lLayoutAudioSample.WFormat)
+                bAudioWriteFailed = Not m_MP4Writer.WriteAudioSamplesToMP4File(lLayoutAudioSample.AudioData, lLayoutAudioSample.AudioDataLen, 1, lLayoutAudioSample.WFormat)
             Else
-                bAudioSampleWritten = Not m_Writer.WriteAudioSamplesToAviFile(lLayoutAudioSample.AudioData, lLayoutAudioSample.AudioDataLen, 1, lLayoutAudioSample.WFormat)
+                bAudioWriteFailed = Not m_Writer.WriteAudioSamplesToAviFile(lLayoutAudioSample.AudioData, lLayoutAudioSample.AudioDataLen, 1, lLayoutAudioSample.WFormat)
             End If
-            If bAudioSampleWritten Then
+            If bAudioWriteFailed Then
                 Exit While
             Else
                 If m_bIsAudioDataWritten = False Then m_bIsAudioDataWritten = True
@@ -1170,7 +1168,7 @@ normal_exit:
     End Function
 
     Private Function WriteOneFrameToClip(ByVal preCaptureTime As Date, ByVal curCaptureTime As DateTime, ByVal bSingleLayout As Boolean, ByVal lData As Object, ByVal lDataLen As Integer, _
-                            ByVal sVideoFcc As FourCCValue, ByVal bIsKeyFrm As Boolean, ByVal bWidthAudio As Boolean) As Boolean
+                            ByVal sVideoFcc As FourCCValue, ByVal bIsKeyFrm As Boolean, ByVal bWithAudio As Boolean) As Boolean
 
         Dim bRet As Boolean = False
 
@@ -1218,7 +1216,7 @@ normal_exit:
             m_lMaxFileSize = 1610612736 '1.5 GB
             ' AVI files split on a key frame, or on any frame when the writer's codec is the
             ' value the trailing comment names. Motion JPEG frames each stand alone.
-            If (m_Writer IsNot Nothing) AndAlso (m_Writer.VideoCodecFcc = CType(1196444237, FourCCValue) OrElse bIsKeyFrm) AndAlso (m_Writer.FileSize >= m_lMaxFileSize OrElse bHasToSplit) Then bFileSizeReached = True '"MJPG"
+            If (m_Writer IsNot Nothing) AndAlso (m_Writer.VideoCodecFcc = FourCCValue.MJPG OrElse bIsKeyFrm) AndAlso (m_Writer.FileSize >= m_lMaxFileSize OrElse bHasToSplit) Then bFileSizeReached = True '"MJPG"
         End If
 
         ' On a split, the current file is closed, and its checksum is added when requested. On
@@ -1226,7 +1224,7 @@ normal_exit:
         If bFileSizeReached Then
             Dim strOldName As String
             Dim bHasAudio As Boolean = False
-            Dim oldRef As Integer
+            Dim iDotLoc As Integer
             Dim prefixName As String
             Dim strFileExtName As String
             Dim strFileNameWithoutExt As String
@@ -1251,9 +1249,9 @@ normal_exit:
 
             ' For example, C:\Clips\cam1.mp4 becomes cam1_Split_0.mp4, and the next part is
             ' cam1_Split_1.mp4. If there is audio, _Audio is added before the dot.
-            oldRef = strNewFileName.LastIndexOf(".")
-            strFileExtName = strNewFileName.Substring(oldRef + 1, strNewFileName.Length - oldRef - 1)
-            strFileNameWithoutExt = strNewFileName.Substring(0, oldRef)
+            iDotLoc = strNewFileName.LastIndexOf(".")
+            strFileExtName = strNewFileName.Substring(iDotLoc + 1, strNewFileName.Length - iDotLoc - 1)
+            strFileNameWithoutExt = strNewFileName.Substring(0, iDotLoc)
 
             ' The renamed first file is marked _Audio only if its writer stored audio samples.
             ' New parts are marked by whether the current frame has audio.
@@ -1285,7 +1283,7 @@ normal_exit:
             End If
             m_ClipFileSplitIndex += 1
 
-            If bWidthAudio Then
+            If bWithAudio Then
                 strNewName2 = strFileNameWithoutExt & "_Split_" & CType(m_ClipFileSplitIndex, String) & "_Audio." & strFileExtName
             Else
                 strNewName2 = strFileNameWithoutExt & "_Split_" & CType(m_ClipFileSplitIndex, String) & "." & strFileExtName
@@ -1336,7 +1334,7 @@ normal_exit:
 
             If bSingleLayout AndAlso clipCamCtrl IsNot Nothing AndAlso clipCamCtrl.bIsROIClip = False Then
                 Dim sTargetFcc As FourCCValue = 0
-                Dim sVideoFormatFcc As FourCCValue = CType(1196444237, FourCCValue) '"MJPG"
+                Dim sVideoFormatFcc As FourCCValue = FourCCValue.MJPG
                 Dim lWidth As Integer = m_ClipWidth
                 Dim lHeight As Integer = m_ClipHeight
 
@@ -1345,7 +1343,7 @@ normal_exit:
                 ' original format. Keeping it sizes the file to the source frame. It also
                 ' turns both burn-in options off for the rest of the clip, so later split
                 ' files get no burn-in either.
-                If Not ((m_EnBurnTimeStamp OrElse m_EnCompanyLogoWaterMark OrElse clipCamCtrl.bKeepOriginalVideoFormat = False) AndAlso clipCamCtrl.PanoramaType <> CType(3, PanoramaCameraType)) OrElse clipCamCtrl.PanoramaType = CType(8, PanoramaCameraType) Then
+                If Not ((m_EnBurnTimeStamp OrElse m_EnCompanyLogoWaterMark OrElse clipCamCtrl.bKeepOriginalVideoFormat = False) AndAlso clipCamCtrl.PanoramaType <> PanoramaCameraType.ePanoCameraFlatView2P) OrElse clipCamCtrl.PanoramaType = PanoramaCameraType.ePanoCameraFlatView2PPlus2PlusVerticalImage Then
                     ' When SameVideoFcc is Integer.MaxValue, the clip stays on the default
                     ' encoded path at canvas size.
                     If clipCamCtrl.SameVideoFcc <> Integer.MaxValue Then
@@ -1369,7 +1367,7 @@ normal_exit:
                 If m_bUseMP4File Then
                     'keep original data in MP4 only for H.264 ("H264") and "DIVX" video
                     If sTargetFcc <> FourCCValue.H264 AndAlso sTargetFcc <> CType(1482049860, FourCCValue) Then
-                        lNewFileFormat = CType(9, FileFormat)
+                        lNewFileFormat = FileFormat.H264
                         sTargetFcc = 0
                         m_bKeepOriginalData = False
                     End If
@@ -1377,28 +1375,28 @@ normal_exit:
                     ' Audio goes into the MP4 only when this frame carries audio and the
                     ' loader supplies a wave format. Otherwise the format fields stay zero.
                     Dim lAudioFmt As WAVEFORMATEX
-                    If clipCamCtrl IsNot Nothing AndAlso bWidthAudio Then
+                    If clipCamCtrl IsNot Nothing AndAlso bWithAudio Then
                         If clipCamCtrl.CurAudioWaveFormat(lAudioFmt) Then
                             bHasAudio = True
                         End If
                     End If
                     ' The frame rate is passed scaled by 1000 against a base of 1000. For
                     ' example, 25 fps is passed as 25000 / 1000.
-                    m_MP4Writer = New VIMP4Writer(strNewFileName, lWidth, lHeight, CType((m_IntFrameRate * 1000.0), Integer), 1000, sTargetFcc, 24, lNewFileFormat, CType(3, FileTypeFormat), 0, bHasAudio, lAudioFmt.nSamplesPerSec, CType(lAudioFmt.wFormatTag, AudioFormatTag), PanoramaCameraType.NONE, Nothing, False)
+                    m_MP4Writer = New VIMP4Writer(strNewFileName, lWidth, lHeight, CType((m_IntFrameRate * 1000.0), Integer), 1000, sTargetFcc, 24, lNewFileFormat, FileTypeFormat.MP4, 0, bHasAudio, lAudioFmt.nSamplesPerSec, CType(lAudioFmt.wFormatTag, AudioFormatTag), PanoramaCameraType.NONE, Nothing, False)
                 Else
                     'pass panorama type to GenWriter ctor
-                    m_Writer = New GenWriter(strNewFileName, lWidth, lHeight, CInt(m_IntFrameRate * 1000.0), 1000, sTargetFcc, 24, lNewFileFormat, CType(0, FileTypeFormat), m_Quality, False, 0, 0, clipCamCtrl.PanoramaType, Nothing, False)
+                    m_Writer = New GenWriter(strNewFileName, lWidth, lHeight, CInt(m_IntFrameRate * 1000.0), 1000, sTargetFcc, 24, lNewFileFormat, FileTypeFormat.AVI, m_Quality, False, 0, 0, clipCamCtrl.PanoramaType, Nothing, False)
                     ' Only the AVI writer receives panorama orientation and model data.
                     If clipCamCtrl.PanoramaType <> PanoramaCameraType.NONE Then
                         m_Writer.PanoramaOrientation = clipCamCtrl.CamPosition
                         m_OrigPanoramaType = clipCamCtrl.PanoramaType
                         'add support for 360 modeling
-                        If clipCamCtrl.PanoramaType = CType(2, PanoramaCameraType) Then
+                        If clipCamCtrl.PanoramaType = PanoramaCameraType.ePanoCameraPanomorph Then
                             m_Writer.PanoramaModelType = clipCamCtrl.CamRPLIndex
                         End If
 
                         'add support for PTZ camera modeling
-                        If clipCamCtrl.PanoramaType = CType(1, PanoramaCameraType) OrElse clipCamCtrl.PanoramaType = CType(7, PanoramaCameraType) Then
+                        If clipCamCtrl.PanoramaType = PanoramaCameraType.ePanoCameraFishEye OrElse clipCamCtrl.PanoramaType = PanoramaCameraType.ePanoFisheyeSourceCamH264Box Then
                             m_Writer.CenterX = clipCamCtrl.CenterX
                             m_Writer.CenterY = clipCamCtrl.CenterY
                             m_Writer.Radius = clipCamCtrl.Radius
@@ -1408,9 +1406,9 @@ normal_exit:
             Else
                 ' Composed clips are written from the canvas at canvas size.
                 If (m_bUseMP4File) Then
-                    m_MP4Writer = New VIMP4Writer(strNewFileName, m_ClipWidth, m_ClipHeight, CInt(m_IntFrameRate * 1000.0), 1000, 0, 24, CType(9, FileFormat), CType(3, FileTypeFormat), 0, False, 0, 0, PanoramaCameraType.NONE, Nothing, False)
+                    m_MP4Writer = New VIMP4Writer(strNewFileName, m_ClipWidth, m_ClipHeight, CInt(m_IntFrameRate * 1000.0), 1000, 0, 24, FileFormat.H264, FileTypeFormat.MP4, 0, False, 0, 0, PanoramaCameraType.NONE, Nothing, False)
                 Else
-                    m_Writer = New GenWriter(strNewFileName, m_ClipWidth, m_ClipHeight, CInt(m_IntFrameRate * 1000.0), 1000, 0, 24, CType(2, FileFormat), CType(0, FileTypeFormat), m_Quality, False, 0, 0, PanoramaCameraType.NONE, Nothing, False)
+                    m_Writer = New GenWriter(strNewFileName, m_ClipWidth, m_ClipHeight, CInt(m_IntFrameRate * 1000.0), 1000, 0, 24, FileFormat.MJPG, FileTypeFormat.AVI, m_Quality, False, 0, 0, PanoramaCameraType.NONE, Nothing, False)
                 End If
             End If
 
@@ -1425,7 +1423,6 @@ normal_exit:
         If m_CamIDList.Count > 1 Then
             'insert null video samples between two video frames if they are too far apart for N cameras layout
             Dim dbSpan As Double = curCaptureTime.Subtract(preCaptureTime).TotalMilliseconds
-            Dim tBuckets As Integer = 0
             ' Null samples fill the gap only when it spans at least one and a half frame
             ' intervals and no more than m_FrameGapUpperBound. At 25 fps (40 ms interval, 200
             ' ms upper bound), a 130 ms gap gets samples at +40, +80 and +120 ms. A 50 ms gap
@@ -1455,7 +1452,6 @@ normal_exit:
             End SyncLock
         End If
 
-        Dim bLogoBurned As Boolean = False
         If m_EnCompanyLogoWaterMark Then
         End If
 
@@ -1467,7 +1463,7 @@ normal_exit:
 
                 ' With audio, a frame with no data still gets a null sample so the video track
                 ' keeps a sample at that time. Without audio, an empty frame writes nothing.
-                If bWidthAudio Then
+                If bWithAudio Then
                     If lData IsNot Nothing AndAlso lDataLen > 0 Then
                         bRet = m_MP4Writer.WriteOneFrameToMP4File(lData, lDataLen, curCaptureTime, bIsKeyFrm, sVideoFcc)
                     Else
@@ -1481,7 +1477,7 @@ normal_exit:
             Else
                 If m_Writer.FrameIndex = 0 AndAlso bIsKeyFrm = False Then Return True
 
-                If bWidthAudio Then
+                If bWithAudio Then
                     If lData IsNot Nothing AndAlso lDataLen > 0 Then
                         bRet = m_Writer.WriteOneFrame(lData, lDataLen, sVideoFcc, curCaptureTime, bIsKeyFrm, m_FrameIndex, 0)
                     Else
@@ -1502,7 +1498,7 @@ normal_exit:
                         bRet = m_MP4Writer.WriteOneFrame(m_AllImagesBuf, lAllFrameBufSize, 0, curCaptureTime, True, m_FrameIndex, 0)
                     End SyncLock
                 Else
-                    If bWidthAudio Then bRet = m_MP4Writer.InsertNullVideoSample()
+                    If bWithAudio Then bRet = m_MP4Writer.InsertNullVideoSample()
                 End If
             Else
                 If lData IsNot Nothing AndAlso lDataLen > 0 Then
@@ -1511,7 +1507,7 @@ normal_exit:
                     End SyncLock
 
                 Else
-                    If bWidthAudio Then bRet = m_Writer.InsertNullVideoSample(curCaptureTime)
+                    If bWithAudio Then bRet = m_Writer.InsertNullVideoSample(curCaptureTime)
                 End If
             End If
         End If
@@ -1594,7 +1590,7 @@ normal_exit:
             m_CamWaterMark = New CameraTitleWatermark(width, height, 0, 24, " ", m_CamWaterMarkPosition, m_CamWaterMarkColor, True, False)
         End If
 
-        Dim bRet As Boolean = m_CamWaterMark.BurnTitle(lImgData, cTime, width, height, False)
+        m_CamWaterMark.BurnTitle(lImgData, cTime, width, height, False)
     End Sub
     'need to call InitTimeBurner() before AddTimeStamp, but m_Font, m_TimeBackground are initialized twice.
     Private Function AddTimeStamp(ByVal ImageAddr As IntPtr, ByVal ImageSize As Integer, ByVal cTime As DateTime) As Boolean
@@ -1659,9 +1655,8 @@ normal_exit:
     Public Sub SetROI(ByVal CamID As Integer, ByVal nsx As Double, ByVal nsy As Double, ByVal nw As Double, ByVal nh As Double)
         If CamID = 0 OrElse m_ClipCamCtrlList Is Nothing OrElse m_ClipCamCtrlList.Count = 0 Then Return
         Dim camCtrl As ClipLoader = Nothing
-        Dim bSet As Boolean = False
         For Each camCtrl In m_ClipCamCtrlList.Values
-            If camCtrl IsNot Nothing AndAlso camCtrl.CamerID = CamID Then
+            If camCtrl IsNot Nothing AndAlso camCtrl.CameraID = CamID Then
                 camCtrl.SetROI(nsx, nsy, nw, nh)
             End If
         Next
@@ -1671,8 +1666,7 @@ normal_exit:
         ' These are shared fields, so the debug switch applies to all instances.
         If m_bDebug = False Then Return
 
-        Dim logStr As String = Now.ToLongTimeString & " - " & strMessage
-        Elvivex.LIB.VI.SaveToLog(logStr, MP4ClipCreator.m_strDebugFile)
+        Elvivex.LIB.VI.SaveToLog(Now.ToLongTimeString & " - " & strMessage, MP4ClipCreator.m_strDebugFile)
     End Sub
     Public ReadOnly Property IsProcessing() As Boolean Implements IClipCreator.IsProcessing
         Get
