@@ -77,8 +77,7 @@ Public Class Camera
         Dim ipcm = [LIB].IPCType.GetIPCType(_Type)
         ' A PTZ-capable type is not enough on its own. A vsPtzPort of -1 keeps IsPtz False.
         _IsPtz = ipcm.IsPTZ AndAlso vsPtzPort <> -1
-        Dim ISPformat = [LIB].Camera.IsPanomorphCameraEx(MultiBroadCastIP)
-        _Is360 = ISPformat
+        _Is360 = [LIB].Camera.IsPanomorphCameraEx(MultiBroadCastIP)
         _DisplayOrder = displayOrder
     End Sub
 #Region "Properties"
@@ -260,9 +259,8 @@ Public Class Camera
         bIsCorrect = rx_IP.IsMatch(address)
         If bIsCorrect = False Then
             Try
-                Dim ipadd As String = address
                 Dim objIP As System.Net.IPAddress = Nothing
-                bIsCorrect = System.Net.IPAddress.TryParse(ipadd, objIP)
+                bIsCorrect = System.Net.IPAddress.TryParse(address, objIP)
             Catch ex As Exception
             End Try
         End If

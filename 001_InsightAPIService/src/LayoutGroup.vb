@@ -102,8 +102,7 @@ Public Class LayoutGroup
             Return String.Empty
         Else
             Dim result() As String = Array.ConvertAll(Of Integer, String)(layouts.Keys.ToArray, AddressOf cString)
-            Dim test As String = String.Join(",", result)
-            Return test
+            Return String.Join(",", result)
         End If
     End Function
     Private Function cString(ByVal int As Integer) As String

@@ -37,8 +37,7 @@ Public Property AvailableCameras() As Integer
             ' status.
             Dim cs As New List(Of CameraStatus)
             For Each hc In _Status.Cameras
-                Dim ht As New CameraStatus(hc)
-                cs.Add(ht)
+                cs.Add(New CameraStatus(hc))
             Next
             Return cs
         End Get
