@@ -43,8 +43,8 @@ Public Class Layout
         End If
         If definition.Contains("-") Then
             Dim containerRow As Integer = 0
-            Dim containerCol As Integer = 0
-            If Integer.TryParse(definition.Split("-")(0), containerRow) AndAlso Integer.TryParse(definition.Split("-")(1), containerCol) Then
+            Dim cameraID As Integer = 0
+            If Integer.TryParse(definition.Split("-")(0), containerRow) AndAlso Integer.TryParse(definition.Split("-")(1), cameraID) Then
                 Return LayoutItemType.Camera
             End If
         End If
@@ -135,19 +135,19 @@ Public Class Layout
                     _LayoutItems.Add(New LayoutItem())
                 Case LayoutItemType.Camera
                     Dim containerRow As Integer = 0
-                    Dim containerCol As Integer = 0
+                    Dim cameraID As Integer = 0
                     ' The number after "-" is the camera ID, so "2-15" looks up camera 15.
                     Integer.TryParse(item.Split("-")(0), containerRow)
-                    Integer.TryParse(item.Split("-")(1), containerCol)
+                    Integer.TryParse(item.Split("-")(1), cameraID)
                     ' A camera missing from the cache still adds an item, so later items keep
                     ' their positions.
-                    If CacheManager.Cameras.ContainsKey(containerCol) Then
-                        Dim cam As Camera = CacheManager.Cameras(containerCol)
-                        _LayoutItems.Add(New CameraLayoutItem(cam.Name, containerCol))
+                    If CacheManager.Cameras.ContainsKey(cameraID) Then
+                        Dim cam As Camera = CacheManager.Cameras(cameraID)
+                        _LayoutItems.Add(New CameraLayoutItem(cam.Name, cameraID))
                     Else
                         'create a default item and add the cameraID
                         Dim nc As New CameraLayoutItem
-                        nc.CameraID = containerCol
+                        nc.CameraID = cameraID
                         _LayoutItems.Add(nc)
                     End If
                 Case LayoutItemType.CameraTour
