@@ -116,9 +116,9 @@ Public Class LayoutGroup
         If IsNothing(obj) Then
             Return 1
         End If
-        Dim strObj As LayoutGroup = TryCast(obj, LayoutGroup)
-        If strObj IsNot Nothing Then
-            Return Me.Name.CompareTo(strObj.Name)
+        Dim other As LayoutGroup = TryCast(obj, LayoutGroup)
+        If other IsNot Nothing Then
+            Return Me.Name.CompareTo(other.Name)
         Else
             Throw New ArgumentException("Object is not a LayoutGroup")
         End If
