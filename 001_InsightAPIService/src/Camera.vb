@@ -476,7 +476,7 @@ Public Class Camera
     ''' outside the Try and propagate to the caller.
     ''' </summary>
     Private Function PTZ_GetPresets(sServerIP As String, iCommandPort As Integer, CameraID As Integer, sUserName As String, sPassword As String) As ArrayList
-        Dim obj As Object
+        Dim reply As Object
         Dim iCmdHeaderBytes As Byte() = Nothing
         Dim header As New [LIB].CommonCMDHeader()
         Dim presets As ArrayList = Nothing
@@ -487,9 +487,9 @@ Public Class Camera
         Dim cmdServerBytes As Byte() = [LIB].VI.GetRemoteRequest(sServerIP, iCmdHeaderBytes, iCommandPort)
         Try
             If cmdServerBytes IsNot Nothing Then
-                obj = [LIB].VISerialization.DeserializeObject(cmdServerBytes, 0, cmdServerBytes.Length)
-                If obj.[GetType]() Is GetType(ArrayList) Then
-                    presets = DirectCast(obj, ArrayList)
+                reply = [LIB].VISerialization.DeserializeObject(cmdServerBytes, 0, cmdServerBytes.Length)
+                If reply.[GetType]() Is GetType(ArrayList) Then
+                    presets = DirectCast(reply, ArrayList)
                 End If
             End If
         Catch ex As Exception
