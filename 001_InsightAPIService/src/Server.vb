@@ -16,11 +16,11 @@ Public Class Server
         _DataPort = dataPort
         _CommandPort = commandPort
         _RecordingPath = recordingPath
-        Dim ADC As String = ip
+        Dim resolvedAddress As String = ip
         If IsValidIP(ip) Then
-            ADC = ip
+            resolvedAddress = ip
         Else
-            ADC = ResolveDnsName(ip)
+            resolvedAddress = ResolveDnsName(ip)
         End If
         ' The list from GetServerProfiles gets a "Default" profile at index 0, built from this
         ' server's own address and ports. Index 0 therefore always mirrors IPAddress, DataPort and
