@@ -1210,13 +1210,13 @@ Friend Class DataAccess
         Dim timestamps() As Byte = Nothing
         Dim videoStamps As InxSequenceParser = Nothing
         Dim resp() As Byte, req() As Byte
-        Dim obj As New CommonCMDHeader
+        Dim cmdHeader As New CommonCMDHeader
         Try
-            obj.StrParameter1 = f
-            obj.IntParameter1 = oVideoFile.CameraID
+            cmdHeader.StrParameter1 = f
+            cmdHeader.IntParameter1 = oVideoFile.CameraID
             ' The request carries the calling user's name, password and session ID, so the
             ' recording server checks access with those credentials.
-            req = VI.SetRequestHeaderObj(VITypes.ClientType.Outgoing_Video_Connection, VITypes.CommandCodes.CMD_VIDEOFILEREQUEST_302SERVER, oUser.UserName, oUser.Password, sessionID, obj)
+            req = VI.SetRequestHeaderObj(VITypes.ClientType.Outgoing_Video_Connection, VITypes.CommandCodes.CMD_VIDEOFILEREQUEST_302SERVER, oUser.UserName, oUser.Password, sessionID, cmdHeader)
             resp = VI.GetRemoteRequest(IP, req, Port)
             If resp IsNot Nothing Then
                 ' The reply starts with a 24-byte header. Bytes 0-3 hold the width, 4-7 the
