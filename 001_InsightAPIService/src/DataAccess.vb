@@ -831,12 +831,11 @@ Friend Class DataAccess
             For Each oRow As DataRow In oDataset.Tables(0).Rows
                 Dim faciMapID As Integer = Convert.ToInt32(oRow("FaciMapID"))
                 Dim facilityName As String = oRow("FacilityName").ToString
-                Dim camServerID As Integer = Convert.ToInt32(oRow("ServerID"))
+                Dim oServerID As Integer = Convert.ToInt32(oRow("ServerID"))
                 Dim mapWidth As Integer = Convert.ToInt32(oRow("Width"))
                 Dim mapHeight As Integer = Convert.ToInt32(oRow("Height"))
                 Dim mapData() As Byte = DirectCast(oRow("MapData"), Byte())
 
-                Dim oServerID As Integer = Convert.ToInt32(oRow("ServerID"))
                 Dim oMap As FacilityMap = New FacilityMap(faciMapID, facilityName, mapData, mapHeight, mapWidth, oServerID, profileID)
                 ' ConcurrentDictionary does not keep insertion order, so the SQL ORDER BY does not
                 ' carry over to enumeration. TryAdd keeps the first map for a repeated ID.
@@ -1208,7 +1207,6 @@ Friend Class DataAccess
         Dim IP As String = oServer.NetworkProfiles.Item(0).IPAddress
         Dim Port As Integer = oServer.NetworkProfiles.Item(0).CommandPort
         Dim timestamps() As Byte = Nothing
-        Dim videoStamps As InxSequenceParser = Nothing
         Dim resp() As Byte, req() As Byte
         Dim cmdHeader As New CommonCMDHeader
         Try
