@@ -488,7 +488,7 @@ Public Class Camera
         Try
             If cmdServerBytes IsNot Nothing Then
                 reply = [LIB].VISerialization.DeserializeObject(cmdServerBytes, 0, cmdServerBytes.Length)
-                If reply.[GetType]() Is GetType(ArrayList) Then
+                If reply.GetType() Is GetType(ArrayList) Then
                     presets = DirectCast(reply, ArrayList)
                 End If
             End If
@@ -496,7 +496,7 @@ Public Class Camera
             presets = New ArrayList()
         End Try
 
-        If [presets] Is Nothing Then
+        If presets Is Nothing Then
             presets = New ArrayList()
         End If
         Return presets
