@@ -1166,10 +1166,10 @@ Friend Class DataAccess
                     Dim intParam2 As Integer = CInt(oRow("intParameter2"))
                     Dim intParam3 As Integer = CInt(oRow("intParameter3"))
 
-                    Dim oTask As GuardTourItem = New GuardTourItem(clientTaskID, camServerID, name, type, startTime, endTime, targetType, targetList, strParam1, strParam2, strParam3, intParam1, intParam2, intParam3)
+                    Dim oTour As GuardTourItem = New GuardTourItem(clientTaskID, camServerID, name, type, startTime, endTime, targetType, targetList, strParam1, strParam2, strParam3, intParam1, intParam2, intParam3)
                     ' Keyed by the tour's GuardTourID, and TryAdd keeps the first tour for a
                     ' repeated key.
-                    oGuardTours.TryAdd(oTask.GuardTourID, oTask)
+                    oGuardTours.TryAdd(oTour.GuardTourID, oTour)
                 Catch ex As Exception
 
                 End Try
