@@ -1050,13 +1050,13 @@ Friend Class DataAccess
         If Not oDS Is Nothing AndAlso oDS.Tables.Count > 0 AndAlso oDS.Tables(0).Rows.Count > 0 Then
             For Each oRow As DataRow In oDS.Tables(0).Rows
                 Dim taskID As Integer = CInt(oRow("TaskID"))
-                Dim camServerID As Integer = CInt(oRow("ServerID"))
+                Dim taskServerID As Integer = CInt(oRow("ServerID"))
                 Dim name As String = Format(oRow("Name"), "")
                 Dim enabled As Boolean = CBool(oRow("Enabled"))
                 Dim conditionLogic As Integer = CInt(oRow("ConditionLogic"))
                 ' Each task runs two more queries for its actions and conditions. For example, 20
                 ' tasks cost 1 + 2 x 20 = 41 queries.
-                tasks.TryAdd(taskID, New Task(taskID, camServerID, name, enabled, conditionLogic, GetTaskActions(taskID), GetTaskConditions(taskID)))
+                tasks.TryAdd(taskID, New Task(taskID, taskServerID, name, enabled, conditionLogic, GetTaskActions(taskID), GetTaskConditions(taskID)))
             Next
         End If
 
@@ -1148,7 +1148,7 @@ Friend Class DataAccess
                 ' result can hold fewer tours than rows.
                 Try
                     Dim clientTaskID As Integer = CInt(oRow("ClientTaskID"))
-                    Dim camServerID As Integer = CInt(oRow("ServerID"))
+                    Dim tourServerID As Integer = CInt(oRow("ServerID"))
                     Dim name As String = oRow("Name").ToString
                     Dim type As Integer = CInt(oRow("TaskType"))
                     ' A NULL StartTime or EndTime becomes the time of this read, so those values
@@ -1166,7 +1166,7 @@ Friend Class DataAccess
                     Dim intParam2 As Integer = CInt(oRow("intParameter2"))
                     Dim intParam3 As Integer = CInt(oRow("intParameter3"))
 
-                    Dim oTour As GuardTourItem = New GuardTourItem(clientTaskID, camServerID, name, type, startTime, endTime, targetType, targetList, strParam1, strParam2, strParam3, intParam1, intParam2, intParam3)
+                    Dim oTour As GuardTourItem = New GuardTourItem(clientTaskID, tourServerID, name, type, startTime, endTime, targetType, targetList, strParam1, strParam2, strParam3, intParam1, intParam2, intParam3)
                     ' Keyed by the tour's GuardTourID, and TryAdd keeps the first tour for a
                     ' repeated key.
                     oGuardTours.TryAdd(oTour.GuardTourID, oTour)
