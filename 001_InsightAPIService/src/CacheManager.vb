@@ -628,11 +628,11 @@ Class CacheManager
         'This is the Application WideApplication or APP cahce.. contains, Cameras, Layouts, etc..
         'Be careful with it's performance on every APP cache reset.. Avoid doing heavy work in it, if possible.
 
-        Dim _Lock = False
+        Dim lockTaken = False
 
-        _Lock = System.Threading.Monitor.TryEnter(_CacheLock)
+        lockTaken = System.Threading.Monitor.TryEnter(_CacheLock)
 
-        If _Lock Then
+        If lockTaken Then
 
             Try
 
@@ -668,7 +668,7 @@ Class CacheManager
 
         End If
 
-        Return _Lock
+        Return lockTaken
 
     End Function
 
