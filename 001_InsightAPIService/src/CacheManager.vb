@@ -56,7 +56,7 @@ Class CacheManager
     Private Shared ReadOnly _GuardTourLock As New ReaderWriterLockSlim()
     Private Shared ReadOnly _LayoutsLock As New ReaderWriterLockSlim()
     Private Shared ReadOnly _ProfilesLock As New ReaderWriterLockSlim()
-    Private Shared ReadOnly _ResoureGroupLock As New ReaderWriterLockSlim()
+    Private Shared ReadOnly _ResourceGroupLock As New ReaderWriterLockSlim()
     Private Shared ReadOnly _ServersLock As New ReaderWriterLockSlim()
     Private Shared ReadOnly _TaskLock As New ReaderWriterLockSlim()
     Private Shared ReadOnly _PermissionCacheLock As New ReaderWriterLockSlim()
@@ -881,13 +881,13 @@ Class CacheManager
 
     Private Shared Sub RefreshResourceGroupCache()
 
-        If _ResoureGroupLock.TryEnterWriteLock(_LockTimeout) Then
+        If _ResourceGroupLock.TryEnterWriteLock(_LockTimeout) Then
             Try
                 _ResourceGroups = Elvivex.LIB.CameraGroup.LoadAllResourceGroups()
 
             Finally
 
-                _ResoureGroupLock.ExitWriteLock()
+                _ResourceGroupLock.ExitWriteLock()
 
             End Try
         End If
@@ -896,10 +896,10 @@ Class CacheManager
 
     Private Shared Sub RefreshCameraGroupCache()
 
-        ' Camera, map and server group refreshes share _ResoureGroupLock with the resource
+        ' Camera, map and server group refreshes share _ResourceGroupLock with the resource
         ' group refresh, so any holder of that lock makes all four skip their reload for this
         ' cycle.
-        If _ResoureGroupLock.TryEnterWriteLock(_LockTimeout) Then
+        If _ResourceGroupLock.TryEnterWriteLock(_LockTimeout) Then
             Try
                 ' Cleared before reloading; if LoadAllCameraGroups throws, the dictionary
                 ' stays empty or partly filled until the next refresh that gets this lock.
@@ -909,7 +909,7 @@ Class CacheManager
                 Next
             Finally
 
-                _ResoureGroupLock.ExitWriteLock()
+                _ResourceGroupLock.ExitWriteLock()
 
             End Try
         End If
@@ -917,7 +917,7 @@ Class CacheManager
 
     Private Shared Sub RefreshMapGroupCache()
 
-        If _ResoureGroupLock.TryEnterWriteLock(_LockTimeout) Then
+        If _ResourceGroupLock.TryEnterWriteLock(_LockTimeout) Then
             Try
                 _MapGroups.Clear()
                 For Each _item In Elvivex.LIB.FacilityMapGroup.LoadAllFacilityMapGroups()
@@ -925,7 +925,7 @@ Class CacheManager
                 Next
             Finally
 
-                _ResoureGroupLock.ExitWriteLock()
+                _ResourceGroupLock.ExitWriteLock()
 
             End Try
         End If
@@ -933,7 +933,7 @@ Class CacheManager
 
     Private Shared Sub RefreshServerGroupCache()
 
-        If _ResoureGroupLock.TryEnterWriteLock(_LockTimeout) Then
+        If _ResourceGroupLock.TryEnterWriteLock(_LockTimeout) Then
             Try
                 _ServerGroups.Clear()
                 For Each _item In Elvivex.LIB.ServerGroup.LoadAllServerGroups()
@@ -941,7 +941,7 @@ Class CacheManager
                 Next
             Finally
 
-                _ResoureGroupLock.ExitWriteLock()
+                _ResourceGroupLock.ExitWriteLock()
 
             End Try
         End If
