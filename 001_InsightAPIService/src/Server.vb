@@ -150,16 +150,16 @@ Public Property ServerStatus() As ServerStatus
     ''' empty address list, the untrimmed input comes back.
     ''' </summary>
     Private Function ResolveDnsName(ByVal URL As String) As String
-        Dim _eh As String
-        Dim _url As String = URL.Trim()
+        Dim address As String
+        Dim trimmedUrl As String = URL.Trim()
 
         Try
-            Dim IH As IPHostEntry = Dns.GetHostEntry(_url)
-            _eh = IH.AddressList(0).ToString
+            Dim hostEntry As IPHostEntry = Dns.GetHostEntry(trimmedUrl)
+            address = hostEntry.AddressList(0).ToString
         Catch ex As Exception
-            _eh = URL
+            address = URL
         End Try
-        Return _eh
+        Return address
     End Function
 
     ''' <summary>
