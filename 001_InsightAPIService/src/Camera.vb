@@ -315,7 +315,7 @@ Public Class Camera
     ''' missing server entry throws KeyNotFoundException.
     ''' </summary>
     Public Function ProcessPtzRequest(ByVal userName As String, ByVal password As String, ByVal ptzRequest As PtzRequest, Optional ByVal presetID As String = Nothing, Optional ByVal presetName As String = Nothing, Optional ByVal params As String = Nothing, Optional ByVal ptzSpeed As Integer = 50, Optional ByVal IsAutomaticStop As Boolean = False) As Boolean
-        Dim _Servers As Concurrent.ConcurrentDictionary(Of Integer, Server) = CacheManager.Servers
+        Dim servers As Concurrent.ConcurrentDictionary(Of Integer, Server) = CacheManager.Servers
         Dim ipcm = [LIB].IPCType.GetIPCType(CameraType)
         ' Checks only the type, not the vsPtzPort condition that IsPtz also includes.
         If Not ipcm.IsPTZ Then Return False
@@ -376,20 +376,20 @@ Public Class Camera
             ' Preset and cycle requests send their own command and leave ptzCmd empty. Neither
             ' PTZ_Action nor the automatic stop runs for them.
             Case PtzRequest.PtzCommand_Preset
-                PTZ_GoToPreset(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, presetID, presetName)
+                PTZ_GoToPreset(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, presetID, presetName)
             Case PtzRequest.PtzCommand_Cycle_Stop
-                PTZ_StopCycle(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password)
+                PTZ_StopCycle(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password)
 
             ' Cycle speeds are fixed per request: Slow 10, Med 50, Fast 90. params is passed on as
             ' the preset list.
             Case PtzRequest.PtzCommand_Cycle_Slow
-                PTZ_CyclePreset(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 10)
+                PTZ_CyclePreset(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 10)
 
             Case PtzRequest.PtzCommand_Cycle_Med
-                PTZ_CyclePreset(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 50)
+                PTZ_CyclePreset(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 50)
 
             Case PtzRequest.PtzCommand_Cycle_Fast
-                PTZ_CyclePreset(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 90)
+                PTZ_CyclePreset(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 90)
 
             Case PtzRequest.PtzCommand_ZoomInStop
                 ptzCmd = "cmdZoomInStop"
@@ -398,7 +398,7 @@ Public Class Camera
         End Select
 
         If ptzCmd <> String.Empty Then
-            PTZ_Action(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, ptzCmd, ptzSpeed)
+            PTZ_Action(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, ptzCmd, ptzSpeed)
         End If
 
         Dim ptzCmdStop As String = String.Empty
@@ -408,12 +408,12 @@ Public Class Camera
             If ptzCmd <> String.Empty AndAlso Not ptzCmd.ToLower.EndsWith("stop") Then
                 ptzCmdStop = ptzCmd & "Stop"
 
-                Dim _pc As New _PtzCommand(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, ptzCmdStop)
+                Dim stopCommand As New _PtzCommand(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, ptzCmdStop)
                 ' Each request starts its own thread, and the field holds only the latest one.
                 ' Earlier stop threads still run but are no longer referenced.
                 _ParamThreadStart = New System.Threading.ParameterizedThreadStart(AddressOf SendPTZStop)
                 _PtzThread = New System.Threading.Thread(_ParamThreadStart)
-                _PtzThread.Start(_pc)
+                _PtzThread.Start(stopCommand)
 
             End If
         End If
@@ -587,11 +587,11 @@ Public Class Camera
     ''' </summary>
     Private Sub SendPTZStop(ByVal ptzCmd As Object)
         Try
-            Dim _pc As _PtzCommand = DirectCast(ptzCmd, _PtzCommand)
+            Dim stopCommand As _PtzCommand = DirectCast(ptzCmd, _PtzCommand)
             System.Threading.Thread.Sleep(PTZ_CMD_TIMEOUT)
 
 
-            PTZ_Action(_pc.IPAddress, _pc.CommandPort, _pc.CameraID, _pc.UserName, _pc.UserPassword, _pc.Command, 20)
+            PTZ_Action(stopCommand.IPAddress, stopCommand.CommandPort, stopCommand.CameraID, stopCommand.UserName, stopCommand.UserPassword, stopCommand.Command, 20)
         Catch ex As Exception
 
         End Try
