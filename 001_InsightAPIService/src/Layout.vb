@@ -146,9 +146,9 @@ Public Class Layout
                         _LayoutItems.Add(New CameraLayoutItem(cam.Name, cameraID))
                     Else
                         'create a default item and add the cameraID
-                        Dim nc As New CameraLayoutItem
-                        nc.CameraID = cameraID
-                        _LayoutItems.Add(nc)
+                        Dim defaultItem As New CameraLayoutItem
+                        defaultItem.CameraID = cameraID
+                        _LayoutItems.Add(defaultItem)
                     End If
                 Case LayoutItemType.CameraTour
                     _LayoutItems.Add(New CameraTourLayoutItem(item))
