@@ -13,12 +13,12 @@ Public Class Door
     Private _CameraID As Integer
     Private _DeviceID As String
 
-    Public Sub New(ByVal doorID As Integer, ByVal description As String, ByVal serverID As Integer, ByVal cameraID As Integer, ByVal devideID As String)
+    Public Sub New(ByVal doorID As Integer, ByVal description As String, ByVal serverID As Integer, ByVal cameraID As Integer, ByVal deviceID As String)
         _DoorID = doorID
         _Description = description
         _ServerID = serverID
         _CameraID = cameraID
-        _DeviceID = devideID
+        _DeviceID = deviceID
     End Sub
 
 #Region "Properties"
