@@ -864,7 +864,7 @@ Friend Class DataAccess
                 Dim iY As Integer = Convert.ToInt32(oRow("iY"))
                 Dim iDirection As Integer = Convert.ToInt32(oRow("iDirection"))
                 Dim iLength As Integer = Convert.ToInt32(oRow("iLength"))
-                Dim iData As String = oRow("strData").ToString
+                Dim itemData As String = oRow("strData").ToString
 
                 Dim points As String = String.Empty
                 ' The Coordinates column is optional, so schemas without it still load.
@@ -872,7 +872,7 @@ Friend Class DataAccess
                 ' Without coordinates, the point string is built as "x,y,direction,length". For
                 ' example, 10, 20, 90 and 5 give "10,20,90,5".
                 If (points Is Nothing) OrElse points.Trim = String.Empty Then points = iX.ToString & "," & iY.ToString & "," & iDirection.ToString & "," & iLength.ToString
-                Dim myFacilityMapItem = New FacilityMapItem(itemID, facilityMapIDValue, linkID, linkType, iX, iY, iDirection, iLength, iData, points)
+                Dim myFacilityMapItem = New FacilityMapItem(itemID, facilityMapIDValue, linkID, linkType, iX, iY, iDirection, iLength, itemData, points)
                 facilityMapItems.TryAdd(itemID, myFacilityMapItem)
             Next
         End If
