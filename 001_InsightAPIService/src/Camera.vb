@@ -77,8 +77,7 @@ Public Class Camera
         Dim ipcm = [LIB].IPCType.GetIPCType(_Type)
         ' A PTZ-capable type is not enough on its own. A vsPtzPort of -1 keeps IsPtz False.
         _IsPtz = ipcm.IsPTZ AndAlso vsPtzPort <> -1
-        Dim ISPformat = [LIB].Camera.IsPanomorphCameraEx(MultiBroadCastIP)
-        _Is360 = ISPformat
+        _Is360 = [LIB].Camera.IsPanomorphCameraEx(MultiBroadCastIP)
         _DisplayOrder = displayOrder
     End Sub
 #Region "Properties"
@@ -260,9 +259,8 @@ Public Class Camera
         bIsCorrect = rx_IP.IsMatch(address)
         If bIsCorrect = False Then
             Try
-                Dim ipadd As String = address
                 Dim objIP As System.Net.IPAddress = Nothing
-                bIsCorrect = System.Net.IPAddress.TryParse(ipadd, objIP)
+                bIsCorrect = System.Net.IPAddress.TryParse(address, objIP)
             Catch ex As Exception
             End Try
         End If
@@ -317,7 +315,7 @@ Public Class Camera
     ''' missing server entry throws KeyNotFoundException.
     ''' </summary>
     Public Function ProcessPtzRequest(ByVal userName As String, ByVal password As String, ByVal ptzRequest As PtzRequest, Optional ByVal presetID As String = Nothing, Optional ByVal presetName As String = Nothing, Optional ByVal params As String = Nothing, Optional ByVal ptzSpeed As Integer = 50, Optional ByVal IsAutomaticStop As Boolean = False) As Boolean
-        Dim _Servers As Concurrent.ConcurrentDictionary(Of Integer, Server) = CacheManager.Servers
+        Dim servers As Concurrent.ConcurrentDictionary(Of Integer, Server) = CacheManager.Servers
         Dim ipcm = [LIB].IPCType.GetIPCType(CameraType)
         ' Checks only the type, not the vsPtzPort condition that IsPtz also includes.
         If Not ipcm.IsPTZ Then Return False
@@ -378,20 +376,20 @@ Public Class Camera
             ' Preset and cycle requests send their own command and leave ptzCmd empty. Neither
             ' PTZ_Action nor the automatic stop runs for them.
             Case PtzRequest.PtzCommand_Preset
-                PTZ_GoToPreset(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, presetID, presetName)
+                PTZ_GoToPreset(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, presetID, presetName)
             Case PtzRequest.PtzCommand_Cycle_Stop
-                PTZ_StopCycle(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password)
+                PTZ_StopCycle(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password)
 
             ' Cycle speeds are fixed per request: Slow 10, Med 50, Fast 90. params is passed on as
             ' the preset list.
             Case PtzRequest.PtzCommand_Cycle_Slow
-                PTZ_CyclePreset(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 10)
+                PTZ_CyclePreset(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 10)
 
             Case PtzRequest.PtzCommand_Cycle_Med
-                PTZ_CyclePreset(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 50)
+                PTZ_CyclePreset(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 50)
 
             Case PtzRequest.PtzCommand_Cycle_Fast
-                PTZ_CyclePreset(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 90)
+                PTZ_CyclePreset(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, params, 90)
 
             Case PtzRequest.PtzCommand_ZoomInStop
                 ptzCmd = "cmdZoomInStop"
@@ -400,7 +398,7 @@ Public Class Camera
         End Select
 
         If ptzCmd <> String.Empty Then
-            PTZ_Action(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, ptzCmd, ptzSpeed)
+            PTZ_Action(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, ptzCmd, ptzSpeed)
         End If
 
         Dim ptzCmdStop As String = String.Empty
@@ -410,12 +408,12 @@ Public Class Camera
             If ptzCmd <> String.Empty AndAlso Not ptzCmd.ToLower.EndsWith("stop") Then
                 ptzCmdStop = ptzCmd & "Stop"
 
-                Dim _pc As New _PtzCommand(_Servers(ServerID).NetworkProfiles(0).IPAddress, _Servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, ptzCmdStop)
+                Dim stopCommand As New _PtzCommand(servers(ServerID).NetworkProfiles(0).IPAddress, servers(ServerID).NetworkProfiles(0).CommandPort, ID, userName, password, ptzCmdStop)
                 ' Each request starts its own thread, and the field holds only the latest one.
                 ' Earlier stop threads still run but are no longer referenced.
                 _ParamThreadStart = New System.Threading.ParameterizedThreadStart(AddressOf SendPTZStop)
                 _PtzThread = New System.Threading.Thread(_ParamThreadStart)
-                _PtzThread.Start(_pc)
+                _PtzThread.Start(stopCommand)
 
             End If
         End If
@@ -478,7 +476,7 @@ Public Class Camera
     ''' outside the Try and propagate to the caller.
     ''' </summary>
     Private Function PTZ_GetPresets(sServerIP As String, iCommandPort As Integer, CameraID As Integer, sUserName As String, sPassword As String) As ArrayList
-        Dim obj As Object
+        Dim reply As Object
         Dim iCmdHeaderBytes As Byte() = Nothing
         Dim header As New [LIB].CommonCMDHeader()
         Dim presets As ArrayList = Nothing
@@ -489,16 +487,16 @@ Public Class Camera
         Dim cmdServerBytes As Byte() = [LIB].VI.GetRemoteRequest(sServerIP, iCmdHeaderBytes, iCommandPort)
         Try
             If cmdServerBytes IsNot Nothing Then
-                obj = [LIB].VISerialization.DeserializeObject(cmdServerBytes, 0, cmdServerBytes.Length)
-                If obj.[GetType]() Is GetType(ArrayList) Then
-                    presets = DirectCast(obj, ArrayList)
+                reply = [LIB].VISerialization.DeserializeObject(cmdServerBytes, 0, cmdServerBytes.Length)
+                If reply.GetType() Is GetType(ArrayList) Then
+                    presets = DirectCast(reply, ArrayList)
                 End If
             End If
         Catch ex As Exception
             presets = New ArrayList()
         End Try
 
-        If [presets] Is Nothing Then
+        If presets Is Nothing Then
             presets = New ArrayList()
         End If
         Return presets
@@ -589,11 +587,11 @@ Public Class Camera
     ''' </summary>
     Private Sub SendPTZStop(ByVal ptzCmd As Object)
         Try
-            Dim _pc As _PtzCommand = DirectCast(ptzCmd, _PtzCommand)
+            Dim stopCommand As _PtzCommand = DirectCast(ptzCmd, _PtzCommand)
             System.Threading.Thread.Sleep(PTZ_CMD_TIMEOUT)
 
 
-            PTZ_Action(_pc.IPAddress, _pc.CommandPort, _pc.CameraID, _pc.UserName, _pc.UserPassword, _pc.Command, 20)
+            PTZ_Action(stopCommand.IPAddress, stopCommand.CommandPort, stopCommand.CameraID, stopCommand.UserName, stopCommand.UserPassword, stopCommand.Command, 20)
         Catch ex As Exception
 
         End Try

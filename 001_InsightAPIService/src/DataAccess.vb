@@ -831,12 +831,11 @@ Friend Class DataAccess
             For Each oRow As DataRow In oDataset.Tables(0).Rows
                 Dim faciMapID As Integer = Convert.ToInt32(oRow("FaciMapID"))
                 Dim facilityName As String = oRow("FacilityName").ToString
-                Dim camServerID As Integer = Convert.ToInt32(oRow("ServerID"))
+                Dim oServerID As Integer = Convert.ToInt32(oRow("ServerID"))
                 Dim mapWidth As Integer = Convert.ToInt32(oRow("Width"))
                 Dim mapHeight As Integer = Convert.ToInt32(oRow("Height"))
                 Dim mapData() As Byte = DirectCast(oRow("MapData"), Byte())
 
-                Dim oServerID As Integer = Convert.ToInt32(oRow("ServerID"))
                 Dim oMap As FacilityMap = New FacilityMap(faciMapID, facilityName, mapData, mapHeight, mapWidth, oServerID, profileID)
                 ' ConcurrentDictionary does not keep insertion order, so the SQL ORDER BY does not
                 ' carry over to enumeration. TryAdd keeps the first map for a repeated ID.
@@ -865,7 +864,7 @@ Friend Class DataAccess
                 Dim iY As Integer = Convert.ToInt32(oRow("iY"))
                 Dim iDirection As Integer = Convert.ToInt32(oRow("iDirection"))
                 Dim iLength As Integer = Convert.ToInt32(oRow("iLength"))
-                Dim iData As String = oRow("strData").ToString
+                Dim itemData As String = oRow("strData").ToString
 
                 Dim points As String = String.Empty
                 ' The Coordinates column is optional, so schemas without it still load.
@@ -873,7 +872,7 @@ Friend Class DataAccess
                 ' Without coordinates, the point string is built as "x,y,direction,length". For
                 ' example, 10, 20, 90 and 5 give "10,20,90,5".
                 If (points Is Nothing) OrElse points.Trim = String.Empty Then points = iX.ToString & "," & iY.ToString & "," & iDirection.ToString & "," & iLength.ToString
-                Dim myFacilityMapItem = New FacilityMapItem(itemID, facilityMapIDValue, linkID, linkType, iX, iY, iDirection, iLength, iData, points)
+                Dim myFacilityMapItem = New FacilityMapItem(itemID, facilityMapIDValue, linkID, linkType, iX, iY, iDirection, iLength, itemData, points)
                 facilityMapItems.TryAdd(itemID, myFacilityMapItem)
             Next
         End If
@@ -1051,13 +1050,13 @@ Friend Class DataAccess
         If Not oDS Is Nothing AndAlso oDS.Tables.Count > 0 AndAlso oDS.Tables(0).Rows.Count > 0 Then
             For Each oRow As DataRow In oDS.Tables(0).Rows
                 Dim taskID As Integer = CInt(oRow("TaskID"))
-                Dim camServerID As Integer = CInt(oRow("ServerID"))
+                Dim taskServerID As Integer = CInt(oRow("ServerID"))
                 Dim name As String = Format(oRow("Name"), "")
                 Dim enabled As Boolean = CBool(oRow("Enabled"))
                 Dim conditionLogic As Integer = CInt(oRow("ConditionLogic"))
                 ' Each task runs two more queries for its actions and conditions. For example, 20
                 ' tasks cost 1 + 2 x 20 = 41 queries.
-                tasks.TryAdd(taskID, New Task(taskID, camServerID, name, enabled, conditionLogic, GetTaskActions(taskID), GetTaskConditions(taskID)))
+                tasks.TryAdd(taskID, New Task(taskID, taskServerID, name, enabled, conditionLogic, GetTaskActions(taskID), GetTaskConditions(taskID)))
             Next
         End If
 
@@ -1149,7 +1148,7 @@ Friend Class DataAccess
                 ' result can hold fewer tours than rows.
                 Try
                     Dim clientTaskID As Integer = CInt(oRow("ClientTaskID"))
-                    Dim camServerID As Integer = CInt(oRow("ServerID"))
+                    Dim tourServerID As Integer = CInt(oRow("ServerID"))
                     Dim name As String = oRow("Name").ToString
                     Dim type As Integer = CInt(oRow("TaskType"))
                     ' A NULL StartTime or EndTime becomes the time of this read, so those values
@@ -1167,10 +1166,10 @@ Friend Class DataAccess
                     Dim intParam2 As Integer = CInt(oRow("intParameter2"))
                     Dim intParam3 As Integer = CInt(oRow("intParameter3"))
 
-                    Dim oTask As GuardTourItem = New GuardTourItem(clientTaskID, camServerID, name, type, startTime, endTime, targetType, targetList, strParam1, strParam2, strParam3, intParam1, intParam2, intParam3)
+                    Dim oTour As GuardTourItem = New GuardTourItem(clientTaskID, tourServerID, name, type, startTime, endTime, targetType, targetList, strParam1, strParam2, strParam3, intParam1, intParam2, intParam3)
                     ' Keyed by the tour's GuardTourID, and TryAdd keeps the first tour for a
                     ' repeated key.
-                    oGuardTours.TryAdd(oTask.GuardTourID, oTask)
+                    oGuardTours.TryAdd(oTour.GuardTourID, oTour)
                 Catch ex As Exception
 
                 End Try
@@ -1208,15 +1207,14 @@ Friend Class DataAccess
         Dim IP As String = oServer.NetworkProfiles.Item(0).IPAddress
         Dim Port As Integer = oServer.NetworkProfiles.Item(0).CommandPort
         Dim timestamps() As Byte = Nothing
-        Dim videoStamps As InxSequenceParser = Nothing
         Dim resp() As Byte, req() As Byte
-        Dim obj As New CommonCMDHeader
+        Dim cmdHeader As New CommonCMDHeader
         Try
-            obj.StrParameter1 = f
-            obj.IntParameter1 = oVideoFile.CameraID
+            cmdHeader.StrParameter1 = f
+            cmdHeader.IntParameter1 = oVideoFile.CameraID
             ' The request carries the calling user's name, password and session ID, so the
             ' recording server checks access with those credentials.
-            req = VI.SetRequestHeaderObj(VITypes.ClientType.Outgoing_Video_Connection, VITypes.CommandCodes.CMD_VIDEOFILEREQUEST_302SERVER, oUser.UserName, oUser.Password, sessionID, obj)
+            req = VI.SetRequestHeaderObj(VITypes.ClientType.Outgoing_Video_Connection, VITypes.CommandCodes.CMD_VIDEOFILEREQUEST_302SERVER, oUser.UserName, oUser.Password, sessionID, cmdHeader)
             resp = VI.GetRemoteRequest(IP, req, Port)
             If resp IsNot Nothing Then
                 ' The reply starts with a 24-byte header. Bytes 0-3 hold the width, 4-7 the

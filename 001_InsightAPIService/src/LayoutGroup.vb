@@ -102,8 +102,7 @@ Public Class LayoutGroup
             Return String.Empty
         Else
             Dim result() As String = Array.ConvertAll(Of Integer, String)(layouts.Keys.ToArray, AddressOf cString)
-            Dim test As String = String.Join(",", result)
-            Return test
+            Return String.Join(",", result)
         End If
     End Function
     Private Function cString(ByVal int As Integer) As String
@@ -117,9 +116,9 @@ Public Class LayoutGroup
         If IsNothing(obj) Then
             Return 1
         End If
-        Dim strObj As LayoutGroup = TryCast(obj, LayoutGroup)
-        If strObj IsNot Nothing Then
-            Return Me.Name.CompareTo(strObj.Name)
+        Dim other As LayoutGroup = TryCast(obj, LayoutGroup)
+        If other IsNot Nothing Then
+            Return Me.Name.CompareTo(other.Name)
         Else
             Throw New ArgumentException("Object is not a LayoutGroup")
         End If

@@ -16,11 +16,11 @@ Public Class Server
         _DataPort = dataPort
         _CommandPort = commandPort
         _RecordingPath = recordingPath
-        Dim ADC As String = ip
+        Dim resolvedAddress As String = ip
         If IsValidIP(ip) Then
-            ADC = ip
+            resolvedAddress = ip
         Else
-            ADC = ResolveDnsName(ip)
+            resolvedAddress = ResolveDnsName(ip)
         End If
         ' The list from GetServerProfiles gets a "Default" profile at index 0, built from this
         ' server's own address and ports. Index 0 therefore always mirrors IPAddress, DataPort and
@@ -150,16 +150,16 @@ Public Property ServerStatus() As ServerStatus
     ''' empty address list, the untrimmed input comes back.
     ''' </summary>
     Private Function ResolveDnsName(ByVal URL As String) As String
-        Dim _eh As String
-        Dim _url As String = URL.Trim()
+        Dim address As String
+        Dim trimmedUrl As String = URL.Trim()
 
         Try
-            Dim IH As IPHostEntry = Dns.GetHostEntry(_url)
-            _eh = IH.AddressList(0).ToString
+            Dim hostEntry As IPHostEntry = Dns.GetHostEntry(trimmedUrl)
+            address = hostEntry.AddressList(0).ToString
         Catch ex As Exception
-            _eh = URL
+            address = URL
         End Try
-        Return _eh
+        Return address
     End Function
 
     ''' <summary>
