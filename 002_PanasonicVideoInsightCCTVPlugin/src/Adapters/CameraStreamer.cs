@@ -340,7 +340,7 @@ namespace Adapters
                     if (hex.GetHttpCode() == 401)
                         ProcessTokenException(ref showingGreenLight, hex);
 
-                    m_Logging.LogDebug(string.Format("Panasonic Streaming - 503 Error exception on camera"), hex);
+                    m_Logging.LogDebug("Panasonic Streaming - 503 Error exception on camera", hex);
                     Thread.Sleep(TimeSpan.FromSeconds(5));
                 }
                 catch (Exception ex)
@@ -356,7 +356,7 @@ namespace Adapters
                         continue;
                     }
 
-                    m_Logging.LogDebug(string.Format("Panasonic Streaming - 503 Error exception on camera"), ex);
+                    m_Logging.LogDebug("Panasonic Streaming - 503 Error exception on camera", ex);
                     Thread.Sleep(TimeSpan.FromSeconds(5));
                 }
             }
