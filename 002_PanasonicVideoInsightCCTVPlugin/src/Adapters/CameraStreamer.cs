@@ -293,7 +293,7 @@ namespace Adapters
                     if (!IsStreaming || m_Thread != Thread.CurrentThread)
                         break;
 
-                    PanasonicVideoInsightImage result = new PanasonicVideoInsightImage();
+                    PanasonicVideoInsightImage result;
 
                     // This lock makes the fetch wait for a playback request from RequestFrame, and
                     // for Seek, while they hold the lock.
