@@ -1,7 +1,6 @@
 using IXLAVO.Integration.Util;
 using IXLAVO.Integriti.Integration.Interface;
 using IXLAVO.Integriti.Integration.Interface.InterfaceTypes;
-using PanasonicVideoInsightCCTVPlugin.PluginDescription;
 using System;
 using System.Linq;
 
