@@ -381,7 +381,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				return;
 			}
 			DateTimeOffset lastLogTime = persistedConnectionDetails.LastLogTime;
-			SystemLog systemLog = null;
+			SystemLog newestLog = null;
 			foreach (SystemLog item in list)
 			{
 				DateTimeOffset logTime;
@@ -405,7 +405,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				if (logTime >= lastLogTime)
 				{
 					lastLogTime = logTime;
-					systemLog = item;
+					newestLog = item;
 				}
 				// An event code that is not defined in EventType is mapped to -1 for the
 				// transition lookup. The event name passed to QueueEvent still uses the raw code.
@@ -417,13 +417,13 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				persistedConnectionDetails.Logger.QueueEvent(camera, persistedConnectionDetails.DeviceInfo, item.Message, ((EventType)item.LogType).ToString(), transition, logTime);
 			}
 			persistedConnectionDetails.LastLogTime = lastLogTime;
-			if (systemLog != null)
+			if (newestLog != null)
 			{
 				// This keeps the ids of every log sharing the newest timestamp. GetSystemLogs is
 				// called with that same time next round, and these ids let the loop stop before
 				// reporting them again. The query is lazy, so it runs against this batch each time
 				// it is enumerated.
-				persistedConnectionDetails.LogsAtLatestTime = list.Where((SystemLog log) => log.LogTime == systemLog.LogTime).Select((SystemLog log) => log.LogID);
+				persistedConnectionDetails.LogsAtLatestTime = list.Where((SystemLog log) => log.LogTime == newestLog.LogTime).Select((SystemLog log) => log.LogID);
 			}
 		}
 	}
