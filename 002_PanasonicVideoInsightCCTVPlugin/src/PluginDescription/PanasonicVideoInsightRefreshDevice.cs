@@ -21,21 +21,21 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
         /// <summary>The refresh once the licence check has passed; the host reaches it only through that check.</summary>
         internal static void RefreshDeviceLicensed(DeviceInfo deviceInfo)
         {
-            var attributes = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo.Attributes);
+            var recorderData = IntegrationSerializeHelper.DeserializeItem<PanasonicVideoInsightRecorderData>(deviceInfo.Attributes);
             var logger = LoggingOracle.GetLoggingOracle("PanasonicVideoInsightCCTVPlugin", PanasonicVideoInsightPluginDescription.HostInterface,
-                attributes.ToConnectDetailsObject().Address);
+                recorderData.ToConnectDetailsObject().Address);
 
 
             logger.LogIntegrationDevice(deviceInfo);
 
-            using (var requestManager = new PanasonicVideoInsightRequestManager(logger, attributes))
+            using (var requestManager = new PanasonicVideoInsightRequestManager(logger, recorderData))
             {
                 logger.LogDeviceRefresh(deviceInfo);
 
                 // Both lists are cleared first so items removed on the recorder do not linger; if
                 // GetConfiguredTasks throws, nothing is written back.
-                attributes.TriggerRuleCommands.Clear();
-                attributes.TriggerRules.Clear();
+                recorderData.TriggerRuleCommands.Clear();
+                recorderData.TriggerRules.Clear();
 
                 var tasks = requestManager.GetConfiguredTasks();
                 foreach (var task in tasks)
@@ -45,20 +45,20 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
                     // recorder's task id.
                     newRuleCommand.Id = task.TaskID;
                     newRuleCommand.FromTask(task);
-                    attributes.TriggerRuleCommands.Add(newRuleCommand);
+                    recorderData.TriggerRuleCommands.Add(newRuleCommand);
                 }
 
-                attributes.TriggerRules = requestManager.GetTriggerRules();
-                attributes.Servers = requestManager.GetAvailableServers();
+                recorderData.TriggerRules = requestManager.GetTriggerRules();
+                recorderData.Servers = requestManager.GetAvailableServers();
                 // Only the in-memory DeviceInfo is updated; the caller decides whether it is
                 // saved.
-                deviceInfo.Attributes = IntegrationSerializeHelper.SerializeItem(attributes);
+                deviceInfo.Attributes = IntegrationSerializeHelper.SerializeItem(recorderData);
 
                 // The "cameras" count is the number of tasks, not cameras.
                 logger.LogDeviceRefreshCompleted(deviceInfo, new Dictionary<string, int>
                 {
                     ["Number of refreshed cameras"] = tasks.Count,
-                    ["Number of refreshed trigger rules"] = attributes.TriggerRules.Count
+                    ["Number of refreshed trigger rules"] = recorderData.TriggerRules.Count
                 });
             }
         }
