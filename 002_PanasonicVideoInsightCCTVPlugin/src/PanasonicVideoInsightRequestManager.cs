@@ -260,7 +260,7 @@ namespace PanasonicVideoInsightCCTVPlugin
                 // used.
                 using (var response = httpRequestManager.SendHttpGetRequest("authenticate", new NameValueCollection { { "token", token } }))
                 {
-                    if (response.StatusCode != System.Net.HttpStatusCode.OK)
+                    if (response.StatusCode != HttpStatusCode.OK)
                     {
                         throw new HttpException((int)response.StatusCode,
                             $"Unable to log into VideoInsight as {recorderData.HttpConnectionOptions.Username}{Environment.NewLine}reason: {response.ReasonPhrase}{Environment.NewLine}Request:{response.RequestMessage}{Environment.NewLine}Code:{response.StatusCode.ToString()}");

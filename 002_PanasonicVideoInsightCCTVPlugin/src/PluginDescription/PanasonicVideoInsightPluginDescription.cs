@@ -52,7 +52,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
         public string PluginName => ToString() + "CCTVPlugin" + FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileVersion;
         public object CompanyLogo => null;
 
-        public object GetProductLogo(IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo deviceInfo)
+        public object GetProductLogo(DeviceInfo deviceInfo)
         {
             return null;
         }
