@@ -137,7 +137,7 @@ namespace Adapters
         private ManualResetEvent m_Reset = new ManualResetEvent(false);
         private object m_streamingLock = new object();
         private object m_isStreamingLock = new object();
-        double m_Time = 0;
+        double m_Scale = 0;
         bool m_ResetTime = false;
         private PictureBox m_Picture;
         private LoggingOracle m_Logging;
@@ -184,18 +184,18 @@ namespace Adapters
         public void Restart()
         {
             m_ResetTime = false;
-            // Restart clears any pending pause and plays from the present moment, with m_Time set
+            // Restart clears any pending pause and plays from the present moment, with m_Scale set
             // to 1.
-            m_Time = 1;
+            m_Scale = 1;
             RequestFrame(DateTimeOffset.Now);
             m_Reset.Set();
             StartStreamingThread();
         }
 
-        public void Seek(double time, bool restart)
+        public void Seek(double scale, bool restart)
         {
             m_ResetTime = restart;
-            m_Time = time;
+            m_Scale = scale;
             lock (m_streamingLock)
             {
                 m_Reset.Set();
@@ -298,7 +298,7 @@ namespace Adapters
                     // This lock makes the fetch wait for a playback request from RequestFrame, and
                     // for Seek, while they hold the lock.
                     lock (m_streamingLock)
-                        result = requestManager.GetNextVideoImage(m_Time);
+                        result = requestManager.GetNextVideoImage(m_Scale);
 
                     if (!showingGreenLight)
                     {
