@@ -315,16 +315,16 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
 		private static void UpdateCameraStatuses(PanasonicVideoInsightConnectionDetails persistedConnectionDetails)
 		{
-			List<CameraStatus> list = persistedConnectionDetails?.RequestManager?.GetStatusForCameras();
+			List<CameraStatus> cameraStatuses = persistedConnectionDetails?.RequestManager?.GetStatusForCameras();
 			// An empty or missing status list leaves every camera's state as it was.
-			if (list == null || !list.Any())
+			if (cameraStatuses == null || !cameraStatuses.Any())
 			{
 				return;
 			}
 
 			foreach (IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo item in persistedConnectionDetails.DeviceInfo.GetAdvancedCameraListForMonitoring())
 			{
-				CameraStatus cameraStatus = list.FirstOrDefault((CameraStatus status) => status.CameraId.ToString().Equals(item.ExternalId));
+				CameraStatus cameraStatus = cameraStatuses.FirstOrDefault((CameraStatus status) => status.CameraId.ToString().Equals(item.ExternalId));
 				if (cameraStatus == null)
 				{
 					continue;
@@ -375,14 +375,14 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
 		private static void FetchSystemLogs(PanasonicVideoInsightConnectionDetails persistedConnectionDetails)
 		{
-			List<SystemLog> list = persistedConnectionDetails?.RequestManager?.GetSystemLogs(persistedConnectionDetails.LastLogTime);
-			if (list == null || !list.Any())
+			List<SystemLog> logs = persistedConnectionDetails?.RequestManager?.GetSystemLogs(persistedConnectionDetails.LastLogTime);
+			if (logs == null || !logs.Any())
 			{
 				return;
 			}
 			DateTimeOffset lastLogTime = persistedConnectionDetails.LastLogTime;
 			SystemLog newestLog = null;
-			foreach (SystemLog item in list)
+			foreach (SystemLog item in logs)
 			{
 				DateTimeOffset logTime;
 				// A log already reported at the previous latest timestamp is skipped, as logs of one
@@ -423,7 +423,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				// called with that same time next round, and these ids let the loop stop before
 				// reporting them again. The query is lazy, so it runs against this batch each time
 				// it is enumerated.
-				persistedConnectionDetails.LogsAtLatestTime = list.Where((SystemLog log) => log.LogTime == newestLog.LogTime).Select((SystemLog log) => log.LogID);
+				persistedConnectionDetails.LogsAtLatestTime = logs.Where((SystemLog log) => log.LogTime == newestLog.LogTime).Select((SystemLog log) => log.LogID);
 			}
 		}
 	}
