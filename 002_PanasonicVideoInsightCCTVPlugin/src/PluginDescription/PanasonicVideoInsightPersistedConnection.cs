@@ -169,8 +169,8 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 		{
 			// With no cameras to monitor, no camera status thread is started at all, while event
 			// monitoring still runs.
-			List<IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo> list = persistedConnectionDetails?.DeviceInfo?.GetAdvancedCameraListForMonitoring();
-			if (list == null || !list.Any())
+			List<IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo> cameras = persistedConnectionDetails?.DeviceInfo?.GetAdvancedCameraListForMonitoring();
+			if (cameras == null || !cameras.Any())
 			{
 				return;
 			}
