@@ -169,8 +169,8 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 		{
 			// With no cameras to monitor, no camera status thread is started at all, while event
 			// monitoring still runs.
-			List<IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo> list = persistedConnectionDetails?.DeviceInfo?.GetAdvancedCameraListForMonitoring();
-			if (list == null || !list.Any())
+			List<IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo> cameras = persistedConnectionDetails?.DeviceInfo?.GetAdvancedCameraListForMonitoring();
+			if (cameras == null || !cameras.Any())
 			{
 				return;
 			}
@@ -315,16 +315,16 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
 		private static void UpdateCameraStatuses(PanasonicVideoInsightConnectionDetails persistedConnectionDetails)
 		{
-			List<CameraStatus> list = persistedConnectionDetails?.RequestManager?.GetStatusForCameras();
+			List<CameraStatus> cameraStatuses = persistedConnectionDetails?.RequestManager?.GetStatusForCameras();
 			// An empty or missing status list leaves every camera's state as it was.
-			if (list == null || !list.Any())
+			if (cameraStatuses == null || !cameraStatuses.Any())
 			{
 				return;
 			}
 
 			foreach (IXLAVO.Integriti.Integration.Interface.InterfaceTypes.DeviceInfo item in persistedConnectionDetails.DeviceInfo.GetAdvancedCameraListForMonitoring())
 			{
-				CameraStatus cameraStatus = list.FirstOrDefault((CameraStatus status) => status.CameraId.ToString().Equals(item.ExternalId));
+				CameraStatus cameraStatus = cameraStatuses.FirstOrDefault((CameraStatus status) => status.CameraId.ToString().Equals(item.ExternalId));
 				if (cameraStatus == null)
 				{
 					continue;
@@ -375,14 +375,14 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 
 		private static void FetchSystemLogs(PanasonicVideoInsightConnectionDetails persistedConnectionDetails)
 		{
-			List<SystemLog> list = persistedConnectionDetails?.RequestManager?.GetSystemLogs(persistedConnectionDetails.LastLogTime);
-			if (list == null || !list.Any())
+			List<SystemLog> logs = persistedConnectionDetails?.RequestManager?.GetSystemLogs(persistedConnectionDetails.LastLogTime);
+			if (logs == null || !logs.Any())
 			{
 				return;
 			}
 			DateTimeOffset lastLogTime = persistedConnectionDetails.LastLogTime;
-			SystemLog systemLog = null;
-			foreach (SystemLog item in list)
+			SystemLog newestLog = null;
+			foreach (SystemLog item in logs)
 			{
 				DateTimeOffset logTime;
 				// A log already reported at the previous latest timestamp is skipped, as logs of one
@@ -405,7 +405,7 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				if (logTime >= lastLogTime)
 				{
 					lastLogTime = logTime;
-					systemLog = item;
+					newestLog = item;
 				}
 				// An event code that is not defined in EventType is mapped to -1 for the
 				// transition lookup. The event name passed to QueueEvent still uses the raw code.
@@ -417,13 +417,13 @@ namespace PanasonicVideoInsightCCTVPlugin.PluginDescription
 				persistedConnectionDetails.Logger.QueueEvent(camera, persistedConnectionDetails.DeviceInfo, item.Message, ((EventType)item.LogType).ToString(), transition, logTime);
 			}
 			persistedConnectionDetails.LastLogTime = lastLogTime;
-			if (systemLog != null)
+			if (newestLog != null)
 			{
 				// This keeps the ids of every log sharing the newest timestamp. GetSystemLogs is
 				// called with that same time next round, and these ids let the loop stop before
 				// reporting them again. The query is lazy, so it runs against this batch each time
 				// it is enumerated.
-				persistedConnectionDetails.LogsAtLatestTime = list.Where((SystemLog log) => log.LogTime == systemLog.LogTime).Select((SystemLog log) => log.LogID);
+				persistedConnectionDetails.LogsAtLatestTime = logs.Where((SystemLog log) => log.LogTime == newestLog.LogTime).Select((SystemLog log) => log.LogID);
 			}
 		}
 	}
