@@ -904,8 +904,8 @@ Class CacheManager
                 ' Cleared before reloading; if LoadAllCameraGroups throws, the dictionary
                 ' stays empty or partly filled until the next refresh that gets this lock.
                 _CameraGroups.Clear()
-                For Each _item In Elvivex.LIB.CameraGroup.LoadAllCameraGroups()
-                    _CameraGroups.TryAdd(_item.CameraGroupID, _item)
+                For Each camGroup In Elvivex.LIB.CameraGroup.LoadAllCameraGroups()
+                    _CameraGroups.TryAdd(camGroup.CameraGroupID, camGroup)
                 Next
             Finally
 
@@ -920,8 +920,8 @@ Class CacheManager
         If _ResourceGroupLock.TryEnterWriteLock(_LockTimeout) Then
             Try
                 _MapGroups.Clear()
-                For Each _item In Elvivex.LIB.FacilityMapGroup.LoadAllFacilityMapGroups()
-                    _MapGroups.TryAdd(_item.FacilityMapGroupID, _item)
+                For Each mapGroup In Elvivex.LIB.FacilityMapGroup.LoadAllFacilityMapGroups()
+                    _MapGroups.TryAdd(mapGroup.FacilityMapGroupID, mapGroup)
                 Next
             Finally
 
@@ -936,8 +936,8 @@ Class CacheManager
         If _ResourceGroupLock.TryEnterWriteLock(_LockTimeout) Then
             Try
                 _ServerGroups.Clear()
-                For Each _item In Elvivex.LIB.ServerGroup.LoadAllServerGroups()
-                    _ServerGroups.TryAdd(_item.ServerGroupID, _item)
+                For Each srvGroup In Elvivex.LIB.ServerGroup.LoadAllServerGroups()
+                    _ServerGroups.TryAdd(srvGroup.ServerGroupID, srvGroup)
                 Next
             Finally
 

@@ -253,8 +253,6 @@ Namespace V1
                 strFileName = IO.Path.Combine(ApplicationManager.GetTempDirectory(), strFileName)
                 Dim cams As New ArrayList
                 cams.Add(cam.ID)
-                Dim _pw As Byte
-                _pw = Nothing
 
                 mp4Clip = New MP4ClipCreator(strFileName, 0, cams, strServerIP, nPort, oUser.UserName, oUser.Password, oUserToken.SessionID, dateStart, dateEnd, MP4ClipCreator.SyncPlayerClipResolution.NORMAL, 3, False, False, False, Nothing, Nothing, Nothing, True, True, True)
 
